@@ -1,0 +1,593 @@
+using System;
+using System.Data;
+using Microsoft.VisualBasic;
+using System.Data.SqlClient;
+namespace TalnoTec{
+public partial class Informes
+{
+public DataSet InfComisionPorProductoResumen_ANTES(long codMoneda, string moneda_informe, string cotizacion, 
+    int candecimales, string sucursal_Desde, string sucursal_Descripcion_Desde, string sucursal_Hasta, string sucursal_Descripcion_Hasta, 
+    string cliente_desde, string cli_descripcion_desde, string cliente_hasta, string cli_descripcion_hasta, string comprobanteDesde, string comprobanteDescripcionDesde, 
+    string comprobanteHasta, string comprobanteDescripcionHasta, string numeroDesde, string numeroHasta, string monedaDesde, string monedaDescripciondesde,
+    string monedaHasta, string monedaDescripcionHasta, string fechaDesde, string fechaHasta, string condiciones, byte titulo, byte tipo, string MONEDA1)
+    {
+        ds.Clear();
+        sql = "";
+        if (tipo == 0)
+            sql = " DECLARE @FECHA1 DATETIME " +
+              "DECLARE @FECHA2 DATETIME " +
+              "DECLARE @CODEMPRESA NUMERIC(9)"+ 
+
+            "/* VARIABLES UTILIZADAS */ "+
+
+            "DECLARE @NUMVENDEDOR VARCHAR(5)" + 
+            "DECLARE @DESVENDEDOR VARCHAR(40) "+ 
+
+            "DECLARE @NUMCLIENTE VARCHAR(30) "+
+            "DECLARE @CLIENTE VARCHAR(200) "+ 
+
+            "DECLARE @NUMCOMPROBANTE VARCHAR(5) "+
+            "DECLARE @DESCOMPROBANTE VARCHAR(40) "+
+            "DECLARE @NUMVENTA VARCHAR(30) "+ 
+
+            "DECLARE @FECHAVENTA VARCHAR(10)"+
+            "DECLARE @ORDENFECHA VARCHAR(10) "+
+            "DECLARE @PROMEDIOCOMISION NUMERIC(18,5) "+ 
+
+            "DECLARE @VENTABRUTA NUMERIC(18,5)"+
+            "DECLARE @TOTALIVA NUMERIC(18,5) "+
+            "DECLARE @DEVBRUTO NUMERIC(18,5) "+
+            "DECLARE @DEVIVA NUMERIC(18,5) "+ 
+
+            "DECLARE @CODMONEDA NUMERIC(18) "+
+            "DECLARE @NUMMONEDA VARCHAR(30) "+
+            "DECLARE @COTIZACION1 NUMERIC(18,5) "+
+            "DECLARE @CANTIDAD INTEGER " +
+            "DECLARE @OBSERVACION VARCHAR(300) "+
+            "DECLARE @ORDEN INTEGER "+ 
+
+            "DECLARE @TABLA TABLE( " +
+            "NUMVENDEDOR VARCHAR(5), DESVENDEDOR VARCHAR(40), " +
+            "NUMCLIENTE VARCHAR(30), CLIENTE VARCHAR(200), " +
+            "NUMCOMPROBANTE VARCHAR(5), DESCOMPROBANTE VARCHAR(40), NUMVENTA VARCHAR(30), " +
+            "FECHAVENTA VARCHAR(10), PROMEDIOCOMISION NUMERIC(18,5), " +
+            "VENTABRUTA NUMERIC(18,5), TOTALIVA NUMERIC(18,5), DEVBRUTO NUMERIC(18,5), DEVIVA NUMERIC(18,5), " +
+            "CODMONEDA NUMERIC(18,5), NUMMONEDA VARCHAR(30), COTIZACION1 NUMERIC(18,5), CANTIDAD INTEGER,OBSERVACION VARCHAR(300), ORDEN INTEGER) " +
+
+            "SET @CODEMPRESA = " + empCodigo + " " +
+            "SET @FECHA1 = CAST( @FECHADESDE AS DATETIME) " +
+            "SET @FECHA2 = CAST( @FECHAHASTA AS DATETIME) " +
+
+            "DECLARE CURSOR_COMISION CURSOR FOR " +
+
+            /* FACTURAS CREDITO COBRADAS EN SU TOTALIDAD*/
+            "SELECT RTRIM(MAX(VD.NUMVENDEDOR)) AS NUMVENDEDOR, ISNULL(RTRIM(MAX(VD.DESVENDEDOR)),'') AS DESVENDEDOR, " +
+            "RTRIM(MAX(CL.NUMCLIENTE)) AS NUMCLIENTE, RTRIM(MAX(CL.APELLIDO)) + ' ' + RTRIM(MAX(CL.NOMBRE)) AS CLIENTE, " +
+            "RTRIM(MAX(TC.NUMTIPOCOMPRO)) AS NUMCOMPROBANTE, RTRIM(MAX(TC.DESCOMPROBANTE)) AS DESCOMPROBANTE,"+
+            "MAX(V.NUMVENTA) AS NUMVENTA, " +
+            "CONVERT(VARCHAR(10),MAX(V.FECHAVENTA),103) AS FECHAVENTA, " +
+            "CAST( MAX(V.FECHAVENTA) AS DATETIME) AS ORDENFECHA, " +
+            "ISNULL(MAX(V.PROMEDIOCOMISION),0) AS PROMEDIO, " +
+            "(MAX(V.TOTALEXENTA) + MAX(V.TOTALGRAVADA) + MAX(V.TOTALIVA) - MAX(V.TOTALDESCUENTO)) AS VENTABRUTA, " +
+            "MAX(V.TOTALIVA) AS TOTALIVA, " +
+            "ISNULL((SELECT SUM(D.TOTALEXENTA + D.TOTALGRAVADA + D.TOTALIVA - D.TOTALDESCUENTO) " +
+            "FROM DEVOLUCION D WHERE D.CODVENTA = V.CODVENTA AND D.ESTADO = 0 ),0) AS DEVBRUTO, " +
+            "ISNULL((SELECT SUM(D.TOTALIVA) FROM DEVOLUCION D WHERE D.CODVENTA = V.CODVENTA AND D.ESTADO = 0 ),0) AS DEVIVA, " +
+            "MAX(V.CODMONEDA) AS CODMONEDA, RTRIM(MAX(M.NUMMONEDA)) AS NUMMONEDA , " +
+
+            "ISNULL((SELECT SUM(CC.COTIZACION1) FROM COBRANZAS CC " +
+            "INNER JOIN FACTURAAFECTADA FF ON CC.CODCOBRANZA = FF.CODCOBRANZA " +
+            "WHERE FF.CODVENTA = V.CODVENTA),0) AS COTIZACION1, " +
+
+            "ISNULL((SELECT COUNT(CC.CODCOBRANZA) FROM COBRANZAS CC " +
+            "INNER JOIN FACTURAAFECTADA FF ON CC.CODCOBRANZA = FF.CODCOBRANZA " +
+            "WHERE FF.CODVENTA = V.CODVENTA),0) AS CANTIDAD, " +
+
+            "'' AS OBSERVACION, 0 AS ORDEN " +
+            "FROM VENTAS V " +
+            "INNER JOIN FACTURACOBRAR FC ON V.CODVENTA = FC.CODVENTA " +
+            "INNER JOIN FACTURAAFECTADA FA ON V.CODVENTA = FA.CODVENTA " +
+            "INNER JOIN COBRANZAS CO ON FA.CODCOBRANZA = CO.CODCOBRANZA " +
+            "INNER JOIN CLIENTES CL ON CL.CODCLIENTE = V.CODCLIENTE " +
+            "INNER JOIN TIPOCOMPROBANTE TC ON V.CODCOMPROBANTE = TC.CODCOMPROBANTE " +
+            "INNER JOIN VENDEDOR VD ON V.CODVENDEDOR = VD.CODVENDEDOR " +
+            "INNER JOIN SUCURSAL S ON V.CODSUCURSAL = S.CODSUCURSAL " +
+            "INNER JOIN MONEDA M ON V.CODMONEDA = M.CODMONEDA " +
+            " WHERE V.MODALIDADPAGO = 1 And V.ESTADO <> 1 And FC.SALDOCUOTA = 0 " +
+            "AND CO.FECHACOBRO BETWEEN CAST( @FECHA1 AS DATETIME) AND CAST( @FECHA2 " +
+            "  AS DATETIME) " +
+            "AND V.FECHAVENTA BETWEEN CAST( @FECHA1 AS DATETIME) AND CAST( @FECHA2 " +
+            "  AS DATETIME) " +
+            " AND V.CODEMPRESA = @CODEMPRESA " + condiciones + " " +
+
+            " GROUP BY V.CODVENTA " +
+
+            "UNION ALL " +
+
+            /* FACTURAS CONTADOS COBRADAS*/
+            "SELECT RTRIM(VD.NUMVENDEDOR) AS NUMVENDEDOR, ISNULL(RTRIM(VD.DESVENDEDOR),'') AS DESVENDEDOR, " +
+            "RTRIM(CL.NUMCLIENTE) AS NUMCLIENTE, RTRIM(CL.APELLIDO) + ' ' + RTRIM(CL.NOMBRE) AS CLIENTE, " +
+            "RTRIM(TC.NUMTIPOCOMPRO) AS NUMCOMPROBANTE, RTRIM(TC.DESCOMPROBANTE) AS DESCOMPROBANTE,V.NUMVENTA AS NUMVENTA, " +
+            "CONVERT(VARCHAR(10),V.FECHAVENTA,103) AS FECHAVENTA, " +
+            "CAST( V.FECHAVENTA AS DATETIME) AS ORDENFECHA, " +
+            "ISNULL(V.PROMEDIOCOMISION,0) AS PROMEDIO, " +
+            "(V.TOTALEXENTA + V.TOTALGRAVADA + V.TOTALIVA - V.TOTALDESCUENTO) AS VENTABRUTA, " +
+            "V.TOTALIVA AS TOTALIVA, " +
+            "ISNULL((SELECT SUM(D.TOTALEXENTA + D.TOTALGRAVADA + D.TOTALIVA - D.TOTALDESCUENTO) " +
+            "FROM DEVOLUCION D WHERE D.CODVENTA = V.CODVENTA AND D.ESTADO = 0 ),0) AS DEVBRUTO, " +
+            "ISNULL((SELECT SUM(D.TOTALIVA) FROM DEVOLUCION D WHERE D.CODVENTA = V.CODVENTA AND D.ESTADO = 0),0) AS DEVIVA, " +
+            "V.CODMONEDA AS CODMONEDA, RTRIM(M.NUMMONEDA) AS NUMMONEDA , ISNULL(CI.COTIZACION1,0) AS COTIZACION1, " +
+            "1 AS CANTIDAD , '' AS OBSERVACION, 0 AS ORDEN " +
+            "FROM VENTAS V " +
+            "INNER JOIN CAJAFACTURASCOBRADAS CF ON V.CODVENTA = CF.CODVENTA " +
+            "INNER JOIN CAJAINGRESOS CI ON CF.CODINGRESO = CI.CODINGRESO " +
+            "INNER JOIN CLIENTES CL ON CL.CODCLIENTE = V.CODCLIENTE " +
+            "INNER JOIN TIPOCOMPROBANTE TC ON V.CODCOMPROBANTE = TC.CODCOMPROBANTE " +
+            "INNER JOIN VENDEDOR VD ON V.CODVENDEDOR = VD.CODVENDEDOR " +
+            "INNER JOIN SUCURSAL S ON V.CODSUCURSAL = S.CODSUCURSAL " +
+            "INNER JOIN MONEDA M ON V.CODMONEDA = M.CODMONEDA " +
+            " WHERE V.MODALIDADPAGO = 0 And V.ESTADO <> 1 " +
+            "AND V.FECHAVENTA BETWEEN CAST( @FECHA1 AS DATETIME) AND CAST( @FECHA2 " +
+            "  AS DATETIME) " +
+            "AND CI.FECINGRESO BETWEEN CAST( @FECHA1 AS DATETIME) AND CAST( @FECHA2 " +
+            "  AS DATETIME) " +
+            " AND V.CODEMPRESA = @CODEMPRESA " + condiciones + " " +
+
+            "ORDER BY NUMVENDEDOR, ORDEN, CLIENTE, ORDENFECHA, NUMVENTA " +
+
+            "OPEN CURSOR_COMISION " +
+
+            "FETCH NEXT FROM CURSOR_COMISION INTO @NUMVENDEDOR, @DESVENDEDOR, @NUMCLIENTE, @CLIENTE, @NUMCOMPROBANTE, @DESCOMPROBANTE, @NUMVENTA, " +
+            "   @FECHAVENTA, @ORDENFECHA, @PROMEDIOCOMISION, @VENTABRUTA, @TOTALIVA, @DEVBRUTO, @DEVIVA, @CODMONEDA, @NUMMONEDA, @COTIZACION1, @CANTIDAD, @OBSERVACION, @ORDEN " +
+            "WHILE @@FETCH_STATUS = 0 " +
+            "BEGIN " +
+            "INSERT INTO @TABLA(NUMVENDEDOR, DESVENDEDOR, NUMCLIENTE, CLIENTE, NUMCOMPROBANTE, DESCOMPROBANTE, NUMVENTA, " +
+            "  FECHAVENTA,  PROMEDIOCOMISION, VENTABRUTA, TOTALIVA, DEVBRUTO, DEVIVA, CODMONEDA, NUMMONEDA, COTIZACION1, CANTIDAD, OBSERVACION, ORDEN) " +
+            "VALUES(@NUMVENDEDOR, @DESVENDEDOR, @NUMCLIENTE, @CLIENTE, @NUMCOMPROBANTE, @DESCOMPROBANTE, @NUMVENTA, " +
+            "@FECHAVENTA,  @PROMEDIOCOMISION, @VENTABRUTA, @TOTALIVA, @DEVBRUTO, @DEVIVA, @CODMONEDA, @NUMMONEDA, @COTIZACION1, @CANTIDAD, @OBSERVACION, @ORDEN) " +
+
+            "FETCH NEXT FROM CURSOR_COMISION " +
+            " INTO @NUMVENDEDOR, @DESVENDEDOR, @NUMCLIENTE, @CLIENTE, @NUMCOMPROBANTE, " +
+            "  @DESCOMPROBANTE,  @NUMVENTA,  @FECHAVENTA, @ORDENFECHA, @PROMEDIOCOMISION, @VENTABRUTA, @TOTALIVA, @DEVBRUTO, @DEVIVA, @CODMONEDA, @NUMMONEDA, @COTIZACION1, @CANTIDAD, @OBSERVACION, @ORDEN " +
+            "End " +
+
+            "CLOSE CURSOR_COMISION " +
+            "DEALLOCATE CURSOR_COMISION " +
+
+            "SELECT * FROM @TABLA ";
+        else if (tipo == 1)
+            sql = " DECLARE @FECHA1 DATETIME " +
+              "DECLARE @FECHA2 DATETIME " +
+              "DECLARE @CODEMPRESA NUMERIC(9)"+ 
+
+            "/* VARIABLES UTILIZADAS */ "+
+
+            "DECLARE @NUMVENDEDOR VARCHAR(5)" + 
+            "DECLARE @DESVENDEDOR VARCHAR(40) "+ 
+
+            "DECLARE @NUMCLIENTE VARCHAR(30) "+
+            "DECLARE @CLIENTE VARCHAR(200) "+ 
+
+            "DECLARE @NUMCOMPROBANTE VARCHAR(5) "+
+            "DECLARE @DESCOMPROBANTE VARCHAR(40) "+
+            "DECLARE @NUMVENTA VARCHAR(30) "+ 
+
+            "DECLARE @FECHAVENTA VARCHAR(10)"+
+            "DECLARE @ORDENFECHA VARCHAR(10) "+
+            "DECLARE @PROMEDIOCOMISION NUMERIC(18,5) "+ 
+
+            "DECLARE @VENTABRUTA NUMERIC(18,5)" +
+            "DECLARE @TOTALIVA NUMERIC(18,5) "+
+            "DECLARE @DEVBRUTO NUMERIC(18,5) "+
+            "DECLARE @DEVIVA NUMERIC(18,5) "+ 
+
+            "DECLARE @CODMONEDA NUMERIC(18,5) "+
+            "DECLARE @NUMMONEDA VARCHAR(30) "+
+            "DECLARE @COTIZACION1 NUMERIC(18,5) "+
+            "DECLARE @CANTIDAD INTEGER " +
+            "DECLARE @OBSERVACION VARCHAR(300) "+
+            "DECLARE @ORDEN INTEGER "+ 
+
+            "DECLARE @TABLA TABLE( " +
+            "NUMVENDEDOR VARCHAR(5), DESVENDEDOR VARCHAR(40), " +
+            "NUMCLIENTE VARCHAR(30), CLIENTE VARCHAR(200), " +
+            "NUMCOMPROBANTE VARCHAR(5), DESCOMPROBANTE VARCHAR(40), NUMVENTA VARCHAR(30), " +
+            "FECHAVENTA VARCHAR(10), PROMEDIOCOMISION NUMERIC(18,5), " +
+            "VENTABRUTA NUMERIC(18,5), TOTALIVA NUMERIC(18,5), DEVBRUTO NUMERIC(18,5), DEVIVA NUMERIC(18,5), " +
+            "CODMONEDA NUMERIC(18,5), NUMMONEDA VARCHAR(30), COTIZACION1 NUMERIC(18,5), CANTIDAD INTEGER, OBSERVACION VARCHAR(300), ORDEN INTEGER) " +
+
+            "SET @CODEMPRESA = " + empCodigo + " " +
+            "SET @FECHA1 = CAST( @FECHADESDE AS DATETIME) " +
+            "SET @FECHA2 = CAST( @FECHAHASTA AS DATETIME) " +
+
+            "DECLARE CURSOR_COMISION CURSOR FOR " +
+            "SELECT RTRIM(VD.NUMVENDEDOR) AS NUMVENDEDOR, ISNULL(RTRIM(VD.DESVENDEDOR),'') AS DESVENDEDOR, " +
+            "RTRIM(CL.NUMCLIENTE) AS NUMCLIENTE, RTRIM(CL.APELLIDO) + ' ' + RTRIM(CL.NOMBRE) AS CLIENTE, " +
+            "RTRIM(TC.NUMTIPOCOMPRO) AS NUMCOMPROBANTE, RTRIM(TC.DESCOMPROBANTE) AS DESCOMPROBANTE," +
+            "V.NUMVENTA AS NUMVENTA, " +
+            "CONVERT(VARCHAR(10),V.FECHAVENTA,103) AS FECHAVENTA, " +
+            "CAST( V.FECHAVENTA AS DATETIME) AS ORDENFECHA, " +
+            "ISNULL(V.PROMEDIOCOMISION,0) AS PROMEDIO, " +
+            "(V.TOTALEXENTA + V.TOTALGRAVADA + V.TOTALIVA - V.TOTALDESCUENTO) AS VENTABRUTA, " +
+            "V.TOTALIVA AS TOTALIVA, " +
+            "ISNULL((SELECT SUM(D.TOTALEXENTA + D.TOTALGRAVADA + D.TOTALIVA - D.TOTALDESCUENTO) " +
+            "FROM DEVOLUCION D WHERE D.CODVENTA = V.CODVENTA AND D.ESTADO = 0),0) AS DEVBRUTO, " +
+            "ISNULL((SELECT SUM(D.TOTALIVA) FROM DEVOLUCION D WHERE D.CODVENTA = V.CODVENTA AND D.ESTADO = 0),0) AS DEVIVA, " +
+            "V.CODMONEDA AS CODMONEDA, RTRIM(M.NUMMONEDA) AS NUMMONEDA , ISNULL(V.COTIZACION1,0) AS COTIZACION1, " +
+            "1 AS CANTIDAD, '' AS OBSERVACION, 1 AS ORDEN " +
+            "FROM VENTAS V " +
+            "INNER JOIN CLIENTES CL ON CL.CODCLIENTE = V.CODCLIENTE " +
+            "INNER JOIN TIPOCOMPROBANTE TC ON V.CODCOMPROBANTE = TC.CODCOMPROBANTE " +
+            "INNER JOIN VENDEDOR VD ON V.CODVENDEDOR = VD.CODVENDEDOR " +
+            "INNER JOIN SUCURSAL S ON V.CODSUCURSAL = S.CODSUCURSAL " +
+            "INNER JOIN MONEDA M ON V.CODMONEDA = M.CODMONEDA " +
+            "WHERE V.MODALIDADPAGO = 1 And V.ESTADO <> 1 /*And FC.SALDOCUOTA > 0 */" +
+            "AND V.FECHAVENTA BETWEEN CAST( @FECHA1 AS DATETIME) AND CAST( @FECHA2 " +
+            "  AS DATETIME) " +
+            "AND (V.TOTALEXENTA + V.TOTALGRAVADA + TOTALIVA - V.TOTALDESCUENTO) > " +
+            " (SELECT ISNULL(SUM(DF.IMPORTE),0) FROM FACTURAAFECTADA DF WHERE V.CODVENTA = DF.CODVENTA " +
+            "  AND DF.CODCOBRANZA IN (SELECT CODCOBRANZA FROM COBRANZAS WHERE FECHAPROCESO BETWEEN CAST( @FECHA1 AS DATETIME) AND " +
+            " CAST( @FECHA2 AS DATETIME))) " +
+            " AND V.CODEMPRESA = @CODEMPRESA " + condiciones + " " +
+
+            "UNION ALL " +
+
+            /* FACTURAS CONTADOS PENDIENTES DEL MES*/
+            "SELECT RTRIM(VD.NUMVENDEDOR) AS NUMVENDEDOR, ISNULL(RTRIM(VD.DESVENDEDOR),'') AS DESVENDEDOR, " +
+            "RTRIM(CL.NUMCLIENTE) AS NUMCLIENTE, RTRIM(CL.APELLIDO) + ' ' + RTRIM(CL.NOMBRE) AS CLIENTE, " +
+            "RTRIM(TC.NUMTIPOCOMPRO) AS NUMCOMPROBANTE, RTRIM(TC.DESCOMPROBANTE) AS DESCOMPROBANTE,V.NUMVENTA AS NUMVENTA, " +
+            "CONVERT(VARCHAR(10),V.FECHAVENTA,103) AS FECHAVENTA, " +
+            "CAST( V.FECHAVENTA AS DATETIME) AS ORDENFECHA, " +
+            "ISNULL(V.PROMEDIOCOMISION,0) AS PROMEDIO, " +
+            "(V.TOTALEXENTA + V.TOTALGRAVADA + V.TOTALIVA - V.TOTALDESCUENTO) AS VENTABRUTA, " +
+            "V.TOTALIVA AS TOTALIVA, " +
+            "ISNULL((SELECT SUM(D.TOTALEXENTA + D.TOTALGRAVADA + D.TOTALIVA - D.TOTALDESCUENTO) " +
+            "FROM DEVOLUCION D WHERE D.CODVENTA = V.CODVENTA AND D.ESTADO = 0),0) AS DEVBRUTO, " +
+            "ISNULL((SELECT SUM(D.TOTALIVA) FROM DEVOLUCION D WHERE D.CODVENTA = V.CODVENTA AND D.ESTADO = 0),0) AS DEVIVA, " +
+            "V.CODMONEDA AS CODMONEDA, RTRIM(M.NUMMONEDA) AS NUMMONEDA , ISNULL(V.COTIZACION1,0) AS COTIZACION1, " +
+            "1 AS CANTIDAD, '' AS OBSERVACION, 1 AS ORDEN " +
+            "FROM VENTAS V " +
+            "INNER JOIN CLIENTES CL ON CL.CODCLIENTE = V.CODCLIENTE " +
+            "INNER JOIN TIPOCOMPROBANTE TC ON V.CODCOMPROBANTE = TC.CODCOMPROBANTE " +
+            "INNER JOIN VENDEDOR VD ON V.CODVENDEDOR = VD.CODVENDEDOR " +
+            "INNER JOIN SUCURSAL S ON V.CODSUCURSAL = S.CODSUCURSAL " +
+            "INNER JOIN MONEDA M ON V.CODMONEDA = M.CODMONEDA " +
+            "WHERE V.MODALIDADPAGO = 0 And V.ESTADO <> 1 " +
+            "AND V.CODVENTA NOT IN (SELECT CF.CODVENTA FROM CAJAFACTURASCOBRADAS CF " +
+            "INNER JOIN CAJAINGRESOS I ON CF.CODINGRESO = I.CODINGRESO " +
+            "WHERE CF.CODVENTA = V.CODVENTA " +
+            " AND I.FECINGRESO BETWEEN CAST( @FECHA1 AS DATETIME) AND CAST( @FECHA2 AS DATETIME)) " +
+            "AND V.FECHAVENTA BETWEEN CAST( @FECHA1 AS DATETIME) AND CAST( @FECHA2 " +
+            "  AS DATETIME) " +
+            " AND V.CODEMPRESA = @CODEMPRESA " + condiciones + " " +
+
+            "ORDER BY NUMVENDEDOR, ORDEN, CLIENTE, ORDENFECHA, NUMVENTA " +
+
+            "OPEN CURSOR_COMISION " +
+
+            "FETCH NEXT FROM CURSOR_COMISION INTO @NUMVENDEDOR, @DESVENDEDOR, @NUMCLIENTE, @CLIENTE, @NUMCOMPROBANTE, " +
+            " @DESCOMPROBANTE, @NUMVENTA, " +
+            "   @FECHAVENTA, @ORDENFECHA, @PROMEDIOCOMISION, @VENTABRUTA, @TOTALIVA, @DEVBRUTO, @DEVIVA, @CODMONEDA, @NUMMONEDA, @COTIZACION1, " +
+            " @CANTIDAD, @OBSERVACION, @ORDEN " +
+            "WHILE @@FETCH_STATUS = 0 " +
+            "BEGIN " +
+            "INSERT INTO @TABLA(NUMVENDEDOR, DESVENDEDOR, NUMCLIENTE, CLIENTE, NUMCOMPROBANTE, DESCOMPROBANTE, NUMVENTA, " +
+            "  FECHAVENTA,  PROMEDIOCOMISION, VENTABRUTA, TOTALIVA, DEVBRUTO, DEVIVA, CODMONEDA, NUMMONEDA, COTIZACION1, CANTIDAD, OBSERVACION, ORDEN) " +
+            "VALUES(@NUMVENDEDOR, @DESVENDEDOR, @NUMCLIENTE, @CLIENTE, @NUMCOMPROBANTE, @DESCOMPROBANTE, @NUMVENTA, " +
+            "@FECHAVENTA,  @PROMEDIOCOMISION, @VENTABRUTA, @TOTALIVA, @DEVBRUTO, @DEVIVA, @CODMONEDA, @NUMMONEDA, @COTIZACION1, @CANTIDAD, @OBSERVACION, @ORDEN) " +
+
+            "FETCH NEXT FROM CURSOR_COMISION " +
+            " INTO @NUMVENDEDOR, @DESVENDEDOR, @NUMCLIENTE, @CLIENTE, @NUMCOMPROBANTE, @DESCOMPROBANTE, @NUMVENTA,  " +
+            "  @FECHAVENTA, @ORDENFECHA, @PROMEDIOCOMISION, @VENTABRUTA, @TOTALIVA, @DEVBRUTO, @DEVIVA, @CODMONEDA, @NUMMONEDA, @COTIZACION1, @CANTIDAD, " +
+            "@OBSERVACION, @ORDEN " +
+            "End " +
+
+            "CLOSE CURSOR_COMISION " +
+            "DEALLOCATE CURSOR_COMISION " +
+
+            "SELECT * FROM @TABLA ";
+
+        else
+        {         
+            sql = " DECLARE @FECHA1 DATETIME " +
+              "DECLARE @FECHA2 DATETIME " +
+              "DECLARE @CODEMPRESA NUMERIC(9)" +
+
+            "/* VARIABLES UTILIZADAS */ " +
+
+            "DECLARE @NUMVENDEDOR VARCHAR(5)" +
+            "DECLARE @DESVENDEDOR VARCHAR(40) " +
+
+            "DECLARE @NUMCLIENTE VARCHAR(30) " +
+            "DECLARE @CLIENTE VARCHAR(200) " +
+
+            "DECLARE @NUMCOMPROBANTE VARCHAR(5) " +
+            "DECLARE @DESCOMPROBANTE VARCHAR(40) " +
+            "DECLARE @NUMVENTA VARCHAR(30) " +
+
+            "DECLARE @FECHAVENTA VARCHAR(10)" +
+            "DECLARE @ORDENFECHA VARCHAR(10) " +
+            "DECLARE @PROMEDIOCOMISION NUMERIC(18,5) " +
+
+            "DECLARE @VENTABRUTA NUMERIC(18,5)" +
+            "DECLARE @TOTALIVA NUMERIC(18,5) " +
+            "DECLARE @DEVBRUTO NUMERIC(18,5) " +
+            "DECLARE @DEVIVA NUMERIC(18,5) " +
+
+            "DECLARE @CODMONEDA NUMERIC(18,5) " +
+            "DECLARE @NUMMONEDA VARCHAR(30) " +
+            "DECLARE @COTIZACION1 NUMERIC(18,5) " +
+            "DECLARE @CANTIDAD INTEGER " +
+            "DECLARE @OBSERVACION VARCHAR(300) " +
+            "DECLARE @ORDEN INTEGER " +
+
+            "DECLARE @TABLA TABLE( " +
+            "NUMVENDEDOR VARCHAR(5), DESVENDEDOR VARCHAR(40), " +
+            "NUMCLIENTE VARCHAR(30), CLIENTE VARCHAR(200), " +
+            "NUMCOMPROBANTE VARCHAR(5), DESCOMPROBANTE VARCHAR(40), NUMVENTA VARCHAR(30), " +
+            "FECHAVENTA VARCHAR(10), PROMEDIOCOMISION NUMERIC(18,5), " +
+            "VENTABRUTA NUMERIC(18,5), TOTALIVA NUMERIC(18,5), DEVBRUTO NUMERIC(18,5), DEVIVA NUMERIC(18,5), " +
+            "CODMONEDA NUMERIC(18,5), NUMMONEDA VARCHAR(30), COTIZACION1 NUMERIC(18,5), CANTIDAD INTEGER, OBSERVACION VARCHAR(300), ORDEN INTEGER) " +
+
+            "SET @CODEMPRESA = " + empCodigo + " " +
+            "SET @FECHA1 = CAST( @FECHADESDE AS DATETIME) " +
+            "SET @FECHA2 = CAST( @FECHAHASTA AS DATETIME) " +
+
+            "DECLARE CURSOR_COMISION CURSOR FOR " +
+
+            /* FACTURAS CREDITO COBRADAS EN SU TOTALIDAD*/
+            "SELECT RTRIM(MAX(VD.NUMVENDEDOR)) AS NUMVENDEDOR, ISNULL(RTRIM(MAX(VD.DESVENDEDOR)),'') AS DESVENDEDOR, " +
+            "RTRIM(MAX(CL.NUMCLIENTE)) AS NUMCLIENTE, RTRIM(MAX(CL.APELLIDO)) + ' ' + RTRIM(MAX(CL.NOMBRE)) AS CLIENTE, " +
+            "RTRIM(MAX(TC.NUMTIPOCOMPRO)) AS NUMCOMPROBANTE, RTRIM(MAX(TC.DESCOMPROBANTE)) AS DESCOMPROBANTE," +
+            "MAX(V.NUMVENTA) AS NUMVENTA, " +
+            "CONVERT(VARCHAR(10),MAX(V.FECHAVENTA),103) AS FECHAVENTA, " +
+            "CAST( MAX(V.FECHAVENTA) AS DATETIME) AS ORDENFECHA, " +
+            "ISNULL(MAX(V.PROMEDIOCOMISION),0) AS PROMEDIO, " +
+            "(MAX(V.TOTALEXENTA) + MAX(V.TOTALGRAVADA) + MAX(V.TOTALIVA) - MAX(V.TOTALDESCUENTO)) AS VENTABRUTA, " +
+            "MAX(V.TOTALIVA) AS TOTALIVA, " +
+            "ISNULL((SELECT SUM(D.TOTALEXENTA + D.TOTALGRAVADA + D.TOTALIVA - D.TOTALDESCUENTO) " +
+            "FROM DEVOLUCION D WHERE D.CODVENTA = V.CODVENTA AND D.ESTADO = 0),0) AS DEVBRUTO, " +
+            "ISNULL((SELECT SUM(D.TOTALIVA) FROM DEVOLUCION D WHERE D.CODVENTA = V.CODVENTA AND D.ESTADO = 0),0) AS DEVIVA, " +
+            "MAX(V.CODMONEDA) AS CODMONEDA, RTRIM(MAX(M.NUMMONEDA)) AS NUMMONEDA , " +
+
+            "ISNULL((SELECT SUM(CC.COTIZACION1) FROM COBRANZAS CC " +
+            "INNER JOIN FACTURAAFECTADA FF ON CC.CODCOBRANZA = FF.CODCOBRANZA " +
+            "WHERE FF.CODVENTA = V.CODVENTA),0) AS COTIZACION1, " +
+
+            "ISNULL((SELECT COUNT(CC.CODCOBRANZA) FROM COBRANZAS CC " +
+            "INNER JOIN FACTURAAFECTADA FF ON CC.CODCOBRANZA = FF.CODCOBRANZA " +
+            "WHERE FF.CODVENTA = V.CODVENTA),0) AS CANTIDAD, " +
+            "'' AS OBSERVACION, 0 AS ORDEN " +
+            "FROM VENTAS V " +
+            " INNER JOIN FACTURACOBRAR FC ON V.CODVENTA = FC.CODVENTA " +
+            "INNER JOIN FACTURAAFECTADA FA ON V.CODVENTA = FA.CODVENTA " +
+            "INNER JOIN COBRANZAS CO ON FA.CODCOBRANZA = CO.CODCOBRANZA " +
+            "INNER JOIN CLIENTES CL ON CL.CODCLIENTE = V.CODCLIENTE " +
+            "INNER JOIN TIPOCOMPROBANTE TC ON V.CODCOMPROBANTE = TC.CODCOMPROBANTE " +
+            "INNER JOIN VENDEDOR VD ON V.CODVENDEDOR = VD.CODVENDEDOR " +
+            "INNER JOIN SUCURSAL S ON V.CODSUCURSAL = S.CODSUCURSAL " +
+            "INNER JOIN MONEDA M ON V.CODMONEDA = M.CODMONEDA " +
+            " WHERE V.MODALIDADPAGO = 1 And V.ESTADO <> 1 And FC.SALDOCUOTA = 0 " +
+            "AND CO.FECHACOBRO BETWEEN CAST( @FECHA1 AS DATETIME) AND CAST( @FECHA2 " +
+            "  AS DATETIME) " +
+            "AND V.FECHAVENTA BETWEEN CAST( @FECHA1 AS DATETIME) AND CAST( @FECHA2 " +
+            "  AS DATETIME) " +
+            " AND V.CODEMPRESA = @CODEMPRESA " + condiciones + " " +
+
+            " GROUP BY V.CODVENTA " +
+
+            "UNION ALL " +
+
+            /* FACTURAS CONTADOS COBRADAS*/
+            "SELECT RTRIM(VD.NUMVENDEDOR) AS NUMVENDEDOR, ISNULL(RTRIM(VD.DESVENDEDOR),'') AS DESVENDEDOR, " +
+            "RTRIM(CL.NUMCLIENTE) AS NUMCLIENTE, RTRIM(CL.APELLIDO) + ' ' + RTRIM(CL.NOMBRE) AS CLIENTE, " +
+            "RTRIM(TC.NUMTIPOCOMPRO) AS NUMCOMPROBANTE, RTRIM(TC.DESCOMPROBANTE) AS DESCOMPROBANTE,V.NUMVENTA AS NUMVENTA, " +
+            "CONVERT(VARCHAR(10),V.FECHAVENTA,103) AS FECHAVENTA, " +
+            "CAST( V.FECHAVENTA AS DATETIME) AS ORDENFECHA, " +
+            "ISNULL(V.PROMEDIOCOMISION,0) AS PROMEDIO, " +
+            "(V.TOTALEXENTA + V.TOTALGRAVADA + V.TOTALIVA - V.TOTALDESCUENTO) AS VENTABRUTA, " +
+            "V.TOTALIVA AS TOTALIVA, " +
+            "ISNULL((SELECT SUM(D.TOTALEXENTA + D.TOTALGRAVADA + D.TOTALIVA - D.TOTALDESCUENTO) " +
+            "FROM DEVOLUCION D WHERE D.CODVENTA = V.CODVENTA AND D.ESTADO = 0),0) AS DEVBRUTO, " +
+            "ISNULL((SELECT SUM(D.TOTALIVA) FROM DEVOLUCION D WHERE D.CODVENTA = V.CODVENTA AND D.ESTADO = 0),0) AS DEVIVA, " +
+            "V.CODMONEDA AS CODMONEDA, RTRIM(M.NUMMONEDA) AS NUMMONEDA , ISNULL(CI.COTIZACION1,0) AS COTIZACION1, " +
+            "1 AS CANTIDAD , '' AS OBSERVACION, 0 AS ORDEN " +
+            "FROM VENTAS V " +
+            "INNER JOIN CAJAFACTURASCOBRADAS CF ON V.CODVENTA = CF.CODVENTA " +
+            "INNER JOIN CAJAINGRESOS CI ON CF.CODINGRESO = CI.CODINGRESO " +
+            "INNER JOIN CLIENTES CL ON CL.CODCLIENTE = V.CODCLIENTE " +
+            "INNER JOIN TIPOCOMPROBANTE TC ON V.CODCOMPROBANTE = TC.CODCOMPROBANTE " +
+            "INNER JOIN VENDEDOR VD ON V.CODVENDEDOR = VD.CODVENDEDOR " +
+            "INNER JOIN SUCURSAL S ON V.CODSUCURSAL = S.CODSUCURSAL " +
+            "INNER JOIN MONEDA M ON V.CODMONEDA = M.CODMONEDA " +
+            " WHERE V.MODALIDADPAGO = 0 And V.ESTADO <> 1 " +
+            "AND V.FECHAVENTA BETWEEN CAST( @FECHA1 AS DATETIME) AND CAST( @FECHA2 " +
+            "  AS DATETIME) " +
+            "AND CI.FECINGRESO BETWEEN CAST( @FECHA1 AS DATETIME) AND CAST( @FECHA2 " +
+            "  AS DATETIME) " +
+            " AND V.CODEMPRESA = @CODEMPRESA " + condiciones + " " +
+
+            "UNION ALL " +
+
+            /* FACTURAS CREDITOS PENDIENTES DEL MES*/
+            "SELECT RTRIM(VD.NUMVENDEDOR) AS NUMVENDEDOR, ISNULL(RTRIM(VD.DESVENDEDOR),'') AS DESVENDEDOR, " +
+            "RTRIM(CL.NUMCLIENTE) AS NUMCLIENTE, RTRIM(CL.APELLIDO) + ' ' + RTRIM(CL.NOMBRE) AS CLIENTE, " +
+            "RTRIM(TC.NUMTIPOCOMPRO) AS NUMCOMPROBANTE, RTRIM(TC.DESCOMPROBANTE) AS DESCOMPROBANTE," +
+            "V.NUMVENTA AS NUMVENTA, " +
+            "CONVERT(VARCHAR(10),V.FECHAVENTA,103) AS FECHAVENTA, " +
+            "CAST( V.FECHAVENTA AS DATETIME) AS ORDENFECHA, " +
+            "ISNULL(V.PROMEDIOCOMISION,0) AS PROMEDIO, " +
+            "(V.TOTALEXENTA + V.TOTALGRAVADA + V.TOTALIVA - V.TOTALDESCUENTO) AS VENTABRUTA, " +
+            "V.TOTALIVA AS TOTALIVA, " +
+            "ISNULL((SELECT SUM(D.TOTALEXENTA + D.TOTALGRAVADA + D.TOTALIVA - D.TOTALDESCUENTO) " +
+            "FROM DEVOLUCION D WHERE D.CODVENTA = V.CODVENTA AND D.ESTADO = 0),0) AS DEVBRUTO, " +
+            "ISNULL((SELECT SUM(D.TOTALIVA) FROM DEVOLUCION D WHERE D.CODVENTA = V.CODVENTA AND D.ESTADO = 0),0) AS DEVIVA, " +
+            "V.CODMONEDA AS CODMONEDA, RTRIM(M.NUMMONEDA) AS NUMMONEDA , ISNULL(V.COTIZACION1,0) AS COTIZACION1, " +
+            "1 AS CANTIDAD, '' AS OBSERVACION, 1 AS ORDEN " +
+            "FROM VENTAS V " +
+            "INNER JOIN CLIENTES CL ON CL.CODCLIENTE = V.CODCLIENTE " +
+            "INNER JOIN TIPOCOMPROBANTE TC ON V.CODCOMPROBANTE = TC.CODCOMPROBANTE " +
+            "INNER JOIN VENDEDOR VD ON V.CODVENDEDOR = VD.CODVENDEDOR " +
+            "INNER JOIN SUCURSAL S ON V.CODSUCURSAL = S.CODSUCURSAL " +
+            "INNER JOIN MONEDA M ON V.CODMONEDA = M.CODMONEDA " +
+            "WHERE V.MODALIDADPAGO = 1 And V.ESTADO <> 1 /*And FC.SALDOCUOTA > 0 */" +
+            "AND V.FECHAVENTA BETWEEN CAST( @FECHA1 AS DATETIME) AND CAST( @FECHA2 " +
+            "  AS DATETIME) " +
+            "AND (V.TOTALEXENTA + V.TOTALGRAVADA + TOTALIVA - V.TOTALDESCUENTO) > " +
+            " (SELECT ISNULL(SUM(DF.IMPORTE),0) FROM FACTURAAFECTADA DF WHERE V.CODVENTA = DF.CODVENTA " +
+            "  AND DF.CODCOBRANZA IN (SELECT CODCOBRANZA FROM COBRANZAS WHERE FECHAPROCESO BETWEEN CAST( @FECHA1 AS DATETIME) AND " +
+            " CAST( @FECHA2 AS DATETIME))) " +
+            " AND V.CODEMPRESA = @CODEMPRESA " + condiciones + " " +
+
+            "UNION ALL " +
+
+            /* FACTURAS CONTADOS PENDIENTES DEL MES*/
+            "SELECT RTRIM(VD.NUMVENDEDOR) AS NUMVENDEDOR, ISNULL(RTRIM(VD.DESVENDEDOR),'') AS DESVENDEDOR, " +
+            "RTRIM(CL.NUMCLIENTE) AS NUMCLIENTE, RTRIM(CL.APELLIDO) + ' ' + RTRIM(CL.NOMBRE) AS CLIENTE, " +
+            "RTRIM(TC.NUMTIPOCOMPRO) AS NUMCOMPROBANTE, RTRIM(TC.DESCOMPROBANTE) AS DESCOMPROBANTE,V.NUMVENTA AS NUMVENTA, " +
+            "CONVERT(VARCHAR(10),V.FECHAVENTA,103) AS FECHAVENTA, " +
+            "CAST( V.FECHAVENTA AS DATETIME) AS ORDENFECHA, " +
+            "ISNULL(V.PROMEDIOCOMISION,0) AS PROMEDIO, " +
+            "(V.TOTALEXENTA + V.TOTALGRAVADA + V.TOTALIVA - V.TOTALDESCUENTO) AS VENTABRUTA, " +
+            "V.TOTALIVA AS TOTALIVA, " +
+            "ISNULL((SELECT SUM(D.TOTALEXENTA + D.TOTALGRAVADA + D.TOTALIVA - D.TOTALDESCUENTO) " +
+            "FROM DEVOLUCION D WHERE D.CODVENTA = V.CODVENTA AND D.ESTADO = 0),0) AS DEVBRUTO, " +
+            "ISNULL((SELECT SUM(D.TOTALIVA) FROM DEVOLUCION D WHERE D.CODVENTA = V.CODVENTA AND D.ESTADO = 0),0) AS DEVIVA, " +
+            "V.CODMONEDA AS CODMONEDA, RTRIM(M.NUMMONEDA) AS NUMMONEDA , ISNULL(V.COTIZACION1,0) AS COTIZACION1, " +
+            "1 AS CANTIDAD, '' AS OBSERVACION, 1 AS ORDEN " +
+            "FROM VENTAS V " +
+            "INNER JOIN CLIENTES CL ON CL.CODCLIENTE = V.CODCLIENTE " +
+            "INNER JOIN TIPOCOMPROBANTE TC ON V.CODCOMPROBANTE = TC.CODCOMPROBANTE " +
+            "INNER JOIN VENDEDOR VD ON V.CODVENDEDOR = VD.CODVENDEDOR " +
+            "INNER JOIN SUCURSAL S ON V.CODSUCURSAL = S.CODSUCURSAL " +
+            "INNER JOIN MONEDA M ON V.CODMONEDA = M.CODMONEDA " +
+            "WHERE V.MODALIDADPAGO = 0 And V.ESTADO <> 1 " +
+            "AND V.CODVENTA NOT IN (SELECT CF.CODVENTA FROM CAJAFACTURASCOBRADAS CF " +
+            "INNER JOIN CAJAINGRESOS I ON CF.CODINGRESO = I.CODINGRESO " +
+            "WHERE CF.CODVENTA = V.CODVENTA " +
+            " AND I.FECINGRESO BETWEEN CAST( @FECHA1 AS DATETIME) AND CAST( @FECHA2 AS DATETIME)) " +
+            "AND V.FECHAVENTA BETWEEN CAST( @FECHA1 AS DATETIME) AND CAST( @FECHA2 " +
+            "  AS DATETIME) " +
+            " AND V.CODEMPRESA = @CODEMPRESA " + condiciones + " " +
+
+            "ORDER BY NUMVENDEDOR, ORDEN, CLIENTE, ORDENFECHA, NUMVENTA " +
+
+            "OPEN CURSOR_COMISION " +
+
+            "FETCH NEXT FROM CURSOR_COMISION INTO @NUMVENDEDOR, @DESVENDEDOR, @NUMCLIENTE, @CLIENTE, @NUMCOMPROBANTE, " +
+            " @DESCOMPROBANTE, @NUMVENTA, " +
+            "   @FECHAVENTA, @ORDENFECHA, @PROMEDIOCOMISION, @VENTABRUTA, @TOTALIVA, @DEVBRUTO, @DEVIVA, @CODMONEDA, @NUMMONEDA, @COTIZACION1, " +
+            " @CANTIDAD, @OBSERVACION, @ORDEN " +
+            "WHILE @@FETCH_STATUS = 0 " +
+            "BEGIN " +
+            "INSERT INTO @TABLA(NUMVENDEDOR, DESVENDEDOR, NUMCLIENTE, CLIENTE, NUMCOMPROBANTE, DESCOMPROBANTE, NUMVENTA, " +
+            "  FECHAVENTA,  PROMEDIOCOMISION, VENTABRUTA, TOTALIVA, DEVBRUTO, DEVIVA, CODMONEDA, NUMMONEDA, COTIZACION1, CANTIDAD, OBSERVACION, ORDEN) " +
+            "VALUES(@NUMVENDEDOR, @DESVENDEDOR, @NUMCLIENTE, @CLIENTE, @NUMCOMPROBANTE, @DESCOMPROBANTE, @NUMVENTA, " +
+            "@FECHAVENTA,  @PROMEDIOCOMISION, @VENTABRUTA, @TOTALIVA, @DEVBRUTO, @DEVIVA, @CODMONEDA, @NUMMONEDA, @COTIZACION1, @CANTIDAD, @OBSERVACION, @ORDEN) " +
+
+            "FETCH NEXT FROM CURSOR_COMISION " +
+            " INTO @NUMVENDEDOR, @DESVENDEDOR, @NUMCLIENTE, @CLIENTE, @NUMCOMPROBANTE, @DESCOMPROBANTE, @NUMVENTA,  " +
+            "  @FECHAVENTA, @ORDENFECHA, @PROMEDIOCOMISION, @VENTABRUTA, @TOTALIVA, @DEVBRUTO, @DEVIVA, @CODMONEDA, @NUMMONEDA, @COTIZACION1, @CANTIDAD, " +
+            "@OBSERVACION, @ORDEN " +
+            "End " +
+
+            "CLOSE CURSOR_COMISION " +
+            "DEALLOCATE CURSOR_COMISION " +
+
+            "SELECT * FROM @TABLA ";
+        
+        }
+        try
+        {
+            ds.ReadXml(direccion);
+            ser.Abrir(ref sqlc);
+            cmd.Connection = sqlc;
+            cmd.CommandText = sql;
+            cmd.Parameters.Clear();
+            cmd.Parameters.AddWithValue("@FECHADESDE", fechaDesde ?? "");
+            cmd.Parameters.AddWithValue("@FECHAHASTA", fechaHasta ?? "");
+            dr = cmd.ExecuteReader();
+            cmd.Parameters.Clear();
+            decimal comision;
+            comision = 0;
+            decimal comisionGs;
+            comisionGs = 0;
+            try
+            {
+                while (dr.Read())
+                {
+                    row = ds.Tables["Detalle"].NewRow();
+                    row["Campo1"] = dr["NUMVENDEDOR"];
+                    row["Campo15"] = dr["DESVENDEDOR"];
+                    comision = 0;
+                    row["Campo3"] = dr["DESCOMPROBANTE"];
+                    row["Campo18"] = dr["NUMVENTA"];
+                    if (Microsoft.VisualBasic.CompilerServices.Operators.ConditionalCompareObjectEqual(dr["ORDEN"], 0, false))
+                        row["Campo5"] = "C";
+                    else
+                        row["Campo5"] = "P";
+                    row["Campo4"] = dr["FECHAVENTA"];
+                    row["Campo9"] = Microsoft.VisualBasic.CompilerServices.Operators.ConcatenateObject(Microsoft.VisualBasic.CompilerServices.Operators.ConcatenateObject(dr["NUMCLIENTE"], " - "), dr["CLIENTE"]);
+                    row["Numero8"] = dr["PROMEDIOCOMISION"];
+                    if (Microsoft.VisualBasic.CompilerServices.Operators.ConditionalCompareObjectEqual(dr["NUMMONEDA"], MONEDA1, false))
+                    {
+                        row["Numero3"] = Math.Round(Convert.ToDecimal(dr["VENTABRUTA"]), 0);
+                        row["Numero2"] = Math.Round(Convert.ToDecimal(dr["TOTALIVA"]), 0);
+                        row["Numero4"] = Math.Round(Convert.ToDecimal(dr["DEVBRUTO"]), 0);
+                        row["Numero7"] = Math.Round(Convert.ToDecimal(dr["DEVIVA"]), 0);
+                        comision = Math.Round(Convert.ToDecimal(Microsoft.VisualBasic.CompilerServices.Operators.AddObject(Microsoft.VisualBasic.CompilerServices.Operators.SubtractObject(Microsoft.VisualBasic.CompilerServices.Operators.SubtractObject(dr["VENTABRUTA"], dr["TOTALIVA"]), dr["DEVBRUTO"]), dr["DEVIVA"])), 0);
+                        comisionGs = Math.Round(Convert.ToDecimal(Microsoft.VisualBasic.CompilerServices.Operators.DivideObject(Microsoft.VisualBasic.CompilerServices.Operators.MultiplyObject(comision, dr["PROMEDIOCOMISION"]), 100)), 0);
+                    }
+                    else
+                    {
+                        row["Numero3"] = Microsoft.VisualBasic.CompilerServices.Operators.MultiplyObject(Math.Round(Convert.ToDecimal(dr["VENTABRUTA"]), 0), Microsoft.VisualBasic.CompilerServices.Operators.DivideObject(dr["COTIZACION1"], dr["CANTIDAD"]));
+                        row["Numero2"] = Microsoft.VisualBasic.CompilerServices.Operators.MultiplyObject(Math.Round(Convert.ToDecimal(dr["TOTALIVA"]), 0), Microsoft.VisualBasic.CompilerServices.Operators.DivideObject(dr["COTIZACION1"], dr["CANTIDAD"]));
+                        row["Numero4"] = Microsoft.VisualBasic.CompilerServices.Operators.MultiplyObject(Math.Round(Convert.ToDecimal(dr["DEVBRUTO"]), 0), Microsoft.VisualBasic.CompilerServices.Operators.DivideObject(dr["COTIZACION1"], dr["CANTIDAD"]));
+                        row["Numero7"] = Microsoft.VisualBasic.CompilerServices.Operators.MultiplyObject(Math.Round(Convert.ToDecimal(dr["DEVIVA"]), 0), Microsoft.VisualBasic.CompilerServices.Operators.DivideObject(dr["COTIZACION1"], dr["CANTIDAD"]));
+                        comision = Convert.ToDecimal(Microsoft.VisualBasic.CompilerServices.Operators.MultiplyObject(Math.Round(Convert.ToDecimal(Microsoft.VisualBasic.CompilerServices.Operators.AddObject(Microsoft.VisualBasic.CompilerServices.Operators.SubtractObject(Microsoft.VisualBasic.CompilerServices.Operators.SubtractObject(dr["VENTABRUTA"], dr["TOTALIVA"]), dr["DEVBRUTO"]), dr["DEVIVA"])), 0), Microsoft.VisualBasic.CompilerServices.Operators.DivideObject(dr["COTIZACION1"], dr["CANTIDAD"])));
+                        comisionGs = Math.Round(Convert.ToDecimal(Microsoft.VisualBasic.CompilerServices.Operators.DivideObject(Microsoft.VisualBasic.CompilerServices.Operators.MultiplyObject(comision, dr["PROMEDIOCOMISION"]), 100)), 0);
+                    }
+
+                    if (comisionGs == 0)
+                        comision = 0;
+                    row["Numero6"] = comision;
+                    row["Numero5"] = comisionGs;
+
+                    ds.Tables["Detalle"].Rows.Add(row);
+                }
+                row = ds.Tables["Cabecera"].NewRow();
+                row["Numero1"] = titulo;
+                row["Campo1"] = empDescripcion;
+                row["Campo16"] = sucursal_Descripcion_Desde;
+                row["Campo17"] = sucursal_Descripcion_Hasta;
+                row["Campo18"] = cli_descripcion_desde;
+                row["Campo19"] = cli_descripcion_hasta;
+                row["Campo22"] = comprobanteDescripcionDesde;
+                row["Campo23"] = comprobanteDescripcionHasta;
+                row["Campo24"] = numeroDesde;
+                row["Campo25"] = numeroHasta;
+                row["Campo31"] = monedaDesde;
+                row["Campo32"] = monedaHasta;
+                row["Campo14"] = fechaDesde;
+                row["campo15"] = fechaHasta;
+                row["Campo2"] = moneda_informe;
+                row["Numero2"] = cotizacion;
+                ds.Tables["Cabecera"].Rows.Add(row);
+            }
+            catch (SqlException ex)
+            {
+                    Interaction.MsgBox(ex.ToString(), MsgBoxStyle.OkOnly);
+            }
+            finally
+            {
+                ser.Cerrar(ref sqlc);
+            }
+        }
+        catch (Exception ex) 
+        {
+            Interaction.MsgBox (ex.ToString(), MsgBoxStyle.OkOnly); 
+        } 
+        return ds;
+    }
+}
+}
