@@ -51,7 +51,7 @@ namespace TalnoTec
 					
 					row["Campo4"] = funcion.Descripcion_Tabla("DIRECCION", "EMPRESA", "CODEMPRESA", empCodigo.ToString(), empCodigo);
 					int mes = fecha.Month;
-					row["Campo5"] = fecha.Day +" DE "+ textomes(ref mes).ToUpper() +" DE "+ fecha.Year;
+					row["Campo5"] = fecha.Day +" DE "+ funcion.textomes(ref mes).ToUpper() +" DE "+ fecha.Year;
 					
 					row["Campo6"] = cab.Rows[i]["CLIENTE"]+" ( "+cab.Rows[i]["NUMCLIENTE"]+" )";
 					row["Campo9"] = cab.Rows[i]["CONDICION"];

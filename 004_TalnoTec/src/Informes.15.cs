@@ -78,7 +78,7 @@ namespace TalnoTec
                 {
                     row = ds.Tables["Detalle"].NewRow();
                     int mes = Conversions.ToInteger(dr["MES"]);
-                    row["Campo1"] = textomes(ref mes);
+                    row["Campo1"] = funcion.textomes(ref mes);
                     row["Campo2"] = dr["MODALIDAD"];
                     if ( grupo == 0 ) {
                         row["Campo3"] = dr["NUMVENDEDOR"];

@@ -44,7 +44,7 @@ namespace TalnoTec
                 {
                     row = ds.Tables["Detalle"].NewRow();
                     int mes = Convert.ToInt32(dr["MES"]);
-                    row["Campo1"] = textomes(ref mes);
+                    row["Campo1"] = funcion.textomes(ref mes);
                     row["Campo3"] = dr["NUMPLANCUENTA"];
                     row["Campo4"] = dr["DESPLANCUENTA"];
                     row["Campo5"] = dr["CODIGOBARRA"];
@@ -123,7 +123,7 @@ namespace TalnoTec
                 {
                     row = ds.Tables["Detalle"].NewRow();
                     int mes = Convert.ToInt32(dr["MES"]);
-                    row["Campo1"] = textomes(ref mes);
+                    row["Campo1"] = funcion.textomes(ref mes);
                     row["Campo2"] = dr["COMPROBANTE"];
                     row["Campo3"] = dr["FECHA"];
                     row["Campo5"] = dr["CODIGOBARRA"];

@@ -5,9 +5,6 @@ using LibFuncion = Funcion.Funcion;
 using System.Windows.Forms;
 using Microsoft.VisualBasic;
 using LibSQL = BD.ABD;
-using LibError = Ticket.Ticket;
-using LibMoneda = TxtMoneda.CTxtMoneda;
-using LibPOS = TicketCS.CTicket;
 
 namespace TalnoTec
 {

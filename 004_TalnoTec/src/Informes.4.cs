@@ -1,11 +1,9 @@
 using System;
 using System.Data;
-using Ticket;
 using System.Data.SqlClient;
 using System.Windows.Forms;
 using Microsoft.VisualBasic;
 using Funcion;
-using TicketCS;
 
 namespace TalnoTec
 {

@@ -1,5 +1,4 @@
 using System;
-using TxtMoneda;
 using Microsoft.VisualBasic;
 using System.Data;
 using System.Data.SqlClient;

@@ -6,7 +6,7 @@ using Microsoft.VisualBasic;
 
 namespace TalnoTec
 {
-    public class Informes
+    public partial class Informes
     {
         Funcion.Funcion funcion = new Funcion.Funcion();
         BD.ABD ser = new BD.ABD();
@@ -15,8 +15,9 @@ namespace TalnoTec
         string sql = string.Empty;
         DataSet ds = new DataSet();
         SqlDataReader dr;
+        SqlDataAdapter da;
         DataRow row;
-        string direccion = string.Empty;
+        string direccion = System.IO.Path.Combine(System.IO.Path.GetDirectoryName(typeof(Informes).Assembly.Location), "Informes.xml");
         public long empCodigo;
         public string empDescripcion;
 
