@@ -4,6 +4,7 @@
 Imports System.Net
 Imports System.Net.Sockets
 Imports System.Threading
+Imports SqlServer.Tds
 
 Module Program
     ''' <summary>args: database file, port, schema script path.</summary>

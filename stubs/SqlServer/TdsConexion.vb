@@ -8,6 +8,8 @@ Imports System.Text
 Imports System.Text.RegularExpressions
 Imports System.Threading
 
+Namespace Tds
+
 Public Class ConexionTds
     Private Shared siguienteSpid As Integer = 50
     Private Shared siguienteDescriptor As Long = &H100000000L
@@ -405,3 +407,5 @@ Public Class ConexionTds
         e.EnvCambioBytes(EnvComenzarTran, BitConverter.GetBytes(descriptorActual), Nothing)
     End Sub
 End Class
+
+End Namespace

@@ -4,6 +4,8 @@
 Imports System.IO
 Imports System.Text
 
+Namespace Tds
+
 ''' <summary>Accumulates the tokens of one reply; CanalTds.Enviar then splits it in packets.</summary>
 Public Class EscritorTds
     Private ReadOnly ms As New MemoryStream()
@@ -128,3 +130,5 @@ Public Class EscritorTds
         Int4(valor)
     End Sub
 End Class
+
+End Namespace

@@ -3,6 +3,8 @@
 ' This file: reading the payload of a client message (little-endian integers, TDS strings, ALL_HEADERS).
 Imports System.Text
 
+Namespace Tds
+
 ''' <summary>Cursor over the payload of one client message.</summary>
 Public Class LectorTds
     Public ReadOnly Datos As Byte()
@@ -130,3 +132,5 @@ Public Class LectorTds
         Return descriptor
     End Function
 End Class
+
+End Namespace

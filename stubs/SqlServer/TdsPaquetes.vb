@@ -4,6 +4,8 @@
 Imports System.IO
 Imports System.Net.Sockets
 
+Namespace Tds
+
 ''' <summary>Packet types and header status bits of TDS (MS-TDS 2.2.3.1).</summary>
 Public Module TdsConstantes
     Public Const PaqueteLote As Byte = &H1
@@ -136,3 +138,5 @@ Public Class CanalTds
         flujo.Flush()
     End Sub
 End Class
+
+End Namespace

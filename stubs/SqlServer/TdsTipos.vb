@@ -7,6 +7,8 @@ Imports System.Globalization
 Imports System.Numerics
 Imports System.Text
 
+Namespace Tds
+
 ''' <summary>TYPE_INFO of a parameter as the client sent it.</summary>
 Public Class InfoTipo
     Public Tipo As Byte
@@ -527,3 +529,5 @@ Public Module TiposTds
         e.Int4(0)
     End Sub
 End Module
+
+End Namespace
