@@ -204,12 +204,12 @@ Public Class ConexionTds
             EscribirError(e, ex, procedimiento)
             ok = False
         End Try
-        SincronizarTransaccion(e, textoSql)
+        SincronizarTransaccion(e, textoSql, Not ok)
         Return ok
     End Function
 
     ''' <summary>A batch or procedure may have begun or ended a transaction in T-SQL: tell the client with ENVCHANGE.</summary>
-    Private Sub SincronizarTransaccion(e As EscritorTds, textoSql As String)
+    Private Sub SincronizarTransaccion(e As EscritorTds, textoSql As String, fallo As Boolean)
         Dim enTran As Boolean
         Try
             enTran = sesion.EnTransaccion
@@ -221,7 +221,7 @@ Public Class ConexionTds
             e.EnvCambioBytes(EnvComenzarTran, BitConverter.GetBytes(descriptorActual), Nothing)
         ElseIf Not enTran AndAlso descriptorActual <> 0 Then
             Dim tipo = EnvConfirmarTran
-            If textoSql IsNot Nothing AndAlso textoSql.IndexOf("ROLLBACK", StringComparison.OrdinalIgnoreCase) >= 0 Then tipo = EnvDeshacerTran
+            If fallo OrElse (textoSql IsNot Nothing AndAlso textoSql.IndexOf("ROLLBACK", StringComparison.OrdinalIgnoreCase) >= 0) Then tipo = EnvDeshacerTran
             e.EnvCambioBytes(tipo, Nothing, BitConverter.GetBytes(descriptorActual))
             descriptorActual = 0
         End If
@@ -388,7 +388,7 @@ Public Class ConexionTds
             End Select
         Catch ex As Exception
             EscribirError(e, ex, "")
-            SincronizarTransaccion(e, Nothing)
+            SincronizarTransaccion(e, Nothing, True)
             ok = False
         End Try
         e.Done(TokenDone, If(ok, DoneFinal, DoneError), 0, 0)
