@@ -114,7 +114,7 @@ CREATE TABLE PRODUCCIONPOLLODETALLE (CODPRODUCCION numeric(18) NOT NULL, CODPROD
 
 -- Audit rows written by SentAuditoria.Auditoria (InsertarTabla, InsertarMovimiento)
 CREATE TABLE AUDITORIATABLA (TABLA varchar(50) NULL, CODIGO varchar(50) NULL, DESCRIPCION varchar(200) NULL, ALTA tinyint NULL, MODIFICA tinyint NULL, BAJA tinyint NULL, CODUSUARIO numeric(18) NULL, CODEMPRESA numeric(18) NULL, FECHA datetime NULL)
-CREATE TABLE AUDITORIAMOVIMIENTO (FORMULARIO varchar(100) NULL, SUCURSAL varchar(200) NULL, COMPROBANTE varchar(200) NULL, NUMERO varchar(50) NULL, MONEDA varchar(200) NULL, COTIZACION1 numeric(18,4) NULL, COTIZACION2 numeric(18,4) NULL, FECHADOCUMENTO datetime NULL, FECHASISTEMA datetime NULL, DETALLE varchar(max) NULL, IMPORTE numeric(18,4) NULL, CANTIDADITEMS int NULL, ALTA tinyint NULL, MODIFICA tinyint NULL, BAJA tinyint NULL, CODUSUARIO numeric(18) NULL, CODEMPRESA numeric(18) NULL)
+CREATE TABLE AUDITORIAMOVIMIENTO (FORMULARIO varchar(100) NULL, SUCURSAL varchar(200) NULL, COMPROBANTE varchar(200) NULL, NUMERO varchar(50) NULL, MONEDA varchar(200) NULL, COTIZACION1 varchar(50) NULL, COTIZACION2 varchar(50) NULL, FECHADOCUMENTO datetime NULL, FECHASISTEMA datetime NULL, DETALLE varchar(max) NULL, IMPORTE varchar(50) NULL, CANTIDADITEMS int NULL, ALTA tinyint NULL, MODIFICA tinyint NULL, BAJA tinyint NULL, CODUSUARIO numeric(18) NULL, CODEMPRESA numeric(18) NULL)
 -- paVentasEli: archives the lines of a sale before it is deleted or voided (ACCION, given by the caller, says which);
 -- returns 10 (refused) when the sale does not exist, 0 when done.
 GO
