@@ -252,6 +252,8 @@ Public Class ConexionTds
         Public Nombre As String
         Public IdProc As Integer = -1
         Public Parametros As New List(Of Parametro)
+        Public Tipos As New List(Of InfoTipo)
+        Public Estados As New List(Of Byte)
     End Class
 
     Private Function LeerLlamada(l As LectorTds) As LlamadaRpc
@@ -268,10 +270,12 @@ Public Class ConexionTds
             Dim b = l.Mirar()
             If b = &H80 OrElse b = &HFF OrElse b = &HFE Then Exit While ' next RPC in the batch
             Dim nombre = l.BVarchar()
-            l.Byte1() ' status flags (by-ref/output, default value): output values are not sent back
+            Dim estado = l.Byte1() ' status flags: 0x01 by-ref (OUTPUT), 0x02 default value
             Dim t = LeerInfoTipo(l)
             Dim v = LeerValor(l, t)
             c.Parametros.Add(New Parametro(nombre, v))
+            c.Tipos.Add(t)
+            c.Estados.Add(estado)
         End While
         Return c
     End Function
@@ -311,6 +315,7 @@ Public Class ConexionTds
                                   Function() sesion.EjecutarProcedimiento(llamada.Nombre, llamada.Parametros, retorno))
                 If ok Then
                     e.RetornoEstado(retorno)
+                    ValoresDeSalida(e, llamada, llamada.Parametros, 0)
                     e.Done(TokenDoneProc, masBit, 0, 0)
                 Else
                     e.Done(TokenDoneProc, masBit Or DoneError, 0, 0)
@@ -348,10 +353,29 @@ Public Class ConexionTds
         Dim ok = Ejecutar(e, TokenDoneInProc, "", sentencia, Function() sesion.EjecutarLote(sentencia, valores))
         If ok Then
             e.RetornoEstado(0)
+            ValoresDeSalida(e, llamada, valores, 2)
             e.Done(TokenDoneProc, masBit, 0, 0)
         Else
             e.Done(TokenDoneProc, masBit Or DoneError, 0, 0)
         End If
+    End Sub
+
+    ''' <summary>RETURNVALUE tokens for the OUTPUT parameters, with the value the engine left in Parametro.Valor
+    ''' (the value sent when it left it alone), in the type the client declared.</summary>
+    Private Sub ValoresDeSalida(e As EscritorTds, llamada As LlamadaRpc, valores As List(Of Parametro), desde As Integer)
+        For i = desde To llamada.Parametros.Count - 1
+            If (llamada.Estados(i) And 1) = 0 OrElse i - desde >= valores.Count Then Continue For
+            Dim p = valores(i - desde)
+            Dim nombre = If(String.IsNullOrEmpty(llamada.Parametros(i).Nombre), p.Nombre, llamada.Parametros(i).Nombre)
+            Dim parcial As New EscritorTds()
+            Try
+                If Not EscribirValorDeSalida(parcial, i, nombre, llamada.Tipos(i), p.Valor) Then Continue For
+            Catch ex As Exception
+                Console.Error.WriteLine("valor de salida " & nombre & ": " & ex.Message)
+                Continue For
+            End Try
+            e.Bytes(parcial.ABytes())
+        Next
     End Sub
 
     ' ---------------------------------------------------------------- transaction manager

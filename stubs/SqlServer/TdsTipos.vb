@@ -516,6 +516,51 @@ Public Module TiposTds
         Return Convert.ToDateTime(v, CultureInfo.InvariantCulture)
     End Function
 
+    ''' <summary>RETURNVALUE token (0xAC) of an OUTPUT parameter in the type the client declared; False when
+    ''' that type is not handled here (the client then keeps the value it sent).</summary>
+    Public Function EscribirValorDeSalida(e As EscritorTds, ordinal As Integer, nombre As String, t As InfoTipo, v As Object) As Boolean
+        Dim c As New ColumnaTds With {.Nombre = nombre, .Escala = t.Escala}
+        Select Case t.Tipo
+            Case TipoIntN
+                If t.Largo <> 8 AndAlso t.Largo <> 4 Then Return False
+                c.Clase = If(t.Largo = 8, Clase.Entero8, Clase.Entero4)
+            Case TipoBitN : c.Clase = Clase.Logico
+            Case TipoFltN
+                If t.Largo <> 8 Then Return False
+                c.Clase = Clase.Doble
+            Case TipoDecimalN, TipoNumericN : c.Clase = Clase.Decimal_
+            Case TipoFechaN
+                If t.Largo <> 8 Then Return False
+                c.Clase = Clase.Fecha
+            Case TipoNVarchar, TipoNChar : c.Clase = If(t.EsPlp, Clase.TextoMax, Clase.Texto)
+            Case TipoBigVarBin, TipoBigBinary : c.Clase = If(t.EsPlp, Clase.BinarioMax, Clase.Binario)
+            Case Else : Return False
+        End Select
+        e.Byte1(&HAC)
+        e.UShort2(ordinal)
+        e.BVarchar(nombre)
+        e.Byte1(1)      ' output parameter
+        e.Int4(0)       ' UserType
+        e.UShort2(&H9)  ' flags
+        Select Case c.Clase
+            Case Clase.Decimal_
+                ' precision 38 whatever was declared, so any value the engine left fits
+                e.Byte1(t.Tipo) : e.Byte1(17) : e.Byte1(38) : e.Byte1(t.Escala)
+            Case Clase.Texto
+                e.Byte1(t.Tipo) : e.UShort2(t.Largo) : e.Bytes(If(t.Intercalacion, IntercalacionPredeterminada))
+            Case Clase.TextoMax
+                e.Byte1(t.Tipo) : e.UShort2(&HFFFF) : e.Bytes(If(t.Intercalacion, IntercalacionPredeterminada))
+            Case Clase.Binario
+                e.Byte1(t.Tipo) : e.UShort2(t.Largo)
+            Case Clase.BinarioMax
+                e.Byte1(t.Tipo) : e.UShort2(&HFFFF)
+            Case Else
+                e.Byte1(t.Tipo) : e.Byte1(CByte(t.Largo))
+        End Select
+        EscribirValor(e, c, v)
+        Return True
+    End Function
+
     Private Sub EscribirPlp(e As EscritorTds, b As Byte())
         If b Is Nothing Then
             e.Int8(-1)
