@@ -78,7 +78,17 @@ Public Class Sesion
                 Next
             End If
             ComprobarDeclaraciones(lote, a)
-            resultados.AddRange(EjecutarEnAmbito(a, lote.Statements))
+            Try
+                resultados.AddRange(EjecutarEnAmbito(a, lote.Statements))
+            Finally
+                ' the values the batch left in its parameters (OUTPUT parameters of sp_executesql)
+                If parametros IsNot Nothing Then
+                    For Each p In parametros
+                        Dim v As Variable = Nothing
+                        If a.Variables.TryGetValue(NombreVariable(p.Nombre), v) Then p.Valor = v.Valor
+                    Next
+                End If
+            End Try
         Next
         Return resultados
     End Function
@@ -92,7 +102,15 @@ Public Class Sesion
                 valores.Add(New KeyValuePair(Of String, Object)(If(x.Nombre, ""), x.Valor))
             Next
         End If
-        Return LlamarProcedimiento(p, valores, retorno, 0)
+        Dim salida As New Dictionary(Of Integer, Object)
+        Try
+            Return LlamarProcedimiento(p, valores, retorno, 0, salida)
+        Finally
+            ' OUTPUT parameters get the value the procedure left in them
+            For Each kv In salida
+                parametros(kv.Key).Valor = kv.Value
+            Next
+        End Try
     End Function
 
     Public Sub Comenzar(nombre As String)
@@ -102,14 +120,31 @@ Public Class Sesion
 
     Public Sub Confirmar(nombre As String)
         If nivelTx = 0 Then Throw New ErrorSql(3902, "The COMMIT TRANSACTION request has no corresponding BEGIN TRANSACTION.")
-        If nivelTx = 1 Then Sql("COMMIT")
+        If nivelTx = 1 Then
+            Sql("COMMIT")
+            puntosGuardado.Clear()
+        End If
         nivelTx -= 1
     End Sub
 
     Public Sub Deshacer(nombre As String)
         If nivelTx = 0 Then Throw New ErrorSql(3903, "The ROLLBACK TRANSACTION request has no corresponding BEGIN TRANSACTION.")
+        If Not String.IsNullOrEmpty(nombre) AndAlso puntosGuardado.Contains(nombre) Then
+            ' rollback to a savepoint: the transaction stays open
+            Sql("ROLLBACK TO " & Traductor.Corchete("sp_" & nombre))
+            Return
+        End If
         Sql("ROLLBACK")
         nivelTx = 0
+        puntosGuardado.Clear()
+    End Sub
+
+    Private ReadOnly puntosGuardado As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+
+    Private Sub Guardar(nombre As String)
+        If nivelTx = 0 Then Throw New ErrorSql(628, "Cannot issue SAVE TRANSACTION when there is no active transaction.")
+        Sql("SAVEPOINT " & Traductor.Corchete("sp_" & nombre))
+        puntosGuardado.Add(nombre)
     End Sub
 
     Public Sub Reiniciar()
@@ -120,6 +155,7 @@ Public Class Sesion
             End Try
             nivelTx = 0
         End If
+        puntosGuardado.Clear()
         cursoresGlobales.Clear()
         For Each t In tablasTemporales.Values.ToList()
             Try
@@ -305,8 +341,8 @@ Public Class Sesion
             Case TypeOf st Is ExecuteStatement : EjecutarExec(CType(st, ExecuteStatement))
             Case TypeOf st Is BeginTransactionStatement : Comenzar(Nothing)
             Case TypeOf st Is CommitTransactionStatement : Confirmar(Nothing)
-            Case TypeOf st Is RollbackTransactionStatement : Deshacer(Nothing)
-            Case TypeOf st Is SaveTransactionStatement
+            Case TypeOf st Is RollbackTransactionStatement : Deshacer(NombreTransaccion(CType(st, TransactionStatement)))
+            Case TypeOf st Is SaveTransactionStatement : Guardar(NombreTransaccion(CType(st, TransactionStatement)))
             Case TypeOf st Is PredicateSetStatement
                 Dim s = CType(st, PredicateSetStatement)
                 If (s.Options And SetOptions.NoCount) = SetOptions.NoCount Then sinCuenta = s.IsOn
@@ -372,6 +408,12 @@ Public Class Sesion
                 Throw New ErrorSql(50000, "Statement not supported by the SQL Server stand-in: " & st.GetType().Name)
         End Select
         Return Flujo.Normal
+    End Function
+
+    Private Function NombreTransaccion(t As TransactionStatement) As String
+        If t.Name Is Nothing Then Return Nothing
+        If t.Name.Identifier IsNot Nothing Then Return t.Name.Identifier.Value
+        Return TextoDe(Evaluar(t.Name.ValueExpression))
     End Function
 
     Private Shared Function TextoFragmento(f As TSqlFragment) As String
@@ -980,7 +1022,9 @@ Public Class Sesion
         Dim p = motor.Procedimiento(nombre)
         If p Is Nothing Then Throw New ErrorSql(2812, "Could not find stored procedure '" & nombre & "'.")
         Dim valores As New List(Of KeyValuePair(Of String, Object))
+        Dim vueltas As New Dictionary(Of Integer, VariableReference)
         For Each x In pr.Parameters
+            If x.IsOutput AndAlso TypeOf x.ParameterValue Is VariableReference Then vueltas(valores.Count) = CType(x.ParameterValue, VariableReference)
             Dim v As Object
             If TypeOf x.ParameterValue Is ColumnReferenceExpression AndAlso String.Equals(CType(x.ParameterValue, ColumnReferenceExpression).MultiPartIdentifier?.Identifiers.Last().Value, "DEFAULT", StringComparison.OrdinalIgnoreCase) Then
                 Continue For
@@ -989,16 +1033,24 @@ Public Class Sesion
             valores.Add(New KeyValuePair(Of String, Object)(If(x.Variable Is Nothing, "", x.Variable.Name), v))
         Next
         Dim retorno As Integer
-        Dim res = LlamarProcedimiento(p, valores, retorno, amb.Profundidad + 1)
+        Dim salida As New Dictionary(Of Integer, Object)
+        Dim res = LlamarProcedimiento(p, valores, retorno, amb.Profundidad + 1, salida)
+        For Each kv In salida
+            Dim destino As VariableReference = Nothing
+            If vueltas.TryGetValue(kv.Key, destino) Then Asignar(destino, kv.Value, AssignmentKind.Equals)
+        Next
         If asignarRetorno AndAlso e.Variable IsNot Nothing Then Asignar(e.Variable, CLng(retorno), AssignmentKind.Equals)
         Return res
     End Function
 
-    Private Function LlamarProcedimiento(p As Procedimiento, valores As List(Of KeyValuePair(Of String, Object)), ByRef retorno As Integer, profundidad As Integer) As List(Of Resultado)
+    ''' <summary>Runs a procedure; salida receives, by index in valores, the final value of each OUTPUT parameter.</summary>
+    Private Function LlamarProcedimiento(p As Procedimiento, valores As List(Of KeyValuePair(Of String, Object)), ByRef retorno As Integer, profundidad As Integer,
+                                         Optional salida As Dictionary(Of Integer, Object) = Nothing) As List(Of Resultado)
         If profundidad > 32 Then Throw New ErrorSql(217, "Maximum stored procedure, function, trigger, or view nesting level exceeded (limit 32).")
         Dim a As New Ambito With {.Profundidad = profundidad}
         Dim posicion = 0
         Dim asignados As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+        Dim destinos As New Dictionary(Of Integer, String)
         Dim anterior = amb
         amb = a
         Try
@@ -1006,7 +1058,8 @@ Public Class Sesion
             For Each par In p.Parametros
                 a.Variables(par.VariableName.Value.ToUpperInvariant()) = New Variable With {.Tipo = TipoSql.Desde(par.DataType)}
             Next
-            For Each kv In valores
+            For indice = 0 To valores.Count - 1
+                Dim kv = valores(indice)
                 Dim destino As ProcedureParameter = Nothing
                 If kv.Key <> "" AndAlso Not kv.Key.StartsWith("@RETURN", StringComparison.OrdinalIgnoreCase) Then
                     Dim n = NombreVariable(kv.Key)
@@ -1022,6 +1075,7 @@ Public Class Sesion
                 Dim v = a.Variables(destino.VariableName.Value.ToUpperInvariant())
                 v.Valor = ConvertirA(If(kv.Value, DBNull.Value), v.Tipo)
                 asignados.Add(destino.VariableName.Value)
+                If destino.Modifier = ParameterModifier.Output Then destinos(indice) = destino.VariableName.Value.ToUpperInvariant()
             Next
             For Each par In p.Parametros
                 If asignados.Contains(par.VariableName.Value) Then Continue For
@@ -1042,6 +1096,11 @@ Public Class Sesion
             Return res
         Finally
             sinCuenta = guardaCuenta
+            If salida IsNot Nothing Then
+                For Each kv In destinos
+                    salida(kv.Key) = a.Variables(kv.Value).Valor
+                Next
+            End If
         End Try
     End Function
 
