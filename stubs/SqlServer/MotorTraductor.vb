@@ -251,9 +251,9 @@ Public Class Traductor
                 Dim c = CType(f, TryCastCall)
                 Return EmitirConversion(c.Parameter, c.DataType, Nothing)
             Case TypeOf f Is LeftFunctionCall
-                Return "TLEFT(" & String.Join(", ", CType(f, LeftFunctionCall).Parameters.Select(Function(p) Emitir(p))) & ")"
+                Return "TLEFT(" & String.Join(", ", CType(f, LeftFunctionCall).Parameters.Select(Function(p, i) If(i = 0, EmitirComoTexto(p), Emitir(p)))) & ")"
             Case TypeOf f Is RightFunctionCall
-                Return "TRIGHT(" & String.Join(", ", CType(f, RightFunctionCall).Parameters.Select(Function(p) Emitir(p))) & ")"
+                Return "TRIGHT(" & String.Join(", ", CType(f, RightFunctionCall).Parameters.Select(Function(p, i) If(i = 0, EmitirComoTexto(p), Emitir(p)))) & ")"
             Case TypeOf f Is ParameterlessCall
                 Select Case CType(f, ParameterlessCall).ParameterlessCallType
                     Case ParameterlessCallType.CurrentTimestamp : Return "GETDATE()"
@@ -401,8 +401,19 @@ Public Class Traductor
             Case "OBJECT_ID"
                 Return "(SELECT rowid FROM sqlite_master WHERE type IN ('table','view') AND name = TREPLACE(TREPLACE(TREPLACE(" & Emitir(ps(0)) & ",'dbo.',''),'[',''),']','') COLLATE NOCASE)"
             Case "COUNT_BIG" : Return "COUNT(" & If(f.UniqueRowFilter = UniqueRowFilter.Distinct, "DISTINCT ", "") & args() & ")" & resto
+            Case "RTRIM", "LTRIM", "TRIM", "LEN", "UPPER", "LOWER", "SUBSTRING", "REPLICATE", "REVERSE", "DATALENGTH", "CHARINDEX"
+                ' a decimal turned into text keeps its scale (10.50, not 10.5)
+                Dim primero = If(nombre = "CHARINDEX", 1, 0)
+                Return nombre & "(" & String.Join(", ", ps.Select(Function(p, i) If(i = primero, EmitirComoTexto(p), Emitir(p)))) & ")"
         End Select
         Return nombre & "(" & If(f.UniqueRowFilter = UniqueRowFilter.Distinct, "DISTINCT ", "") & args() & ")" & resto
+    End Function
+
+    ''' <summary>An expression used as text: a decimal with a known scale goes through A_TEXTO so it keeps its decimals.</summary>
+    Private Function EmitirComoTexto(e As ScalarExpression) As String
+        Dim t = TipoDe(e)
+        If t IsNot Nothing AndAlso t.Clase = ClaseTipo.Decimal AndAlso t.Escala > 0 Then Return "A_TEXTO(" & Emitir(e) & ", " & t.Escala & ")"
+        Return Emitir(e)
     End Function
 
     Private Function EmitirBinaria(b As BinaryExpression) As String
