@@ -404,6 +404,8 @@ Public Class Sesion
             Case TypeOf st Is AlterTableAddTableElementStatement, TypeOf st Is AlterTableConstraintModificationStatement
                 ' constraints added later (FOREIGN KEY, CHECK): not enforced by the stand-in
             Case TypeOf st Is WaitForStatement
+            Case st.GetType().Name.StartsWith("Set") AndAlso st.GetType().Name.EndsWith("Statement")
+                ' other session SET options (TEXTSIZE, LANGUAGE, DATEFORMAT, ...): ignored
             Case Else
                 Throw New ErrorSql(50000, "Statement not supported by the SQL Server stand-in: " & st.GetType().Name)
         End Select
