@@ -150,6 +150,7 @@ Public Class Ordenfabricacion
             cmd.Parameters.AddWithValue("@CANTIDAD14", Cantidad14)
             cmd.Parameters.AddWithValue("@CANTIDAD15", Cantidad15)
             cmd.Parameters.AddWithValue("@CONSUMOPROMEDIO1", ConsumoPromedio1)
+            Dim inv As Func(Of Decimal, String) = Function(d) d.ToString(CultureInfo.InvariantCulture)
             ' The new code, CodRubro, CodLinea, Cantidad and CodEmpresa are written into the SQL
             ' text. ESTADO is always 1 and FECGRA takes server time.
             campos = "INSERT INTO ORDENFABRICACION " & _
@@ -159,7 +160,7 @@ Public Class Ordenfabricacion
                      "CANTIDAD10, CANTIDAD11,CANTIDAD12,CANTIDAD13,CANTIDAD14,CANTIDAD15, " & _
                      "CONSUMOPROMEDIO1) " & _
                      "VALUES(" & codigo_ajuste & ", @FECHA, " & CodRubro & ", " & CodLinea & ", @MODELO" & _
-                     ", " & Cantidad & ", @OBSERVACION, 1, GETDATE(), @NUMORDEN, " & CodEmpresa & " , @CODCURVATALLE" & _
+                     ", " & inv(Cantidad) & ", @OBSERVACION, 1, GETDATE(), @NUMORDEN, " & CodEmpresa & " , @CODCURVATALLE" & _
                      ", @CANTIDAD1, @CANTIDAD2, @CANTIDAD3,@CANTIDAD4, @CANTIDAD5" & _
                      ", @CANTIDAD6, @CANTIDAD7, @CANTIDAD8, @CANTIDAD9, @CANTIDAD10" & _
                      ", @CANTIDAD11, @CANTIDAD12, @CANTIDAD13, @CANTIDAD14, @CANTIDAD15 , @CONSUMOPROMEDIO1)"
@@ -169,7 +170,7 @@ Public Class Ordenfabricacion
             campos = ""
             'INSERTAR EN DETALLE DE ORDEN DE FABRICACION
             Dim cantidadTotal = 0
-            For i = 1 To detalles.Rows.Count - 1
+            For i = 0 To detalles.Rows.Count - 1
                 Dim numcolor As String = detalles.Rows(i).Item("COLOR")
                 Dim detalle_tagtela As String = detalles.Rows(i).Item("TAGTELA")
                 Dim proveedor_pedido As Decimal = 0
@@ -214,10 +215,10 @@ Public Class Ordenfabricacion
                                 ' sizes each give six inserts.
                                 campos += "INSERT INTO ORDENFABRICACIONDETALLE (CODORDENFABRICACION, CODEMPRESA, NUMCOLOR, NUMTALLE, CANTIDADTOTAL, FECGRA,ORDENGRILLA,LINEA,CODPRODUCTO,METRAJEACT1,UTILIZADO1,METRAJEACT2,UTILIZADO2," & vbCrLf & _
                                       "                                      METRAJEACT3,UTILIZADO3,METRAJEACT4,UTILIZADO4,METRAJEACT5,UTILIZADO5,METRAJEACT6,UTILIZADO6,METRAJEACT7,UTILIZADO7,METRAJEACT8,UTILIZADO8,METRAJEACT9,UTILIZADO9,METRAJEACT10,UTILIZADO10," & vbCrLf & _
-                                      "                                      METRAJEACT11,UTILIZADO11,METRAJEACT12,UTILIZADO12,METRAJEACT13,UTILIZADO13,METRAJEACT14,UTILIZADO14,METRAJEACT15,UTILIZADO15) VALUES (" & codigo_ajuste & ", " & CodEmpresa & ", @NUMCOLOR" & i & ", @NUMTALLE" & numtalle & ", " & detalleVar & ", GETDATE(),1," & i & ",@TAGTELA" & i & "," & Actual1 & ", " & Utilizado1 & ", " & Actual2 & ", " & Utilizado2 & "," & Actual3 & ", " & Utilizado3 & "," & vbCrLf & _
-                                      "                                      " & Actual4 & ", " & Utilizado4 & "," & Actual5 & ", " & Utilizado5 & "," & Actual6 & ", " & Utilizado6 & "," & Actual7 & ", " & Utilizado7 & "," & Actual8 & ", " & Utilizado8 & "," & vbCrLf & _
-                                      "                                      " & Actual9 & ", " & Utilizado9 & "," & Actual10 & "," & Utilizado10 & "," & Actual11 & ", " & Utilizado11 & "," & Actual12 & ", " & Utilizado12 & "," & Actual13 & ", " & Utilizado13 & "," & Actual14 & ", " & Utilizado14 & "," & vbCrLf & _
-                                      "                                      " & Actual15 & ", " & Utilizado15 & ") "
+                                      "                                      METRAJEACT11,UTILIZADO11,METRAJEACT12,UTILIZADO12,METRAJEACT13,UTILIZADO13,METRAJEACT14,UTILIZADO14,METRAJEACT15,UTILIZADO15) VALUES (" & codigo_ajuste & ", " & CodEmpresa & ", @NUMCOLOR" & i & ", @NUMTALLE" & numtalle & ", " & inv(detalleVar) & ", GETDATE(),1," & i & ",@TAGTELA" & i & "," & inv(Actual1) & ", " & inv(Utilizado1) & ", " & inv(Actual2) & ", " & inv(Utilizado2) & "," & inv(Actual3) & ", " & inv(Utilizado3) & "," & vbCrLf & _
+                                      "                                      " & inv(Actual4) & ", " & inv(Utilizado4) & "," & inv(Actual5) & ", " & inv(Utilizado5) & "," & inv(Actual6) & ", " & inv(Utilizado6) & "," & inv(Actual7) & ", " & inv(Utilizado7) & "," & inv(Actual8) & ", " & inv(Utilizado8) & "," & vbCrLf & _
+                                      "                                      " & inv(Actual9) & ", " & inv(Utilizado9) & "," & inv(Actual10) & "," & inv(Utilizado10) & "," & inv(Actual11) & ", " & inv(Utilizado11) & "," & inv(Actual12) & ", " & inv(Utilizado12) & "," & inv(Actual13) & ", " & inv(Utilizado13) & "," & inv(Actual14) & ", " & inv(Utilizado14) & "," & vbCrLf & _
+                                      "                                      " & inv(Actual15) & ", " & inv(Utilizado15) & ") "
 
 
                             End If
