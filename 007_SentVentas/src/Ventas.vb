@@ -20,7 +20,7 @@ Partial Public Class Ventas
     Private dtDetalle As DataTable
     Private dtProducto As DataTable
     Private dtPrioridad As DataTable
-    Private dtPrecio As DataTable
+    Private dtPrecio As New DataTable
     Private dtFormaCobro As DataTable
     Private dtCheque As DataTable
     Private dtTarjeta As DataTable
