@@ -273,7 +273,9 @@ Public Module MotorFunciones
                     d = CDec(x)
                 End If
                 Dim esc = If(tipo.Escala < 0, 0, tipo.Escala)
-                Return Math.Round(d, Math.Min(esc, 28), MidpointRounding.AwayFromZero)
+                d = Math.Round(d, Math.Min(esc, 28), MidpointRounding.AwayFromZero)
+                If tipo.Precision - esc <= 28 AndAlso Math.Abs(d) >= CDec(Math.Pow(10, tipo.Precision - esc)) Then Throw ErrorEnFuncion(8115, "Arithmetic overflow error converting numeric to data type numeric.")
+                Return d
             Case ClaseTipo.Real
                 Return ADoble(v)
             Case ClaseTipo.Logico
