@@ -486,6 +486,7 @@ Partial Public Class Ventas
     Public Function DsRecorrerCheque(CodigoIngreso As Long) As DataTable
         cnn = New SqlClient.SqlConnection
         cnn = ser.Abrir()
+        dtCheque.Rows.Clear()
         sql = ""
         sql = " SELECT C.CODFORMACOBRO AS LINEA, " & vbCrLf &
               " C.CODBANCO AS CODBANCO,  RTRIM(B.DESBANCO)AS BANCO, " & vbCrLf &

@@ -139,4 +139,61 @@ Public Class VentasLecturaPruebas
         Assert.Equal(0, v.DsIva(2).Tables(0).Rows.Count)
     End Sub
 
+    <Fact>
+    Public Sub CadaReciboTraeSoloSusCheques()
+        Dim v As New SentVentas.Ventas
+        Assert.Equal("CH-0099", v.DsRecorrerCheque(700).Rows.Cast(Of DataRow).Single()!NUMERO)
+        Dim ch = v.DsRecorrerCheque(701).Rows.Cast(Of DataRow).Single()
+        Assert.Equal({1, "CH-0100", DBNull.Value, "02/05/2024"}, {ch!LINEA, ch!NUMERO, ch!DESESTADO, ch!VENCIMIENTO})
+        Assert.Equal(0, v.DsRecorrerTarjeta(701).Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub UnaVentaSinProfesionalNiPedidoLosDejaEnBlancoYUnaOcultaNoSeLee()
+        Dim v As New SentVentas.Ventas
+        Dim f = v.DsRecorrerDescripcion(104, 1).Tables(0).Rows(0)
+        Assert.Equal({0D, "", "", 0D, "SIN PEDIDO", 0D, " ", DBNull.Value}, {f!CODCLIENTEPROFESIONAL, f!NUMCLIENTEPROFESIONAL, f!NOMBRECLIENTEPROFESIONAL, f!CODPEDIDO, f!NUMPEDIDO, f!CODRUTA, f!DESRUTA, f!DESCHOFER})
+        Assert.Equal(0, v.DsRecorrerDescripcion(102, 1).Tables(0).Rows.Count)
+        Assert.Equal({104D}, v.DsRecorrerCodigoSursalPertenece(1, 0, "001").Tables(0).Rows.Cast(Of DataRow).Select(Function(x) CDec(x(0))).Where(Function(x) x > 103))
+    End Sub
+
+    <Fact>
+    Public Sub ElDetalleDeUnPresupuestoTraeSuMonedaYCotizacionConLaMonedaDelProducto()
+        Dim v As New SentVentas.Ventas
+        v.DsRecorrerDetalle(100)
+        Dim f = v.DsRecorrerDetalle(400, 1).Rows.Cast(Of DataRow).Single()
+        Assert.Equal({400D, 3D, 0D, 10D, 2D, 7300D, 1D, 1}, {f!CODPRESUPUESTO, f!CANTIDAD, f!COSTOPROMEDIO, f!DESC, f!MONEDAPRESUPUESTO, f!COTIZACION, f!CODMONEDA, f!CLIENTEEXENTO})
+        Assert.Equal(DBNull.Value, f!CODSUCURSAL)
+    End Sub
+
+    <Fact>
+    Public Sub ValidarPresupuestoDaElPrimerEstadoDelNumeroOCero()
+        Dim v As New SentVentas.Ventas
+        Assert.Equal(3L, v.Validar_Presupuesto("CODPRESUPUESTO", "PRESUPUESTOVENTAS", "NUMPRESUPUESTO", "8", "1"))
+        Assert.Equal(0L, v.Validar_Presupuesto("CODPRESUPUESTO", "PRESUPUESTOVENTAS", "NUMPRESUPUESTO", "99", "1"))
+        Assert.Equal(0L, v.Validar_Presupuesto("CODPRESUPUESTO", "PRESUPUESTOVENTAS", "NUMPRESUPUESTO", "7", "2"))
+    End Sub
+
+    <Fact>
+    Public Sub LosPreciosSinSucursalSonLosMismosYCadaLecturaReemplazaLaAnterior()
+        Dim v As New SentVentas.Ventas
+        Dim pr = v.ProductoPrecio(10, 1, 0)
+        Assert.Equal(2, pr.Rows.Count)
+        Assert.Same(pr, v.ProductoPrecio(20, 1, 0))
+        Assert.Equal({20D, 1D, 1D, 1D, 0D}, pr.Rows.Cast(Of DataRow).Single().ItemArray)
+        Assert.Equal(0, v.ProductoPrecio(30, 1, 1).Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub UnCodigoDeEmpresaDemasiadoLargoMuestraElErrorYNoDaPrecios()
+        Dim v As New SentVentas.Ventas
+        Dim mostrado As Boolean
+        Dim ds = Servidor.CerrandoMensaje(Function() v.Producto_Precio(10, 80012345678L, 1), mostrado)
+        Assert.True(mostrado)
+        Assert.Null(ds)
+        Dim dt = Servidor.CerrandoMensaje(Function() v.ProductoPrecio(10, 80012345678L, 1), mostrado)
+        Assert.True(mostrado)
+        Assert.Equal(0, dt.Rows.Count)
+    End Sub
+
 End Class
