@@ -158,12 +158,12 @@ Public Class VentasLecturaPruebas
     End Sub
 
     <Fact>
-    Public Sub ElDetalleDeUnPresupuestoTraeSuMonedaYCotizacionConLaMonedaDelProducto()
+    Public Sub ElDetalleDeUnPresupuestoTraeSuMonedaYNoRedondeaElCostoDeLaVentaLeidaDespues()
         Dim v As New SentVentas.Ventas
-        v.DsRecorrerDetalle(100)
         Dim f = v.DsRecorrerDetalle(400, 1).Rows.Cast(Of DataRow).Single()
         Assert.Equal({400D, 3D, 0D, 10D, 2D, 7300D, 1D, 1}, {f!CODPRESUPUESTO, f!CANTIDAD, f!COSTOPROMEDIO, f!DESC, f!MONEDAPRESUPUESTO, f!COTIZACION, f!CODMONEDA, f!CLIENTEEXENTO})
-        Assert.Equal(DBNull.Value, f!CODSUCURSAL)
+        Dim d = v.DsRecorrerDetalle(104).Rows.Cast(Of DataRow).Single()
+        Assert.Equal({104D, 42000.75D, 1D}, {d!CODVENTA, d!COSTOPROMEDIO, d!CODSUCURSAL})
     End Sub
 
     <Fact>
