@@ -468,10 +468,20 @@ Public Class Traductor
         Dim na = ta IsNot Nothing AndAlso ta.EsNumerico, nc = tc IsNot Nothing AndAlso tc.EsNumerico
         If na AndAlso nc Then Return "(" & a & " " & op & " " & c & ")"
         ' a number against text that is not a column: T-SQL converts the text to the number
-        If na AndAlso tc IsNot Nothing AndAlso tc.Clase = ClaseTipo.Texto AndAlso Not EsColumna(b.SecondExpression) Then Return "(" & a & " " & op & " CAST(" & c & " AS NUMERIC))"
-        If nc AndAlso ta IsNot Nothing AndAlso ta.Clase = ClaseTipo.Texto AndAlso Not EsColumna(b.FirstExpression) Then Return "(CAST(" & a & " AS NUMERIC) " & op & " " & c & ")"
+        If na AndAlso tc IsNot Nothing AndAlso tc.Clase = ClaseTipo.Texto AndAlso Not EsColumna(b.SecondExpression) Then Return "(" & a & " " & op & " " & TextoANumero(c, ta) & ")"
+        If nc AndAlso ta IsNot Nothing AndAlso ta.Clase = ClaseTipo.Texto AndAlso Not EsColumna(b.FirstExpression) Then Return "(" & TextoANumero(a, tc) & " " & op & " " & c & ")"
         If na OrElse nc Then Return "(" & a & " " & op & " " & c & ")"
         Return "(" & a & " " & op & " (" & c & ") COLLATE TSQL)"
+    End Function
+
+    ''' <summary>Text turned into the number type it is compared with: an error when it is no number of that type
+    ''' ('' and 'abc' fail for numeric/decimal (8114); '' is 0 and '1.5' fails for int (245)).</summary>
+    Private Shared Function TextoANumero(texto As String, tipo As TipoSql) As String
+        Select Case tipo.Clase
+            Case ClaseTipo.Decimal : Return "NORM_REAL(" & texto & ")"
+            Case ClaseTipo.Entero, ClaseTipo.EnteroLargo : Return "CONVERTIR(" & texto & ", 'BIGINT', -1, -1, -1, NULL, -1)"
+        End Select
+        Return "CAST(" & texto & " AS NUMERIC)"
     End Function
 
     Private Shared Function EsColumna(e As ScalarExpression) As Boolean
