@@ -133,6 +133,7 @@ namespace SentCurvatalle
                 AgregarParametro("@NUM", NUM);
                 cmd.ExecuteNonQuery();
                 cmd.Parameters.Clear();
+                auditoria.InsertarTabla("CurvaTalle", NUM, DESCRIPCION, 0, 1, 0, Microsoft.VisualBasic.CompilerServices.Conversions.ToLong(codusuario), Microsoft.VisualBasic.CompilerServices.Conversions.ToLong(Codempresa), cmd);
                 myTrans.Commit();
                 vModificar = true;
             }

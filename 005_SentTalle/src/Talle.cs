@@ -186,9 +186,7 @@ namespace SentTalle {
             bool resultado;
             try {
                 this.sql = "";
-                // Rows are matched on NUMTALLE alone. codEmpresa and descripcion reach only the
-                // audit entry.
-                this.sql = "DELETE FROM TALLE WHERE NUMTALLE = @codigo ";
+                this.sql = "DELETE FROM TALLE WHERE NUMTALLE = @codigo AND CODEMPRESA = " + Conversions.ToString(codEmpresa);
                 this.cmd.CommandText = this.sql;
                 this.cmd.Parameters.Clear();
                 this.cmd.Parameters.AddWithValue("@codigo", codigo ?? "");
