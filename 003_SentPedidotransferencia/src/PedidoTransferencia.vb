@@ -281,13 +281,14 @@ Public Class PedidoTransferencia
                 ' undone by adding the quantity back.
                 If tipoAjuste = 1 Then
                     sql = ""
-                    sql = "UPDATE PRODUCTOSUCURSAL SET CANTIDAD = CANTIDAD - @CANTIDADITEM WHERE CODSUCURSAL = " & codigoSucursal & " AND CODPRODUCTO = @CODPRODUCTOITEM"
+                    sql = "UPDATE PRODUCTOSUCURSAL SET CANTIDAD = CANTIDAD - @CANTIDADITEM WHERE CODSUCURSAL = " & codigoSucursal & " AND CODPRODUCTO = @CODPRODUCTOITEM AND NROROLLO = @NROROLLOITEM"
                 Else
                     sql = ""
-                    sql = "UPDATE PRODUCTOSUCURSAL SET CANTIDAD = CANTIDAD + @CANTIDADITEM WHERE CODSUCURSAL = " & codigoSucursal & " AND CODPRODUCTO = @CODPRODUCTOITEM"
+                    sql = "UPDATE PRODUCTOSUCURSAL SET CANTIDAD = CANTIDAD + @CANTIDADITEM WHERE CODSUCURSAL = " & codigoSucursal & " AND CODPRODUCTO = @CODPRODUCTOITEM AND NROROLLO = @NROROLLOITEM"
                 End If
                 FijarParametro("@CANTIDADITEM", ValorNumerico(cantidad))
                 FijarParametro("@CODPRODUCTOITEM", detalles.Rows(i).Item("Codproducto"))
+                FijarParametro("@NROROLLOITEM", detalles.Rows(i).Item("Nrorollo"))
                 cmd.CommandText = sql
                 cmd.ExecuteNonQuery()
 
