@@ -360,7 +360,7 @@ Public Class PedidoTransferencia
             sql = ""
             ' This reversal reads the lines and the TIPOAJUSTE still stored in the database. It
             ' must run before the lines are deleted and before the header UPDATE changes the type.
-            ' It is applied to the branch passed in, not to the stored CODSUCURSAL.
+            ' It is applied to the stored CODSUCURSAL, which the header UPDATE may change.
             sql = "DECLARE @CODAJUSTE NUMERIC(18) " & _
                   "DECLARE @CODPRODUCTO NUMERIC(18) " & _
                   "DECLARE @CODSUCURSAL NUMERIC(18) " & _
@@ -369,10 +369,10 @@ Public Class PedidoTransferencia
                   "DECLARE @NROROLLO INTEGER " & _
                   "SET @CODSUCURSAL = " & codigo_sucursal & " " & _
                   "SET @CODAJUSTE = " & cod_Ajuste & " " & _
-                  "DECLARE CURSOR_DETALLE CURSOR FOR SELECT AD.CODPRODUCTO,AD.CANTIDADAJUSTE,A.TIPOAJUSTE, AD.NROROLLO " & _
+                  "DECLARE CURSOR_DETALLE CURSOR FOR SELECT AD.CODPRODUCTO,AD.CANTIDADAJUSTE,A.TIPOAJUSTE, AD.NROROLLO, A.CODSUCURSAL " & _
                   "FROM AJUSTEDETALLE AD, AJUSTE A WHERE AD.CODAJUSTE = @CODAJUSTE AND AD.CODAJUSTE = A.CODAJUSTE " & _
                   "OPEN CURSOR_DETALLE " & _
-                  "FETCH NEXT FROM CURSOR_DETALLE INTO @CODPRODUCTO,@CANTIDAD,@TIPOAJUSTE,@NROROLLO " & _
+                  "FETCH NEXT FROM CURSOR_DETALLE INTO @CODPRODUCTO,@CANTIDAD,@TIPOAJUSTE,@NROROLLO,@CODSUCURSAL " & _
                   "WHILE @@FETCH_STATUS = 0 " & _
                   "BEGIN     " & _
                   "    IF @TIPOAJUSTE = 1 " & _
@@ -385,7 +385,7 @@ Public Class PedidoTransferencia
                   "			UPDATE PRODUCTOSUCURSAL SET CANTIDAD = CANTIDAD + @CANTIDAD " & _
                   "			WHERE CODPRODUCTO = @CODPRODUCTO AND CODSUCURSAL = @CODSUCURSAL AND NROROLLO = @NROROLLO    " & _
                   "    END " & _
-                  "	FETCH NEXT FROM CURSOR_DETALLE INTO @CODPRODUCTO,@CANTIDAD,@TIPOAJUSTE,@NROROLLO " & _
+                  "	FETCH NEXT FROM CURSOR_DETALLE INTO @CODPRODUCTO,@CANTIDAD,@TIPOAJUSTE,@NROROLLO,@CODSUCURSAL " & _
                   "END " & _
                   "DEALLOCATE CURSOR_DETALLE "
 
