@@ -241,7 +241,7 @@ Public Class PedidoTransferencia
 
     ''' <summary>
     ''' Deletes an adjustment: it reverses the stock, deletes the lines, then deletes the header,
-    ''' all in one transaction. Stock is reversed from the detalles and tipoAjuste passed in, not
+    ''' all in one transaction. Stock is reversed from the detalles (Insertar's columns, roll included) and tipoAjuste passed in, not
     ''' from the stored lines, so they must match what was saved or the branch stock drifts. On
     ''' failure it returns False without showing the error.
     ''' </summary>
