@@ -186,10 +186,11 @@ namespace SentTalle {
             bool resultado;
             try {
                 this.sql = "";
-                this.sql = "DELETE FROM TALLE WHERE NUMTALLE = @codigo AND CODEMPRESA = " + Conversions.ToString(codEmpresa);
+                this.sql = "DELETE FROM TALLE WHERE NUMTALLE = @codigo AND CODEMPRESA = @codempresa";
                 this.cmd.CommandText = this.sql;
                 this.cmd.Parameters.Clear();
                 this.cmd.Parameters.AddWithValue("@codigo", codigo ?? "");
+                this.cmd.Parameters.AddWithValue("@codempresa", codEmpresa);
                 this.cmd.ExecuteNonQuery();
                 this.cmd.Parameters.Clear();
                 this.auditoria.InsertarTabla(((producto5 == null) ? "" : (producto5 ?? "")), codigo, descripcion, ((byte)(0)), ((byte)(0)), ((byte)(1)), codUsuario, codEmpresa, this.cmd);
