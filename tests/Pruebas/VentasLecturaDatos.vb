@@ -8,7 +8,7 @@ Public Module VentasLecturaDatos
     ''' (state 3); adjustment 500; receipts 700 (cash, cheque, card, credit note) and 701 (one cheque);
     ''' products 10 and 20 with prices, priorities and stock by roll; settings of company 1. Written once
     ''' per database.</summary>
-    Public Sub Preparar(s As Servidor)
+    Public Sub PrepararLecturas(s As Servidor)
         If CInt(s.Valor("SELECT COUNT(*) FROM EMPRESA")) > 0 Then Return
         s.Ejecutar("INSERT INTO EMPRESA (CODEMPRESA) VALUES (1)")
         s.Ejecutar("INSERT INTO SUCURSAL (CODSUCURSAL, NUMSUCURSAL, DESSUCURSAL, CODEMPRESA) VALUES (1, '001', 'CENTRAL  ', 1), (2, '002', 'NORTE', 1)")

@@ -7,7 +7,7 @@ Public Class VentasLecturaPruebas
 
     Sub New(s As Servidor)
         Me.s = s
-        Preparar(s)
+        PrepararLecturas(s)
     End Sub
 
     <Fact>
