@@ -462,7 +462,7 @@ Public Module TiposTds
                     Dim d = Math.Round(Convert.ToDecimal(v, CultureInfo.InvariantCulture), c.Escala, MidpointRounding.AwayFromZero)
                     Dim bits = Decimal.GetBits(d)
                     Dim escala = (bits(3) >> 16) And &HFF
-                    Dim m = (New BigInteger(CUInt(bits(2))) << 64) Or (New BigInteger(CUInt(bits(1))) << 32) Or New BigInteger(CUInt(bits(0)))
+                    Dim m = (New BigInteger(CUInt(bits(2) And &HFFFFFFFFL)) << 64) Or (New BigInteger(CUInt(bits(1) And &HFFFFFFFFL)) << 32) Or New BigInteger(CUInt(bits(0) And &HFFFFFFFFL))
                     If escala < c.Escala Then m *= BigInteger.Pow(10, c.Escala - escala)
                     Dim b = m.ToByteArray()
                     Dim dieciseis(15) As Byte
