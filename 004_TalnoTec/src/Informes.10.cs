@@ -111,7 +111,7 @@ try {
            } else { 
                  row["campo18"] = "Los " + cantidad + " más vendidos";
           }
-            row["Numero1"] = cantTotal / cotizacion;
+            row["Numero1"] = cantTotal;
             ds.Tables["Cabecera"].Rows.Add(row);
       } catch (SqlException e) {
 	       Interaction.MsgBox(e.ToString());
@@ -193,8 +193,8 @@ try {
                   row["Campo1"] = dr["PRODUCTO"];
                   row["Campo2"] = dr["UNIDAD"];
                   row["Numero1"] = dr["CANTIDAD"];
-                  row["Numero2"] = dr["IMPORTENETO"];
-                  row["Numero3"] = dr["IMPORTEBRUTO"];
+                  row["Numero2"] = Operators.DivideObject(dr["IMPORTENETO"], cotizacion);
+                  row["Numero3"] = Operators.DivideObject(dr["IMPORTEBRUTO"], cotizacion);
                   row["Numero4"] = dr["BOLSA"];
                   impTotal = Conversions.ToDecimal(Operators.AddObject(impTotal, Operators.DivideObject(dr["IMPORTEBRUTO"], cotizacion)));
                   ds.Tables["Detalle"].Rows.Add(row);
@@ -261,7 +261,7 @@ sql = " SELECT MAX(SUBSTRING(CONVERT(varchar, V1.FECGRA, 108),1,2)) AS HORA, "
     + " LEFT OUTER JOIN MARCA MC ON P.CODMARCA = MC.CODMARCA  "
     + " WHERE V.CODEMPRESA = " + empCodigo + condiciones + " 	AND V.ESTADO = 0 "     
                              + " AND CAST(SUBSTRING(CONVERT(varchar, V.FECGRA, 108),1,2) AS NUMERIC(2)) "
-                             + " = CAST(SUBSTRING(CONVERT(varchar, V1.FECGRA, 108),1,2) AS NUMERIC(2))), 0)) " 
+                             + " = MAX(CAST(SUBSTRING(CONVERT(varchar, V1.FECGRA, 108),1,2) AS NUMERIC(2)))), 0)) " 
     + " AS TOTALHORA " + " FROM VENTAS V1 " 
                        + " GROUP BY CAST(SUBSTRING(CONVERT(varchar, V1.FECGRA, 108),1,2) AS NUMERIC(2))" 
                        + " ORDER BY TOTALHORA DESC ";

@@ -54,7 +54,7 @@ namespace TalnoTec
                   " RTRIM(VE.NUMVENDEDOR) AS NUMVENDEDOR, RTRIM(VE.DESVENDEDOR) AS DESVENDEDOR " +
                   " FROM VENTAS V INNER JOIN SUCURSAL S ON V.CODSUCURSAL = S.CODSUCURSAL " +
                   " INNER JOIN CLIENTES CL ON V.CODCLIENTE = CL.CODCLIENTE " +
-                  " INNER JOIN ZONA Z ON CL.CODZONA = Z.CODZONA " +
+                  " LEFT JOIN ZONA Z ON CL.CODZONA = Z.CODZONA " +
                   " INNER JOIN TIPOCOMPROBANTE TC ON V.CODCOMPROBANTE = TC.CODCOMPROBANTE " +
                   " INNER JOIN MONEDA M ON V.CODMONEDA = M.CODMONEDA " +
                   " INNER JOIN VENDEDOR VE ON VE.CODVENDEDOR = V.CODVENDEDOR " +
@@ -256,7 +256,7 @@ namespace TalnoTec
                         // Total compra en moneda informe
                         if (Operators.ConditionalCompareObjectEqual(dr["CODMONEDA"], moneda_informe, false)) row["Numero10"] = dr["TOTALCOMPRA"]; else row["Numero10"] = RuntimeHelpers.GetObjectValue(NewLateBinding.LateGet(null, typeof(Math), "Round", new object[] { Operators.DivideObject(dr["TOTALCOMPRAINFORME"], cotizacion), candecimales }, null, null, null));
                         // Importe de gasto en moneda informe
-                        if (Operators.ConditionalCompareObjectEqual(dr["CODMONEDAGASTO"], moneda_informe, false)) row["Numero13"] = dr["IMPORTEGASTO"]; else row["Numero13"] = RuntimeHelpers.GetObjectValue(NewLateBinding.LateGet(null, typeof(Math), "Round", new object[] { Operators.DivideObject(dr["IMPORTEGASTO"], cotizacion), candecimales }, null, null, null));
+                        if (Operators.ConditionalCompareObjectEqual(dr["CODMONEDAGASTO"], moneda_informe, false)) row["Numero13"] = dr["IMPORTE"]; else row["Numero13"] = RuntimeHelpers.GetObjectValue(NewLateBinding.LateGet(null, typeof(Math), "Round", new object[] { Operators.DivideObject(dr["IMPORTEGASTO"], cotizacion), candecimales }, null, null, null));
                         ds.Tables["Detalle"].Rows.Add(row);
                     }
                     // Cabecera del informe

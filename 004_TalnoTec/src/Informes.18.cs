@@ -48,7 +48,7 @@ namespace TalnoTec
             " INNER JOIN PRODUCTOS P ON DD.CODPRODUCTO = P.CODPRODUCTO " + 
             " LEFT OUTER JOIN COMPRAS C ON D.CODCOMPRA = C.CODCOMPRA " + 
             " WHERE D.CODEMPRESA =  " + empCodigo + "  " + condiciones + " " +
-            " ORDER BY NUMSUCURSAL, FECHADEVOLUCION, NUMTIPOCOMPRO, CODDEVOLUCION, LINEANUMERO ";
+            " ORDER BY NUMSUCURSAL, D.FECHADEVOLUCION, NUMTIPOCOMPRO, CODDEVOLUCION, LINEANUMERO ";
             try {
                 ds.ReadXml(direccion);
                 ser.Abrir(ref sqlc);
