@@ -29,6 +29,7 @@ Public Class Traductor
     Private ReadOnly aliasTablas As New Dictionary(Of String, TablaInfo)(StringComparer.OrdinalIgnoreCase)
     Private ReadOnly tablasEnOrden As New List(Of TablaInfo)
     Private ReadOnly derivadas As New List(Of QueryDerivedTable)
+    Private ReadOnly consultas As New List(Of QuerySpecification)
     Private derivadasResueltas As Boolean
 
     ' SQLite keywords that T-SQL lets through as plain identifiers; emitted in brackets
@@ -86,6 +87,7 @@ Public Class Traductor
             End If
             Dim qd = TryCast(node, QueryDerivedTable)
             If qd IsNot Nothing AndAlso qd.Alias IsNot Nothing Then t.derivadas.Add(qd)
+            If TypeOf node Is QuerySpecification Then t.consultas.Add(CType(node, QuerySpecification))
         End Sub
     End Class
 
@@ -401,12 +403,23 @@ Public Class Traductor
             Case "OBJECT_ID"
                 Return "(SELECT rowid FROM sqlite_master WHERE type IN ('table','view') AND name = TREPLACE(TREPLACE(TREPLACE(" & Emitir(ps(0)) & ",'dbo.',''),'[',''),']','') COLLATE NOCASE)"
             Case "COUNT_BIG" : Return "COUNT(" & If(f.UniqueRowFilter = UniqueRowFilter.Distinct, "DISTINCT ", "") & args() & ")" & resto
+            Case "MAX", "MIN", "SUM", "AVG", "COUNT"
+                ' an aggregate in a subquery's WHERE aggregates the outer query's columns; SQLite takes it so as a scalar SELECT
+                If f.OverClause Is Nothing AndAlso EnWhere(f) Then Return "(SELECT " & nombre & "(" & If(f.UniqueRowFilter = UniqueRowFilter.Distinct, "DISTINCT ", "") & args() & "))"
             Case "RTRIM", "LTRIM", "TRIM", "LEN", "UPPER", "LOWER", "SUBSTRING", "REPLICATE", "REVERSE", "DATALENGTH", "CHARINDEX"
                 ' a decimal turned into text keeps its scale (10.50, not 10.5)
                 Dim primero = If(nombre = "CHARINDEX", 1, 0)
                 Return nombre & "(" & String.Join(", ", ps.Select(Function(p, i) If(i = primero, EmitirComoTexto(p), Emitir(p)))) & ")"
         End Select
         Return nombre & "(" & If(f.UniqueRowFilter = UniqueRowFilter.Distinct, "DISTINCT ", "") & args() & ")" & resto
+    End Function
+
+    ''' <summary>Whether f is in the WHERE clause of the innermost query that holds it.</summary>
+    Private Function EnWhere(f As TSqlFragment) As Boolean
+        Dim q = consultas.Where(Function(c) c.FirstTokenIndex <= f.FirstTokenIndex AndAlso c.LastTokenIndex >= f.LastTokenIndex).
+            OrderBy(Function(c) c.LastTokenIndex - c.FirstTokenIndex).FirstOrDefault()
+        Return q IsNot Nothing AndAlso q.WhereClause IsNot Nothing AndAlso
+            q.WhereClause.FirstTokenIndex <= f.FirstTokenIndex AndAlso q.WhereClause.LastTokenIndex >= f.LastTokenIndex
     End Function
 
     ''' <summary>An expression used as text: a decimal with a known scale goes through A_TEXTO so it keeps its decimals.</summary>
