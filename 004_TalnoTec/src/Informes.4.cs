@@ -321,9 +321,9 @@ namespace TalnoTec
                         row["Numero11"] = Convert.ToDecimal(row["Numero2"]) - Convert.ToDecimal(row["Numero4"]);
                         row["Numero12"] = System.Math.Round(Convert.ToDecimal(dr["UTILIDAD"]) / CotizacionMonedaInf,canDecimales);
                         row["Numero13"] = dr["PORCENUTILI"];
-                        TOTALCANTDEVO = Convert.ToDecimal(dr["TOTALCANTDEVO"]);
-                        TOTALPRECIODEVO = Convert.ToDecimal(dr["TOTALPRECIODEVO"]);
-                        TOTALCOSTODEVO = Convert.ToDecimal(dr["TOTALCOSTODEVO"]);
+                        TOTALCANTDEVO += Convert.ToDecimal(dr["TOTALCANTDEVO"]);
+                        TOTALPRECIODEVO += Convert.ToDecimal(dr["TOTALPRECIODEVO"]);
+                        TOTALCOSTODEVO += Convert.ToDecimal(dr["TOTALCOSTODEVO"]);
                         ds.Tables["Detalle"].Rows.Add(row);
                     }
                      

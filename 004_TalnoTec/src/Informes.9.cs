@@ -231,7 +231,7 @@ namespace TalnoTec
                             else
                             {
                                 row["Numero3"] = Convert.ToDecimal(dr["COSTOPP"]) * Convert.ToDecimal(dr["COTIZACION"]) / Convert.ToDecimal(CotizacionMonedaInf);
-                                row["Numero4"] = (Convert.ToDecimal(dr["COSTOPP"]) * Convert.ToDecimal(dr["COTIZACION"]) / Convert.ToDecimal(CotizacionMonedaInf)) * Convert.ToDecimal(row["Numero1"]);
+                                row["Numero4"] = (Convert.ToDecimal(dr["COSTOPP"]) * Convert.ToDecimal(dr["COTIZACION"]) / Convert.ToDecimal(CotizacionMonedaInf)) * stock;
                             }
 
                         ds.Tables["Detalle"].Rows.Add(row);
