@@ -348,6 +348,7 @@ Public Class Ordenfabricacion
             End Try
             Return False
         Finally
+            cmd.Parameters.Clear()
             ser.Cerrar(sqlc)
         End Try
     End Function
