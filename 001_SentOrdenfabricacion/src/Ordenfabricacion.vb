@@ -371,8 +371,8 @@ Public Class Ordenfabricacion
             Dim titulo As String = ""
             'ELIMINAR DETALLES
             sql = ""
-            ' The cursor takes TIPOAJUSTE from the stored AJUSTE row, not the new tipoAJUSTE, so
-            ' the old stock effect is undone the way it was applied: type 1 lines are subtracted,
+            ' The cursor takes TIPOAJUSTE and CODSUCURSAL from the stored AJUSTE row, not the new ones, so
+            ' the old stock effect is undone where and the way it was applied: type 1 lines are subtracted,
             ' others added back. This must run before the DELETE below, which removes the lines it
             ' reads.
             sql = "DECLARE @CODAJUSTE NUMERIC(18) " & _
@@ -383,11 +383,11 @@ Public Class Ordenfabricacion
             "SET @CODSUCURSAL = " & codigo_sucursal & " " & _
             "SET @CODAJUSTE = " & cod_Ajuste & " " & _
             "DECLARE CURSOR_DETALLE CURSOR FOR " & _
-            "SELECT AD.CODPRODUCTO,AD.CANTIDADAJUSTE,A.TIPOAJUSTE FROM AJUSTEDETALLE AD, AJUSTE A " & _
+            "SELECT AD.CODPRODUCTO,AD.CANTIDADAJUSTE,A.TIPOAJUSTE,A.CODSUCURSAL FROM AJUSTEDETALLE AD, AJUSTE A " & _
             "WHERE AD.CODAJUSTE = @CODAJUSTE " & _
             "AND AD.CODAJUSTE = A.CODAJUSTE " & _
             "OPEN CURSOR_DETALLE " & _
-            "FETCH NEXT FROM CURSOR_DETALLE INTO @CODPRODUCTO,@CANTIDAD,@TIPOAJUSTE " & _
+            "FETCH NEXT FROM CURSOR_DETALLE INTO @CODPRODUCTO,@CANTIDAD,@TIPOAJUSTE,@CODSUCURSAL " & _
             "WHILE @@FETCH_STATUS = 0 " & _
             "BEGIN " & _
             "        IF @TIPOAJUSTE = 1 " & _
@@ -400,7 +400,7 @@ Public Class Ordenfabricacion
             "			UPDATE PRODUCTOSUCURSAL SET CANTIDAD = CANTIDAD + @CANTIDAD " & _
             "			WHERE CODPRODUCTO = @CODPRODUCTO AND CODSUCURSAL = @CODSUCURSAL" & _
             "		        END " & _
-            "	FETCH NEXT FROM CURSOR_DETALLE INTO @CODPRODUCTO,@CANTIDAD,@TIPOAJUSTE " & _
+            "	FETCH NEXT FROM CURSOR_DETALLE INTO @CODPRODUCTO,@CANTIDAD,@TIPOAJUSTE,@CODSUCURSAL " & _
             "END " & _
             "DEALLOCATE CURSOR_DETALLE "
 

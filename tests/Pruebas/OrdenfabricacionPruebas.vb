@@ -150,6 +150,15 @@ Public Class OrdenfabricacionPruebas
     End Sub
 
     <Fact>
+    Public Sub Modificar_AOtraSucursalDeshaceEnLaSucursalGuardada()
+        Dim lineas = OrdenfabricacionDatos.Lineas({101, "7840001", "REMERA AZUL", "5", "1", "1"})
+
+        Assert.True(SinMensaje(Function() o.Modificar(10, 1, 7, 1, 2, 5, "150", "15/03/2024", "1", "1", 3, 1, "5", lineas)))
+
+        Assert.Equal({15D, 5.5D, 5D}, {Stock(101), Stock(102), Stock(101, 2)})
+    End Sub
+
+    <Fact>
     Public Sub Modificar_SinColumnaCostoPromedioAvisaYNoCambiaNada()
         Dim lineas = OrdenfabricacionDatos.Lineas({101, "7840001", "REMERA AZUL", "3", "1", "1"})
         lineas.Columns.Remove("costopromedio")
