@@ -765,7 +765,7 @@ Public Class Sesion
                 Dim r As Date
                 If crudas.Any(Function(f) TypeOf f(i) Is String AndAlso Not IntentarFecha(CStr(f(i)), 0, r)) Then clase = ClaseTipo.Texto
             End If
-            col.Tipo = TipoPorClase(clase)
+            col.Tipo = TipoSql.TipoDeClase(clase)
             col.Escala = escala
             For Each f In crudas
                 f(i) = ValorResultado(f(i), clase, escala)
@@ -799,7 +799,7 @@ Public Class Sesion
                 If e Is Nothing Then Continue For
                 Dim t = tr.TipoDe(e.Expression)
                 If t Is Nothing Then Continue For
-                If mejor Is Nothing OrElse Rango(t) > Rango(mejor) Then
+                If mejor Is Nothing OrElse Traductor.Precedencia(t) > Traductor.Precedencia(mejor) Then
                     mejor = t
                 ElseIf t.Clase = ClaseTipo.Decimal AndAlso mejor.Clase = ClaseTipo.Decimal AndAlso t.Escala > mejor.Escala Then
                     mejor = t
@@ -808,19 +808,6 @@ Public Class Sesion
             tipos(i) = mejor
         Next
     End Sub
-
-    Private Shared Function Rango(t As TipoSql) As Integer
-        Select Case t.Clase
-            Case ClaseTipo.Fecha : Return 8
-            Case ClaseTipo.Real : Return 7
-            Case ClaseTipo.Decimal : Return 6
-            Case ClaseTipo.EnteroLargo : Return 5
-            Case ClaseTipo.Entero : Return 4
-            Case ClaseTipo.Logico : Return 3
-            Case ClaseTipo.Texto : Return 2
-        End Select
-        Return 1
-    End Function
 
     Private Shared Function ClasePorValores(filas As List(Of Object()), i As Integer) As ClaseTipo
         Dim hay = False, todosEnteros = True, todosFecha = True, todosNumeros = True, binario = False
@@ -839,19 +826,6 @@ Public Class Sesion
         If todosNumeros Then Return ClaseTipo.Decimal
         If todosFecha Then Return ClaseTipo.Fecha
         Return ClaseTipo.Texto
-    End Function
-
-    Private Shared Function TipoPorClase(c As ClaseTipo) As Type
-        Select Case c
-            Case ClaseTipo.Entero : Return GetType(Integer)
-            Case ClaseTipo.EnteroLargo : Return GetType(Long)
-            Case ClaseTipo.Decimal : Return GetType(Decimal)
-            Case ClaseTipo.Real : Return GetType(Double)
-            Case ClaseTipo.Fecha : Return GetType(Date)
-            Case ClaseTipo.Logico : Return GetType(Boolean)
-            Case ClaseTipo.Binario : Return GetType(Byte())
-        End Select
-        Return GetType(String)
     End Function
 
     ' ------------------------------------------------------------------ INSERT / UPDATE / DELETE

@@ -84,18 +84,22 @@ Public Class TipoSql
     ''' <summary>.NET type of values of this type (as the TDS side sends them).</summary>
     Public ReadOnly Property TipoNet As Type
         Get
-            Select Case Clase
-                Case ClaseTipo.Entero : Return GetType(Integer)
-                Case ClaseTipo.EnteroLargo : Return GetType(Long)
-                Case ClaseTipo.Decimal : Return GetType(Decimal)
-                Case ClaseTipo.Real : Return GetType(Double)
-                Case ClaseTipo.Fecha : Return GetType(Date)
-                Case ClaseTipo.Logico : Return GetType(Boolean)
-                Case ClaseTipo.Binario : Return GetType(Byte())
-                Case Else : Return GetType(String)
-            End Select
+            Return TipoDeClase(Clase)
         End Get
     End Property
+
+    Public Shared Function TipoDeClase(c As ClaseTipo) As Type
+        Select Case c
+            Case ClaseTipo.Entero : Return GetType(Integer)
+            Case ClaseTipo.EnteroLargo : Return GetType(Long)
+            Case ClaseTipo.Decimal : Return GetType(Decimal)
+            Case ClaseTipo.Real : Return GetType(Double)
+            Case ClaseTipo.Fecha : Return GetType(Date)
+            Case ClaseTipo.Logico : Return GetType(Boolean)
+            Case ClaseTipo.Binario : Return GetType(Byte())
+            Case Else : Return GetType(String)
+        End Select
+    End Function
 
     ''' <summary>SQLite affinity word for this type.</summary>
     Public ReadOnly Property Afinidad As String

@@ -628,7 +628,7 @@ Public Class Traductor
         Return Nothing
     End Function
 
-    Private Shared Function Precedencia(t As TipoSql) As Integer
+    Friend Shared Function Precedencia(t As TipoSql) As Integer
         Select Case t.Clase
             Case ClaseTipo.Fecha : Return 8
             Case ClaseTipo.Real : Return 7
