@@ -241,7 +241,7 @@ Public Class PedidoTransferencia
 
     ''' <summary>
     ''' Deletes an adjustment: it reverses the stock, deletes the lines, then deletes the header,
-    ''' all in one transaction. Stock is reversed from the detalles and tipoAjuste passed in, not
+    ''' all in one transaction. Stock is reversed from the detalles (Insertar's columns, roll included) and tipoAjuste passed in, not
     ''' from the stored lines, so they must match what was saved or the branch stock drifts. On
     ''' failure it returns False without showing the error.
     ''' </summary>
@@ -281,13 +281,14 @@ Public Class PedidoTransferencia
                 ' undone by adding the quantity back.
                 If tipoAjuste = 1 Then
                     sql = ""
-                    sql = "UPDATE PRODUCTOSUCURSAL SET CANTIDAD = CANTIDAD - @CANTIDADITEM WHERE CODSUCURSAL = " & codigoSucursal & " AND CODPRODUCTO = @CODPRODUCTOITEM"
+                    sql = "UPDATE PRODUCTOSUCURSAL SET CANTIDAD = CANTIDAD - @CANTIDADITEM WHERE CODSUCURSAL = " & codigoSucursal & " AND CODPRODUCTO = @CODPRODUCTOITEM AND NROROLLO = @NROROLLOITEM"
                 Else
                     sql = ""
-                    sql = "UPDATE PRODUCTOSUCURSAL SET CANTIDAD = CANTIDAD + @CANTIDADITEM WHERE CODSUCURSAL = " & codigoSucursal & " AND CODPRODUCTO = @CODPRODUCTOITEM"
+                    sql = "UPDATE PRODUCTOSUCURSAL SET CANTIDAD = CANTIDAD + @CANTIDADITEM WHERE CODSUCURSAL = " & codigoSucursal & " AND CODPRODUCTO = @CODPRODUCTOITEM AND NROROLLO = @NROROLLOITEM"
                 End If
                 FijarParametro("@CANTIDADITEM", ValorNumerico(cantidad))
                 FijarParametro("@CODPRODUCTOITEM", detalles.Rows(i).Item("Codproducto"))
+                FijarParametro("@NROROLLOITEM", detalles.Rows(i).Item("Nrorollo"))
                 cmd.CommandText = sql
                 cmd.ExecuteNonQuery()
 
@@ -359,7 +360,7 @@ Public Class PedidoTransferencia
             sql = ""
             ' This reversal reads the lines and the TIPOAJUSTE still stored in the database. It
             ' must run before the lines are deleted and before the header UPDATE changes the type.
-            ' It is applied to the branch passed in, not to the stored CODSUCURSAL.
+            ' It is applied to the stored CODSUCURSAL, which the header UPDATE may change.
             sql = "DECLARE @CODAJUSTE NUMERIC(18) " & _
                   "DECLARE @CODPRODUCTO NUMERIC(18) " & _
                   "DECLARE @CODSUCURSAL NUMERIC(18) " & _
@@ -368,10 +369,10 @@ Public Class PedidoTransferencia
                   "DECLARE @NROROLLO INTEGER " & _
                   "SET @CODSUCURSAL = " & codigo_sucursal & " " & _
                   "SET @CODAJUSTE = " & cod_Ajuste & " " & _
-                  "DECLARE CURSOR_DETALLE CURSOR FOR SELECT AD.CODPRODUCTO,AD.CANTIDADAJUSTE,A.TIPOAJUSTE, AD.NROROLLO " & _
+                  "DECLARE CURSOR_DETALLE CURSOR FOR SELECT AD.CODPRODUCTO,AD.CANTIDADAJUSTE,A.TIPOAJUSTE, AD.NROROLLO, A.CODSUCURSAL " & _
                   "FROM AJUSTEDETALLE AD, AJUSTE A WHERE AD.CODAJUSTE = @CODAJUSTE AND AD.CODAJUSTE = A.CODAJUSTE " & _
                   "OPEN CURSOR_DETALLE " & _
-                  "FETCH NEXT FROM CURSOR_DETALLE INTO @CODPRODUCTO,@CANTIDAD,@TIPOAJUSTE,@NROROLLO " & _
+                  "FETCH NEXT FROM CURSOR_DETALLE INTO @CODPRODUCTO,@CANTIDAD,@TIPOAJUSTE,@NROROLLO,@CODSUCURSAL " & _
                   "WHILE @@FETCH_STATUS = 0 " & _
                   "BEGIN     " & _
                   "    IF @TIPOAJUSTE = 1 " & _
@@ -384,7 +385,7 @@ Public Class PedidoTransferencia
                   "			UPDATE PRODUCTOSUCURSAL SET CANTIDAD = CANTIDAD + @CANTIDAD " & _
                   "			WHERE CODPRODUCTO = @CODPRODUCTO AND CODSUCURSAL = @CODSUCURSAL AND NROROLLO = @NROROLLO    " & _
                   "    END " & _
-                  "	FETCH NEXT FROM CURSOR_DETALLE INTO @CODPRODUCTO,@CANTIDAD,@TIPOAJUSTE,@NROROLLO " & _
+                  "	FETCH NEXT FROM CURSOR_DETALLE INTO @CODPRODUCTO,@CANTIDAD,@TIPOAJUSTE,@NROROLLO,@CODSUCURSAL " & _
                   "END " & _
                   "DEALLOCATE CURSOR_DETALLE "
 
