@@ -3,6 +3,7 @@
 Imports SentVentas
 
 Public Class VentasEscrituraPruebas
+    Inherits VentasEscrituraDatos
     Implements IClassFixture(Of Servidor)
 
     Private ReadOnly s As Servidor
