@@ -2,7 +2,7 @@
 ' grid of lines the form hands to Insertar, Modificar and Eliminar.
 Public Module PedidoTransferenciaDatos
 
-    Public Const Ip As String = "192.168.0.7"
+    Public Const Ip As String = "127.0.0.1"
 
     ''' <summary>Company 1 with branches 1 (Central) and 2 (Depósito), user 4, voucher type 5, currency 1,
     ''' concept 3, DETPC numbering of type 5 for branch 1, products 10, 11 and 12. Written once per database.</summary>

@@ -4,7 +4,7 @@ Imports SentVentas
 
 Public MustInherit Class VentasEscrituraDatos
 
-    Public Const Ip As String = "10.0.0.1"
+    Public Const Ip As String = "127.0.0.1"
     Public Shared ReadOnly FechaVenta As Date = #8/1/2025#
 
     ''' <summary>Company 1, branch 1 ("001"), invoice (1), credit note (2), currency, client, seller, payment forms, DETPC at 41.</summary>
