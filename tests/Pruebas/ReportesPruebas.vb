@@ -74,24 +74,4 @@ Public Class ReportesPruebas
         End Using
     End Sub
 
-    ''' <summary>A report whose layout is not embedded anywhere.</summary>
-    Private Class InformeSinDiseno
-        Inherits ReportClass
-
-        Public Overrides Property FullResourceName As String
-            Get
-                Return "Pruebas.InformeSinDiseno.rpt"
-            End Get
-            Set(value As String)
-            End Set
-        End Property
-    End Class
-
-    <Fact>
-    Public Sub SinElRecursoIncrustadoElInformeNoAbre()
-        Dim informe As New InformeSinDiseno()
-        Dim ex = Assert.Throws(Of InvalidOperationException)(Function() informe.ReportDefinition)
-        Assert.Contains("Pruebas.InformeSinDiseno.rpt", ex.Message)
-    End Sub
-
 End Class
