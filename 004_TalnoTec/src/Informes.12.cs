@@ -188,7 +188,8 @@ namespace TalnoTec
 			} catch(Exception e){
 				MessageBox.Show(e.ToString());
 			} finally{
-				dr.Close();
+				if (dr != null)
+					dr.Close();
 				ser.Cerrar(ref this.sqlc);
 			}
 			
@@ -294,7 +295,8 @@ namespace TalnoTec
 			} catch(Exception e){
 				MessageBox.Show(e.ToString());
 			} finally{
-				dr.Close();
+				if (dr != null)
+					dr.Close();
 				ser.Cerrar(ref this.sqlc);
 			}
 			

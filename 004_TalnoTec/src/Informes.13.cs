@@ -169,7 +169,8 @@ namespace TalnoTec
             }
             finally
             {
-                dr.Close();
+                if (dr != null)
+                    dr.Close();
                 ser.Cerrar(ref sqlc);
             }
             return ds;

@@ -246,4 +246,23 @@ Public Class Informes2Pruebas
         Assert.Empty(ds.Tables("Cabecera").Rows)
     End Sub
 
+    <Fact>
+    Public Sub UnaFechaMalEscritaEnUnObjetoNuevoMuestraElErrorYDevuelveElInformeVacio()
+        Const Fecha As String = " BETWEEN '31/02/2024' AND '30/04/2024'"
+        Dim informes As New List(Of Func(Of DataSet)) From {
+            Function() Nuevo().infRangoClienteSinMovimiento("C1", "C4", "1", "1", "1", "1", "1", "1", "31/02/2024", "31/05/2024",
+                " AND CL.CODEMPRESA = 1", "NUMCLIENTE"),
+            Function() Nuevo().infControlCargaOrdenProduccion("1", "1", "OP", "OP", "1", "99", "PR1", "PR1", "01/03/2024", "31/03/2024",
+                1, "GUARANIES", "1", 0, " AND OP.FECHAOP" & Fecha),
+            Function() Nuevo().InfMovimientoProduccion(2, "DOLARES", "5000", 2, "1", "1", "OP", "OP", "PR1", "PR1", "P003", "P004",
+                "01/03/2024", "31/03/2024", " AND OP.FECHAOP" & Fecha)}
+        For Each informe In informes
+            Dim mostrado As Boolean
+            Dim ds = Servidor.CerrandoMensaje(informe, mostrado)
+            Assert.True(mostrado)
+            Assert.Empty(ds.Tables("Detalle").Rows)
+            Assert.Empty(ds.Tables("Cabecera").Rows)
+        Next
+    End Sub
+
 End Class
