@@ -650,7 +650,7 @@ Public Class Traductor
             If x Is Nothing Then Continue For
             Dim t = TipoDe(x)
             If t Is Nothing Then Continue For
-            If t.Clase = ClaseTipo.Decimal Then escala = Math.Max(escala, t.Escala)
+            If t.Clase = ClaseTipo.Decimal Then escala = If(escala = -2 OrElse t.Escala = -2, -2, Math.Max(escala, t.Escala)) ' -2: a division's scale
             If mejor Is Nothing OrElse Precedencia(t) > Precedencia(mejor) Then mejor = t
         Next
         If mejor IsNot Nothing AndAlso mejor.Clase = ClaseTipo.Decimal AndAlso escala <> mejor.Escala Then

@@ -58,6 +58,16 @@ Public Class Informes2Pruebas
     End Sub
 
     <Fact>
+    Public Sub LibroIvaVentasMensualConUnImporteQueNoSeDivideExacto()
+        ' Sale 7: 20 USD at 7000 = 140000 Gs at 10%, taxed 140000 / 1.1 = 127272.7..., VAT 12727.2...
+        Dim informes As New TalnoTec.Informes With {.empCodigo = 2, .empDescripcion = "OTRA EMPRESA"}
+        Dim ds = informes.infResumenVentasIVAMensual("1", "1", "C3", "C3", "01/06/2024", "30/06/2024", "GS", "USD", 1, "GS", "GUARANIES",
+            1D, 0, " AND V.FECHAVENTA BETWEEN '01/06/2024' AND '30/06/2024'", "FC", "FCR", 1, 0, "", "", "P001", "P006", 1)
+        Assert.Equal({"junio|4.1.1|VENTAS|140000|127273|12727"},
+                     Filas(ds, "Detalle", "Campo1", "Campo3", "Campo4", "Numero5", "Numero6", "Numero7"))
+    End Sub
+
+    <Fact>
     Public Sub LibroIvaComprasDeLasTresFuentes()
         Dim ds = Nuevo().infResumenComprasIVA("1", "1", "PR1", "PR2", "01/03/2024", "30/04/2024", "GS", "USD", 1, "GS", "GUARANIES",
             1D, 0, " AND C.FECHACOMPRA BETWEEN '01/03/2024' AND '30/04/2024'", "FCO", "FCO", 2)
