@@ -195,10 +195,11 @@ Partial Public Class Ventas
 
             sql = ""
             ' All stock updates go in one batch with numbered parameters. For two rows the batch
-            ' uses @cant0, @codproducto0, @cant1 and @codproducto1, and all of them share
-            ' @codsucursal. SQL Server accepts at most 2100 parameters, which caps this at 1049
-            ' rows. An empty detalles leaves CommandText empty, so ExecuteNonQuery throws and the
-            ' transaction rolls back.
+            ' uses @cant0, @codproducto0, @nrorollo0, @cant1, @codproducto1 and @nrorollo1, and all
+            ' of them share @codsucursal. Each row gives its quantity back to its own roll. SQL
+            ' Server accepts at most 2100 parameters, which caps this at 699 rows. An empty
+            ' detalles leaves CommandText empty, so ExecuteNonQuery throws and the transaction
+            ' rolls back.
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@codsucursal", codigo_sucursal)
             Dim i As Integer
@@ -211,9 +212,10 @@ Partial Public Class Ventas
                 sql = sql & " " & vbNewLine & _
                 "UPDATE PRODUCTOSUCURSAL SET CANTIDAD = CANTIDAD + @cant" & i & " " & vbNewLine & _
                 "WHERE CODSUCURSAL = @codsucursal " & vbNewLine & _
-                "AND CODPRODUCTO = @codproducto" & i & " " & vbNewLine
+                "AND CODPRODUCTO = @codproducto" & i & " AND NROROLLO = @nrorollo" & i & " " & vbNewLine
                 cmd.Parameters.AddWithValue("@cant" & i, Decimal.Parse(cant, CultureInfo.InvariantCulture))
                 cmd.Parameters.AddWithValue("@codproducto" & i, detalles.Rows(i).Item("Codproducto"))
+                cmd.Parameters.AddWithValue("@nrorollo" & i, detalles.Rows(i).Item("NroRollo"))
             Next
             cmd.CommandText = sql
             cmd.ExecuteNonQuery()

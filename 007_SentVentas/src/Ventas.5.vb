@@ -44,6 +44,7 @@ Partial Public Class Ventas
             dtant.Columns.Add(lin)
             dtant.Columns.Add(cant)
             dtant.Columns.Add(codprod)
+            dtant.Columns.Add("NroRollo")
             Dim fila As DataRow
             Dim i As Integer
             Dim nPos As Integer
@@ -56,20 +57,22 @@ Partial Public Class Ventas
                 dtant.Rows.Add(fila)
                 dtant.Rows(i - 1)("Codproducto") = dr.Item("Codproducto")
                 dtant.Rows(i - 1)("Cantidad") = dr.Item("Cantidadventa")
+                dtant.Rows(i - 1)("NroRollo") = dr.Item("NroRollo")
             End While
             dr.Close()
             nPos = dtant.Rows.Count - 1
             For i = 0 To nPos
                 sql = ""
-                ' Adds each old quantity back to the branch given by codSucursal. This undoes the
-                ' stock movement of the lines about to be deleted.
+                ' Adds each old quantity back to its roll in the branch given by codSucursal. This
+                ' undoes the stock movement of the lines about to be deleted.
                 sql = "UPDATE PRODUCTOSUCURSAL SET CANTIDAD = CANTIDAD + @CANTIDAD " & vbCrLf &
-                "WHERE CODSUCURSAL = " & codSucursal & " AND CODPRODUCTO = @CODPRODUCTO"
+                "WHERE CODSUCURSAL = " & codSucursal & " AND CODPRODUCTO = @CODPRODUCTO AND NROROLLO = @NROROLLO"
                 cmd.CommandText = sql
                 cmd.Parameters.Clear()
                 ' Only the comma is turned into a period here. The value is passed as text.
                 cmd.Parameters.AddWithValue("@CANTIDAD", Reemplazar(dtant.Rows(i)("Cantidad"), ",", "."))
                 cmd.Parameters.AddWithValue("@CODPRODUCTO", dtant.Rows(i)("Codproducto"))
+                cmd.Parameters.AddWithValue("@NROROLLO", dtant.Rows(i)("NroRollo"))
                 cmd.ExecuteNonQuery()
             Next
             cmd.Parameters.Clear()
@@ -168,7 +171,7 @@ Partial Public Class Ventas
                 sql = ""
                 sql = "INSERT INTO VENTASDETALLE(CODPRODUCTO, CODVENTA, CODMONEDA, CANTIDADVENTA, " & vbCrLf &
                 "PRECIOVENTABRUTO, PRECIOVENTANETO, PRECIOVENTALISTA, COSTOPROMEDIO, " & vbCrLf &
-                "COSTOULTIMO, IVA, [DESC], PORCENCOMI, LINEANUMERO) " & vbCrLf &
+                "COSTOULTIMO, IVA, [DESC], PORCENCOMI, NROROLLO, LINEANUMERO) " & vbCrLf &
                 "VALUES (@CODPRODUCTO, " & cod_venta & ", " & vbCrLf &
                 "@CODMONEDA, " & vbCrLf &
                 "@CANTIDADVENTA, " & vbCrLf &
@@ -179,7 +182,7 @@ Partial Public Class Ventas
                 "@COSTOULTIMO, " & vbCrLf &
                 "@IVA, " & vbCrLf &
                 "@DESC, " & vbCrLf &
-                "@PORCENCOMI, " & i & " + 1) "
+                "@PORCENCOMI, @NROROLLO, " & i & " + 1) "
                 cmd.CommandText = sql
                 cmd.Parameters.Clear()
                 cmd.Parameters.AddWithValue("@CODPRODUCTO", detalles.Rows(i).Item("Codproducto"))
@@ -193,6 +196,7 @@ Partial Public Class Ventas
                 cmd.Parameters.AddWithValue("@IVA", iva)
                 cmd.Parameters.AddWithValue("@DESC", [desc])
                 cmd.Parameters.AddWithValue("@PORCENCOMI", porcento)
+                cmd.Parameters.AddWithValue("@NROROLLO", detalles.Rows(i).Item("NroRollo"))
                 cmd.ExecuteNonQuery()
             Next
             cmd.Parameters.Clear()
@@ -213,7 +217,7 @@ Partial Public Class Ventas
                     cmd.Parameters.AddWithValue("@NROROLLO", detalles.Rows(i).Item("nrorollo"))
                     ' @CANTIDAD is unused by this SELECT. It is added now because the INSERT or
                     ' UPDATE below runs with this same parameter collection.
-                    cmd.Parameters.AddWithValue("@CANTIDAD", Reemplazar(detalles.Rows(i).Item("Cantidad"), ",", "."))
+                    cmd.Parameters.AddWithValue("@CANTIDAD", Reemplazar(Reemplazar(detalles.Rows(i).Item("Cantidad"), ".", ""), ",", "."))
                     dr = cmd.ExecuteReader
                     Dim existepr As Integer = 0
                     Try
@@ -230,15 +234,15 @@ Partial Public Class Ventas
 
                     If existepr = 0 Then
                         sql = ""
-                        ' A product with no stock row in this branch starts with a negative
+                        ' A roll with no stock row in this branch starts with a negative
                         ' quantity, minus the quantity sold. STOCKINICIAL starts at 0.
-                        sql = "INSERT INTO PRODUCTOSUCURSAL(CODPRODUCTO, CODSUCURSAL, CANTIDAD, STOCKINICIAL, ULTIMOINVENTARIO, FECGRA) " & vbCrLf &
-                    "VALUES (@CODPRODUCTO, " & codSucursal & ", @CANTIDAD *-1, 0, '" & fechaVenta & "', '" & strFecha & "')"
+                        sql = "INSERT INTO PRODUCTOSUCURSAL(CODPRODUCTO, CODSUCURSAL, NROROLLO, CANTIDAD, STOCKINICIAL, ULTIMOINVENTARIO, FECGRA) " & vbCrLf &
+                    "VALUES (@CODPRODUCTO, " & codSucursal & ", @NROROLLO, @CANTIDAD *-1, 0, '" & fechaVenta & "', '" & strFecha & "')"
 
                     Else
                         sql = ""
                         sql = "UPDATE PRODUCTOSUCURSAL SET CANTIDAD = CANTIDAD - @CANTIDAD " & vbCrLf &
-                        "WHERE CODSUCURSAL = " & codSucursal & " AND CODPRODUCTO = @CODPRODUCTO"
+                        "WHERE CODSUCURSAL = " & codSucursal & " AND CODPRODUCTO = @CODPRODUCTO AND NROROLLO = @NROROLLO"
                     End If
                     cmd.CommandText = sql
                     cmd.ExecuteNonQuery()

@@ -239,6 +239,30 @@ Public Class VentasEscrituraPruebas
     End Sub
 
     <Fact>
+    Public Sub AnularYModificarMuevenSoloElRolloDeCadaLinea()
+        Producto(s, 58, 1, 2500)
+        s.Ejecutar("INSERT INTO PRODUCTOSUCURSAL (CODPRODUCTO, CODSUCURSAL, NROROLLO, CANTIDAD) VALUES (58, 1, 2, 4)")
+        Dim rollos = Function() s.Tabla("SELECT CANTIDAD FROM PRODUCTOSUCURSAL WHERE CODPRODUCTO = 58 ORDER BY NROROLLO").Rows.Cast(Of DataRow)().Select(Function(r) r(0)).ToArray()
+        Dim lineas = VentasEscrituraDatos.Lineas()
+        Linea(lineas, 58, 1, "2", "10.000")
+        Dim anulada = Insertar(New Ventas, lineas, total:="20000")
+        Dim mostrado As Boolean
+        Assert.True(Servidor.CerrandoMensaje(Function() New Ventas().Anular(anulada, 1, lineas, Cuotas(), 1, 1, "", 1, "1", "1", "01/08/2025", 1, "", "20.000", 1), mostrado))
+        Igual(Fila(2500D, 4D), rollos())
+
+        ' Changed twice, the second time to a quantity the grid shows with a thousands separator
+        lineas.Rows(0)("cantidad") = "3"
+        Dim cod = Insertar(New Ventas, lineas, total:="30000")
+        lineas.Rows(0)("cantidad") = "5"
+        Assert.True(Modificar(New Ventas, cod, lineas, Cuotas(), 0, "50000"))
+        Igual(Fila(2495D, 4D), rollos())
+        lineas.Rows(0)("cantidad") = "1.200"
+        Assert.True(Modificar(New Ventas, cod, lineas, Cuotas(), 0, "12000000"))
+        Igual(Fila(1300D, 4D), rollos())
+        Igual(Fila(1200D, 1D), s.Tabla("SELECT CANTIDADVENTA, NROROLLO FROM VENTASDETALLE WHERE CODVENTA = @p0", cod).Rows(0).ItemArray)
+    End Sub
+
+    <Fact>
     Public Sub AnularSinLineasYArchivarUnaVentaInexistenteNoHacenNada()
         Producto(s, 55, 1, 10)
         Dim lineas = VentasEscrituraDatos.Lineas()
