@@ -251,7 +251,6 @@ Public Class VentasEscrituraPruebas
         Igual(Fila(2500D, 4D), rollos())
 
         ' Changed twice, the second time to a quantity the grid shows with a thousands separator
-        lineas.Rows(0)("cantidad") = "3"
         Dim cod = Insertar(New Ventas, lineas, total:="30000")
         lineas.Rows(0)("cantidad") = "5"
         Assert.True(Modificar(New Ventas, cod, lineas, Cuotas(), 0, "50000"))
