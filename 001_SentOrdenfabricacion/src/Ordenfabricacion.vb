@@ -112,7 +112,7 @@ Public Class Ordenfabricacion
         Dim codigo_ajuste As Long = 0
         ser.Abrir(sqlc)
         ' The transaction starts before the MAX query, so the code read and both inserts commit or
-        ' roll back together.
+        ' roll back together; its lock hints make a second order wait for this one's commit.
         myTrans = sqlc.BeginTransaction(IsolationLevel.ReadCommitted, "InsertarOrdenFabricacion")
         cmd.Connection = sqlc
         cmd.Transaction = myTrans
@@ -121,7 +121,7 @@ Public Class Ordenfabricacion
             Dim campos As String = ""
             ' ISNULL makes the first order 1 on an empty table. With a highest code of 41, the new
             ' order gets 42.
-            campos = "SELECT ISNULL(MAX(CODORDENFABRICACION),0)+1 FROM ORDENFABRICACION"
+            campos = "SELECT ISNULL(MAX(CODORDENFABRICACION),0)+1 FROM ORDENFABRICACION WITH (UPDLOCK, HOLDLOCK)"
             cmd.CommandText = campos
             codigo_ajuste = cmd.ExecuteScalar
             'INSERTAR EN TABLA ORDENFABRICACION
@@ -559,8 +559,8 @@ Public Class Ordenfabricacion
     End Function
 
     ''' <summary>
-    ''' Returns the company's adjustment codes in the shared dtCodigo. Errors are swallowed, leaving
-    ''' the table empty or partly filled.
+    ''' Returns the company's adjustment codes in the shared dtCodigo. An error is shown in a message,
+    ''' leaving the table empty or partly filled.
     ''' </summary>
     Public Function DsRecorrerCodigo(ByVal codigo_empresa As Long) As DataTable
         ser.Abrir(sqlc)
@@ -573,6 +573,7 @@ Public Class Ordenfabricacion
             da = New SqlDataAdapter(cmd)
             da.Fill(dtCodigo)
         Catch ex As Exception
+            MsgBox(ex.Message)
         Finally
             ser.Cerrar(sqlc)
         End Try
@@ -596,6 +597,7 @@ Public Class Ordenfabricacion
             da = New SqlDataAdapter(cmd)
             da.Fill(dtCodigo)
         Catch ex As Exception
+            MsgBox(ex.Message)
         Finally
             cmd.Parameters.Clear()
             ser.Cerrar(sqlc)
@@ -629,6 +631,7 @@ Public Class Ordenfabricacion
             da = New SqlDataAdapter(cmd)
             da.Fill(dtDescripcion)
         Catch ex As Exception
+            MsgBox(ex.Message)
         Finally
             ser.Cerrar(sqlc)
         End Try
@@ -661,6 +664,7 @@ Public Class Ordenfabricacion
             da = New SqlDataAdapter(cmd)
             da.Fill(dtDescripcion)
         Catch ex As Exception
+            MsgBox(ex.Message)
         Finally
             ser.Cerrar(sqlc)
         End Try
@@ -688,6 +692,7 @@ Public Class Ordenfabricacion
             da = New SqlDataAdapter(cmd)
             da.Fill(dtDetalle)
         Catch ex As Exception
+            MsgBox(ex.Message)
         Finally
             ser.Cerrar(sqlc)
         End Try
@@ -708,6 +713,7 @@ Public Class Ordenfabricacion
             da = New SqlDataAdapter(cmd)
             da.Fill(dtProducto)
         Catch ex As Exception
+            MsgBox(ex.Message)
         Finally
             ser.Cerrar(sqlc)
         End Try
@@ -737,7 +743,7 @@ Public Class Ordenfabricacion
         Catch ex As Exception
             Return CDec(0)
         Finally
-            dr.Close()
+            If dr IsNot Nothing Then dr.Close()
             ser.Cerrar(sqlc)
         End Try
     End Function
@@ -761,6 +767,7 @@ Public Class Ordenfabricacion
             da = New SqlDataAdapter(cmd)
             da.Fill(dtDescripcion)
         Catch ex As Exception
+            MsgBox(ex.Message)
         Finally
             cmd.Parameters.Clear()
             ser.Cerrar(sqlc)

@@ -229,8 +229,9 @@ namespace SentCurvatalle
                 da.Fill(dtCodigo);
 
             }
-            catch (Exception)
+            catch (Exception ex)
             {
+                Microsoft.VisualBasic.Interaction.MsgBox(ex.Message, Microsoft.VisualBasic.MsgBoxStyle.OkOnly, null);
             }
             finally
             {
@@ -258,8 +259,9 @@ namespace SentCurvatalle
                 da = new SqlDataAdapter(cmd);
                 da.Fill(dtDescripcion);
             }
-            catch (Exception)
+            catch (Exception ex)
             {
+                Microsoft.VisualBasic.Interaction.MsgBox(ex.Message, Microsoft.VisualBasic.MsgBoxStyle.OkOnly, null);
             }
             finally
             {

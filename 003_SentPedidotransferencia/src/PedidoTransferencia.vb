@@ -70,9 +70,10 @@ Public Class PedidoTransferencia
             ' NUMAJUSTE and CODCOMPROBANTE exists, it is raised by one. If 150 is requested and
             ' 150 and 151 are taken, 152 is stored and returned as NUMERO. The text must be
             ' numeric because it is assigned to an INTEGER, which drops leading zeros: "0150" is
-            ' stored as 150. CODAJUSTE is MAX + 1, so it is 1 on an empty table. DETPC.ULTIMO is
-            ' set for this IP and codSucursalPertenece, not for codigoSucursal.
-            sql = "DECLARE @EXISTE INTEGER, @CONDICION INTEGER, @NUMEROCOMPROBANTE INTEGER, @NUMORDEN VARCHAR(20), @CODIGO AS NUMERIC(18) SET @CODIGO = (SELECT ISNULL(MAX(CODAJUSTE), 0) + 1 FROM AJUSTE) SET @CONDICION = 10 SET @NUMORDEN = @NUMEROAJUSTE /* (SELECT ISNULL(D.ULTIMO+1,1) AS ULTIMO FROM DETPC D WHERE D.CODEMPRESA = " & codigoEmpresa & " AND D.CODSUCURSAL = " & codSucursalPertenece & " AND D.IP = @IP AND D.CODCOMPROBANTE = " & codigoComprobante & ")*/ WHILE @CONDICION = 10 " & "	BEGIN " & "		SELECT @EXISTE=ISNULL(MAX(CODAJUSTE),0) FROM AJUSTE " & _
+            ' stored as 150. CODAJUSTE is MAX + 1, so it is 1 on an empty table, and its lock hints
+            ' make a second adjustment wait for this one's commit. DETPC.ULTIMO is set for this IP
+            ' and codSucursalPertenece, not for codigoSucursal.
+            sql = "DECLARE @EXISTE INTEGER, @CONDICION INTEGER, @NUMEROCOMPROBANTE INTEGER, @NUMORDEN VARCHAR(20), @CODIGO AS NUMERIC(18) SET @CODIGO = (SELECT ISNULL(MAX(CODAJUSTE), 0) + 1 FROM AJUSTE WITH (UPDLOCK, HOLDLOCK)) SET @CONDICION = 10 SET @NUMORDEN = @NUMEROAJUSTE /* (SELECT ISNULL(D.ULTIMO+1,1) AS ULTIMO FROM DETPC D WHERE D.CODEMPRESA = " & codigoEmpresa & " AND D.CODSUCURSAL = " & codSucursalPertenece & " AND D.IP = @IP AND D.CODCOMPROBANTE = " & codigoComprobante & ")*/ WHILE @CONDICION = 10 " & "	BEGIN " & "		SELECT @EXISTE=ISNULL(MAX(CODAJUSTE),0) FROM AJUSTE " & _
                   "       WHERE NUMAJUSTE = @NUMORDEN AND CODCOMPROBANTE = " & codigoComprobante & " " & "		IF @EXISTE = 0 " & "			BEGIN " & "				SET @NUMEROCOMPROBANTE = @NUMORDEN " & "				SET @CONDICION=20 " & "			END " & "		ELSE " & "			BEGIN " & "				SET @NUMORDEN=@NUMORDEN + 1 " & "			END " & "		END " & _
                   "INSERT INTO AJUSTE(CODAJUSTE, CODMONEDA, CODUSUARIO, CODEMPRESA, CODSUCURSAL, CODCOMPROBANTE, NUMAJUSTE, FECHAAJUSTE, CODCONCEPTO, TIPOAJUSTE, COTIZACION1, COTIZACION2, TOTALCOSTOAJUSTE, FECGRA) " & _
                   " VALUES (@CODIGO," & codigoMoneda & ", " & codigoUsuario & ", " & codigoEmpresa & ", " & codigoSucursal & ", " & codigoComprobante & ",  @NUMEROCOMPROBANTE, @FECHAAJUSTE, " & codConcepto & ", " & tipoAjuste & ", @COTIZACION1, @COTIZACION2, @TOTALCOSTO, GETDATE()) " & _
@@ -717,7 +718,7 @@ Public Class PedidoTransferencia
         Catch
             Return Nothing
         Finally
-            dr.Close()
+            If dr IsNot Nothing Then dr.Close()
             ser.Cerrar(sqlc)
         End Try
 

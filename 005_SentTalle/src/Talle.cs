@@ -238,6 +238,7 @@ namespace SentTalle {
             }
             catch (Exception ex) {
                 ProjectData.SetProjectError(ex);
+                Interaction.MsgBox(ex.Message, MsgBoxStyle.OkOnly, null);
                 ProjectData.ClearProjectError();
             }
             finally {
@@ -267,6 +268,7 @@ namespace SentTalle {
             }
             catch (Exception ex) {
                 ProjectData.SetProjectError(ex);
+                Interaction.MsgBox(ex.Message, MsgBoxStyle.OkOnly, null);
                 ProjectData.ClearProjectError();
             }
             finally {
