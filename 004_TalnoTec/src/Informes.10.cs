@@ -120,6 +120,7 @@ try {
       }
 } catch (Exception ex) {
       Interaction.MsgBox(ex.ToString());
+      ser.Cerrar(ref sqlc);
 }
 
 return ds;
@@ -237,6 +238,7 @@ try {
       }
 } catch (Exception ex) {
       Interaction.MsgBox(ex.ToString());
+      ser.Cerrar(ref sqlc);
 }
 
 return ds;
@@ -263,6 +265,7 @@ sql = " SELECT MAX(SUBSTRING(CONVERT(varchar, V1.FECGRA, 108),1,2)) AS HORA, "
                              + " AND CAST(SUBSTRING(CONVERT(varchar, V.FECGRA, 108),1,2) AS NUMERIC(2)) "
                              + " = MAX(CAST(SUBSTRING(CONVERT(varchar, V1.FECGRA, 108),1,2) AS NUMERIC(2)))), 0)) " 
     + " AS TOTALHORA " + " FROM VENTAS V1 " 
+                       + " WHERE V1.CODEMPRESA = " + empCodigo + " AND V1.ESTADO = 0 "
                        + " GROUP BY CAST(SUBSTRING(CONVERT(varchar, V1.FECGRA, 108),1,2) AS NUMERIC(2))" 
                        + " ORDER BY TOTALHORA DESC ";
 decimal impTotal = 0;
@@ -313,6 +316,7 @@ try {
       }
 } catch (Exception ex) {
       Interaction.MsgBox(ex.ToString());
+      ser.Cerrar(ref sqlc);
 }
 return ds;
 }

@@ -87,11 +87,10 @@ namespace TalnoTec
                 + " AND C.CODEMPRESA = " + empCodigo + " " + condiciones
                 + " ORDER BY NUMCOMPROBANTE, NUMPROVEEDOR, FECHAORDEN, NUMERO ";
  
-            cmd = new SqlCommand(sql, sqlc);
-            dr = cmd.ExecuteReader();
-
             try
             {
+                cmd = new SqlCommand(sql, sqlc);
+                dr = cmd.ExecuteReader();
                 while (dr.Read())
                 {
                     row = ds4.Tables["Detalle"].NewRow();
@@ -156,7 +155,8 @@ namespace TalnoTec
             }
             finally
             {
-                dr.Close();
+                if (dr != null)
+                    dr.Close();
                 ser.Cerrar(ref sqlc);
             }
             return ds4;
@@ -248,6 +248,7 @@ namespace TalnoTec
             catch (Exception ex)
             {
                 MessageBox.Show(ex.ToString());
+                ser.Cerrar(ref sqlc);
             }
             return ds;
         }
@@ -322,6 +323,7 @@ namespace TalnoTec
              catch (Exception ex)
              {
                  MessageBox.Show(ex.ToString());
+                 ser.Cerrar(ref sqlc);
              }
              return ds;
         }

@@ -80,7 +80,8 @@ namespace TalnoTec
             }
             finally
             {
-                dr.Close();
+                if (dr != null)
+                    dr.Close();
                 ser.Cerrar(ref sqlc);
             }
             return ds;
@@ -211,7 +212,7 @@ namespace TalnoTec
                     row["Campo2"] = dr["DESSUCURSAL"];
                     row["Campo3"] = dr["FECHA"];
                     row["Campo5"] = dr["DESCOMPROBANTE"];
-                    row["Campo6"] = dr["NUMERO"];
+                    row["Campo6"] = dr["NUMCOMPROBANTE"];
                     row["Campo8"] = dr["DESPROVEEDOR"];
                     row["Campo12"] = dr["DESMONEDA"];
                     row["Campo14"] = dr["NUMCOMPROBANTEORDEN"] + " - " + dr["NUMERO"];
@@ -234,7 +235,8 @@ namespace TalnoTec
             }
             finally
             {
-                dr.Close();
+                if (dr != null)
+                    dr.Close();
                 ser.Cerrar(ref sqlc);
             }
             return ds;

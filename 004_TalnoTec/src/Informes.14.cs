@@ -110,7 +110,7 @@ namespace TalnoTec{
                 + " (CASE V.MODALIDADPAGO WHEN 0 THEN 'CONTADO' ELSE 'CREDITO' END) AS MODALIDAD, "
                 + " ISNULL(RTRIM(PL.NUMPLANCUENTA), '0') AS NUMPLANCUENTA, ISNULL(RTRIM(PL.DESPLANCUENTA), 'SIN CUENTA - ' + RTRIM(P.DESPRODUCTO)) AS DESPLANCUENTA, "
                 + " M.CODMONEDA, RTRIM(M.NUMMONEDA) AS NUMMONEDA, RTRIM(M.DESMONEDA) AS DESMONEDA, V.COTIZACION1 AS COTIZACION, "
-                + " ISNULL((CASE WHEN (I.PORCENTAJEIVA = 0) THEN "
+                + " ISNULL((CASE WHEN (I.PORCENTAJEIVA = 0) OR (ISNULL(CL.CLIENTEEXENTO,0) <> 0) THEN "
                 + " ((VD.PRECIOVENTABRUTO  - (VD.PRECIOVENTABRUTO * VD.[DESC] / 100))* VD.CANTIDADVENTA) ELSE 0 END), 0) AS EXENTA, "
                 + " ISNULL((CASE WHEN (I.PORCENTAJEIVA = 5) AND (ISNULL(CL.CLIENTEEXENTO,0) = 0) THEN "
                 + " ((VD.PRECIOVENTABRUTO  - (VD.PRECIOVENTABRUTO * VD.[DESC] / 100))* VD.CANTIDADVENTA) ELSE 0 END), 0) AS GRAVADA5, "
@@ -148,12 +148,10 @@ namespace TalnoTec{
                 sql += " ORDER BY FECHAORDEN, NUMCLIENTEORDEN, CODIGOBARRA";
             }
               
-            cmd = new SqlCommand(sql, sqlc);
-            
-            dr = cmd.ExecuteReader();
             try
             {
-               
+                cmd = new SqlCommand(sql, sqlc);
+                dr = cmd.ExecuteReader();
                 while (dr.Read())
                 {
                     row = ds.Tables["Detalle"].NewRow();
@@ -248,7 +246,8 @@ namespace TalnoTec{
             }
             finally
             {
-                dr.Close();
+                if (dr != null)
+                    dr.Close();
                 ser.Cerrar(ref sqlc);
             }
             return ds;

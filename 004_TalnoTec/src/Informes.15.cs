@@ -30,7 +30,7 @@ namespace TalnoTec
                   " ISNULL(RTRIM(PL.NUMPLANCUENTA), '0') AS NUMPLANCUENTA, " +
                   " ISNULL(RTRIM(PL.DESPLANCUENTA), 'SIN CUENTA - ' + RTRIM(P.DESPRODUCTO)) AS DESPLANCUENTA, " +
                   " M.CODMONEDA, RTRIM(M.NUMMONEDA) AS NUMMONEDA, RTRIM(M.DESMONEDA) AS DESMONEDA, V.COTIZACION1 AS COTIZACION, " +
-                  " ISNULL((CASE WHEN (I.PORCENTAJEIVA = 0) THEN " +
+                  " ISNULL((CASE WHEN (I.PORCENTAJEIVA = 0) OR (ISNULL(CL.CLIENTEEXENTO,0) <> 0) THEN " +
                   " ((VD.PRECIOVENTABRUTO - (VD.PRECIOVENTABRUTO * VD.[DESC] / 100)) * VD.CANTIDADVENTA) ELSE 0 END), 0) AS EXENTA, " +
                   " ISNULL((CASE WHEN (I.PORCENTAJEIVA = 5) AND (ISNULL(CL.CLIENTEEXENTO,0) = 0) THEN " +
                   " ((VD.PRECIOVENTABRUTO " +
@@ -69,11 +69,10 @@ namespace TalnoTec
             else if ( grupo == 1 ) sql += " ORDER BY MES, NUMPLANCUENTA, CODIGOBARRA";
             else  sql += " ORDER BY MES, NUMCLIENTEORDEN, CODIGOBARRA";
 
-            cmd = new SqlCommand(sql, sqlc);
-            dr = cmd.ExecuteReader();
-
             try
             {
+                cmd = new SqlCommand(sql, sqlc);
+                dr = cmd.ExecuteReader();
                 while (dr.Read())
                 {
                     row = ds.Tables["Detalle"].NewRow();
@@ -168,7 +167,8 @@ namespace TalnoTec
             }
             finally
             {
-                dr.Close();
+                if (dr != null)
+                    dr.Close();
                 ser.Cerrar(ref sqlc);
             }
              
@@ -293,6 +293,7 @@ namespace TalnoTec
                 Exception excepcion = excep;
                 Interaction.MsgBox(excepcion.ToString(), MsgBoxStyle.OkOnly, null);
                 ProjectData.ClearProjectError();
+                ser.Cerrar(ref sqlc);
             }
             return ds;
         }

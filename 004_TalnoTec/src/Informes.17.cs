@@ -94,6 +94,7 @@ public DataSet InfComisionPorProductoResumen_ANTES(long codMoneda, string moneda
             "INNER JOIN SUCURSAL S ON V.CODSUCURSAL = S.CODSUCURSAL " +
             "INNER JOIN MONEDA M ON V.CODMONEDA = M.CODMONEDA " +
             " WHERE V.MODALIDADPAGO = 1 And V.ESTADO <> 1 And FC.SALDOCUOTA = 0 " +
+            "AND V.CODVENTA NOT IN (SELECT CODVENTA FROM FACTURACOBRAR WHERE SALDOCUOTA > 0) " +
             "AND CO.FECHACOBRO BETWEEN CAST( @FECHA1 AS DATETIME) AND CAST( @FECHA2 " +
             "  AS DATETIME) " +
             "AND V.FECHAVENTA BETWEEN CAST( @FECHA1 AS DATETIME) AND CAST( @FECHA2 " +
@@ -368,6 +369,7 @@ public DataSet InfComisionPorProductoResumen_ANTES(long codMoneda, string moneda
             "INNER JOIN SUCURSAL S ON V.CODSUCURSAL = S.CODSUCURSAL " +
             "INNER JOIN MONEDA M ON V.CODMONEDA = M.CODMONEDA " +
             " WHERE V.MODALIDADPAGO = 1 And V.ESTADO <> 1 And FC.SALDOCUOTA = 0 " +
+            "AND V.CODVENTA NOT IN (SELECT CODVENTA FROM FACTURACOBRAR WHERE SALDOCUOTA > 0) " +
             "AND CO.FECHACOBRO BETWEEN CAST( @FECHA1 AS DATETIME) AND CAST( @FECHA2 " +
             "  AS DATETIME) " +
             "AND V.FECHAVENTA BETWEEN CAST( @FECHA1 AS DATETIME) AND CAST( @FECHA2 " +
@@ -586,6 +588,7 @@ public DataSet InfComisionPorProductoResumen_ANTES(long codMoneda, string moneda
         catch (Exception ex) 
         {
             Interaction.MsgBox (ex.ToString(), MsgBoxStyle.OkOnly); 
+            ser.Cerrar(ref sqlc);
         } 
         return ds;
     }

@@ -119,6 +119,7 @@ namespace TalnoTec
                 }
             } catch (Exception f) {
                 Interaction.MsgBox(f.ToString(), MsgBoxStyle.OkOnly);
+                ser.Cerrar(ref sqlc);
             }
             return ds;
 		}

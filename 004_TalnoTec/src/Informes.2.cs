@@ -124,7 +124,7 @@ namespace TalnoTec
             {
                 Interaction.MsgBox(ex.ToString(), MsgBoxStyle.OkOnly, null);
             }
-            finally { }
+            finally { ser.Cerrar(ref sqlc); }
 
             return ds;
         }
@@ -237,7 +237,7 @@ namespace TalnoTec
             {
                 Interaction.MsgBox(ex.ToString(), MsgBoxStyle.OkOnly, null);
             }
-            finally { }
+            finally { ser.Cerrar(ref sqlc); }
 
             return ds;
         }

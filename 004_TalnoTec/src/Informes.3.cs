@@ -89,6 +89,7 @@ namespace TalnoTec
             }
             finally
             {
+                ser.Cerrar(ref sqlc);
             }
             return ds;
         }
@@ -169,6 +170,7 @@ namespace TalnoTec
             }
             finally
             {
+                ser.Cerrar(ref sqlc);
             }
             return ds;
         }

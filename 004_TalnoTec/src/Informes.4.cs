@@ -375,6 +375,7 @@ namespace TalnoTec
             }
             finally
             {
+                ser.Cerrar(ref sqlc);
             }
 			
             return ds;

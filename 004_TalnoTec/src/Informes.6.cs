@@ -105,6 +105,7 @@ namespace TalnoTec
                 Exception ex = ex2;
                 Interaction.MsgBox("Error\r\n" + ex.Message);
                 ProjectData.ClearProjectError();
+                ser.Cerrar(ref sqlc);
             }
 
             return ds;
@@ -210,6 +211,7 @@ namespace TalnoTec
                 Exception ex = ex2;
                 Interaction.MsgBox("Error\r\n" + ex.Message);
                 ProjectData.ClearProjectError();
+                ser.Cerrar(ref sqlc);
             }
             return ds;
         }

@@ -186,6 +186,7 @@ namespace TalnoTec
             catch (Exception ex)
             {
                 Interaction.MsgBox(ex.ToString(), MsgBoxStyle.OkOnly);
+                ser.Cerrar(ref sqlc);
             }
             return ds;
         }//Fin función Facturas

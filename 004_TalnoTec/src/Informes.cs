@@ -88,6 +88,7 @@ namespace TalnoTec
                 }
                 catch (Exception ex)
                 {
+                    Microsoft.VisualBasic.Interaction.MsgBox(ex.ToString());
                 }
                 finally
                 {
@@ -98,6 +99,7 @@ namespace TalnoTec
             }
             finally
             {
+                ser.Cerrar(ref sqlc);
             }
             return ds;
         }

@@ -258,6 +258,15 @@ Public Class Informes1Pruebas
         Assert.Empty(ds.Tables("Cabecera").Rows)
     End Sub
 
+    <Fact>
+    Public Sub TransferenciaImpresaQueNoSePuedeLeerMuestraElError()
+        ' the transfer without a number can't be read into the header: the error is shown, not dropped
+        Dim mostrado As Boolean
+        Dim ds = Servidor.CerrandoMensaje(Function() NuevoInforme().ImpTransferencia(2, 0), mostrado)
+        Assert.True(mostrado)
+        Assert.Empty(ds.Tables("Cabecera").Rows)
+    End Sub
+
     Private Shared Function Stock(inf As TalnoTec.Informes, hasta As String, mostrarCero As Boolean) As DataSet
         Return inf.InfStockValorizadoConOpciones(hasta, "CENTRAL", "DEPOSITO", "ROPA", "ROPA", "CABALLERO", "CABALLERO", "VESTIR", "VESTIR",
                                                  "CAMISA", "PANTALON", "UNIDAD", "UNIDAD", "MERCADERIAS", "MERCADERIAS", "", "", "", "", "", "",

@@ -68,6 +68,36 @@ Public Class Informes2Pruebas
     End Sub
 
     <Fact>
+    Public Sub LibroIvaVentasConUnClienteExentoLlevaSusLineasAExentas()
+        ' Sale 8 of company 2: the exempt client's items at 10% and 5% are exempt amounts, not lost
+        Dim informes As New TalnoTec.Informes With {.empCodigo = 2, .empDescripcion = "OTRA EMPRESA"}
+        Const Julio As String = " AND V.FECHAVENTA BETWEEN '01/07/2024' AND '31/07/2024'"
+        Dim ds = informes.infResumenVentasIVADiario("1", "1", "C5", "C5", "01/07/2024", "31/07/2024", "GS", "GS", 1, "GS", "GUARANIES",
+            1D, 0, Julio, "FCR", "FCR", 2, 0, "", "", "P001", "P006", 2)
+        Dim columnas = {"Numero1", "Numero2", "Numero3", "Numero4", "Numero5", "Numero6", "Numero7"}
+        Assert.Equal({"10/07/2024|C5|P001|110000|0|0|0|0|0|0", "10/07/2024|C5|P002|52500|0|0|0|0|0|0"},
+                     Filas(ds, "Detalle", {"Campo1", "Campo3", "Campo5"}.Concat(columnas).ToArray()))
+        ds = informes.infResumenVentasIVAMensual("1", "1", "C5", "C5", "01/07/2024", "31/07/2024", "GS", "GS", 1, "GS", "GUARANIES",
+            1D, 0, Julio, "FCR", "FCR", 2, 0, "", "", "P001", "P006", 1)
+        Assert.Equal({"julio|0|52500|0|0|0|0|0|0", "julio|4.1.1|110000|0|0|0|0|0|0"},
+                     Filas(ds, "Detalle", {"Campo1", "Campo3"}.Concat(columnas).ToArray()))
+    End Sub
+
+    <Fact>
+    Public Sub LibroIvaDiarioConUnaFechaMalEscritaMuestraElErrorYCierraLaConexion()
+        Dim informes = Nuevo()
+        Dim mostrado As Boolean
+        Dim ds = Servidor.CerrandoMensaje(
+            Function() informes.infResumenVentasIVADiario("1", "1", "C1", "C4", "01/03/2024", "30/04/2024", "GS", "USD", 1, "GS", "GUARANIES",
+                1D, 0, " AND V.FECHAVENTA BETWEEN '31/02/2024' AND '30/04/2024'", "FC", "FCR", 0, 1, "", "", "P001", "P006", 0), mostrado)
+        Assert.True(mostrado)
+        Assert.Empty(ds.Tables("Detalle").Rows)
+        Assert.Empty(ds.Tables("Cabecera").Rows)
+        Dim conexion = GetType(TalnoTec.Informes).GetField("sqlc", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        Assert.Equal(ConnectionState.Closed, CType(conexion.GetValue(informes), SqlConnection).State)
+    End Sub
+
+    <Fact>
     Public Sub LibroIvaComprasDeLasTresFuentes()
         Dim ds = Nuevo().infResumenComprasIVA("1", "1", "PR1", "PR2", "01/03/2024", "30/04/2024", "GS", "USD", 1, "GS", "GUARANIES",
             1D, 0, " AND C.FECHACOMPRA BETWEEN '01/03/2024' AND '30/04/2024'", "FCO", "FCO", 2)
@@ -161,7 +191,7 @@ Public Class Informes2Pruebas
     <Fact>
     Public Sub IngresosDeProduccionImpresoYPorMes()
         Dim ds = Nuevo().ImpIngresoProducto(1, 0)
-        Assert.Equal({"INGRESO PRODUCCION|50|OP - 50|P001|10|31000|310000", "INGRESO PRODUCCION|50|OP - 50|P002|5|41000|205000"},
+        Assert.Equal({"INGRESO PRODUCCION|70|OP - 50|P001|10|31000|310000", "INGRESO PRODUCCION|70|OP - 50|P002|5|41000|205000"},
                      Filas(ds, "Detalle", "Campo5", "Campo6", "Campo14", "Campo15", "Numero6", "Numero7", "Numero8").OrderBy(Function(f) f))
 
         Const Filtro As String = " AND IP.FECHACOMPROBANTE BETWEEN '01/03/2024' AND '30/04/2024'"
@@ -237,6 +267,16 @@ Public Class Informes2Pruebas
     Public Sub ComisionTipoCeroSoloCobradasYTipoUnoSoloPendientes()
         Assert.Equal({"001-0002|C", "001-0001|C"}, Filas(Comision(0), "Detalle", "Campo18", "Campo5"))
         Assert.Equal({"001-0006|P"}, Filas(Comision(1), "Detalle", "Campo18", "Campo5"))
+    End Sub
+
+    <Fact>
+    Public Sub ComisionDeUnaFacturaCreditoConUnaCuotaPendienteNoEsCobrada()
+        ' Sale 8 of company 2: one of its two instalments is paid, so it is pending, not collected
+        Dim informes As New TalnoTec.Informes With {.empCodigo = 2, .empDescripcion = "OTRA EMPRESA"}
+        Dim ds = informes.InfComisionPorProductoResumen_ANTES(1, "GUARANIES", "1", 0, "1", "CASA CENTRAL", "1", "CASA CENTRAL",
+            "C5", "EXENTA ONG", "C5", "EXENTA ONG", "FCR", "FACTURA CREDITO", "FCR", "FACTURA CREDITO", "1", "999",
+            "GS", "GUARANIES", "GS", "GUARANIES", "01/07/2024", "31/07/2024", " AND S.CODSUCURSAL = 1", 1, 2, "GS")
+        Assert.Equal({"001-0008|P"}, Filas(ds, "Detalle", "Campo18", "Campo5"))
     End Sub
 
     Private Shared Function Comision(tipo As Byte) As DataSet
