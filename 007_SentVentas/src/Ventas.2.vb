@@ -67,14 +67,14 @@ Partial Public Class Ventas
              "@NUMSUCURSAL AS CHAR(3), " & vbCrLf & vbCrLf & _
              "@NROTIMBRADO AS CHAR(3) " & vbCrLf & vbCrLf & _
              "SET @NUMSUCURSAL = @pNumSucursal " & vbCrLf & vbCrLf & _
-              "SET @CODVENTA = (SELECT ISNULL(MAX(CODVENTA),0)+1 FROM VENTAS) " & vbCrLf & _
+              "SET @CODVENTA = (SELECT ISNULL(MAX(CODVENTA),0)+1 FROM VENTAS WITH (UPDLOCK, HOLDLOCK)) " & vbCrLf & _
              "SET @CONDICION = 10 " & vbCrLf & vbCrLf & _
              "SET @NROTIMBRADO = @pNroTimbrado " & vbCrLf & vbCrLf & _
-           "SET @NUMORDEN = (SELECT ISNULL(D.ULTIMO + 1,1) AS ULTIMO FROM DETPC D " & vbCrLf & vbCrLf & _
+           "SET @NUMORDEN = ISNULL((SELECT D.ULTIMO + 1 AS ULTIMO FROM DETPC D " & vbCrLf & vbCrLf & _
            "WHERE D.CODEMPRESA = " & codEmpresa & " " & vbCrLf & vbCrLf & _
            "AND D.CODSUCURSAL = " & codSucursal & " " & vbCrLf & vbCrLf & _
            "AND D.IP = @pIp " & vbCrLf & vbCrLf & _
-           "AND D.CODCOMPROBANTE = " & codCompro & ") " & vbCrLf & vbCrLf & _
+           "AND D.CODCOMPROBANTE = " & codCompro & "), 1) " & vbCrLf & vbCrLf & _
             "WHILE @CONDICION = 10 " & vbCrLf & vbCrLf & _
             "	BEGIN " & vbCrLf & vbCrLf & _
             "       SET @NUMEROCOMPROBANTE1 = @NUMSUCURSAL + @NROTIMBRADO + REPLICATE('0', 7 - LEN(@NUMORDEN)) + RTRIM(@NUMORDEN) " & vbCrLf & vbCrLf & _
@@ -99,16 +99,17 @@ Partial Public Class Ventas
              "COMISIONPROFESIONAL, CODCLIENTEPROFESIONAL, CODRUTA, CODCONDICION, CODLISTA, CODCHOFER, PROMEDIOCOMISION, CODPEDIDO, ENTREGADO, CUOTAS) " & vbCrLf & _
             " VALUES (@CODVENTA, " & codMoneda & ", " & codUsuario & ", " & vbCrLf & _
              "" & codEmpresa & ", " & codSucursal & ", " & codCliente & ", " & vbCrLf & _
-             "" & codComprobante & ", @NUMEROCOMPROBANTE1, @NUMORDEN, '" & fechaVenta & "', " & vbCrLf & _
-             "" & porcendescuento & ", " & codvendedor & ", " & tipoVenta & ", " & vbCrLf & _
-              "" & cotizacion1 & ", " & cotizacion2 & ", @pModalidad, " & vbCrLf & _
-             "" & total_exenta & ", " & total_gravada & ", " & vbCrLf & _
-        "" & total_iva & ", " & vbCrLf & _
-        "" & total_descuento & ", " & estado & ", GETDATE(), " & vbCrLf & _
-        "" & tipoprecio & ", @pDirEnvio, " & comisionprofesional & ", " & codClienteprofesional & ", " & codruta & ", " & codcondicion & ", " & codlista & ", " & codchofer & ", " & promedioComision & ", " & codPedido & ", " & entregado & ", " & cuotas & ") " & vbCrLf & _
+             "" & codComprobante & ", @NUMEROCOMPROBANTE1, @NUMORDEN, @pFechaVenta, " & vbCrLf & _
+             "@pPorcenDescuento, " & codvendedor & ", @pTipoVenta, " & vbCrLf & _
+              "@pCotizacion1, @pCotizacion2, @pModalidad, " & vbCrLf & _
+             "@pTotalExenta, @pTotalGravada, " & vbCrLf & _
+        "@pTotalIva, " & vbCrLf & _
+        "@pTotalDescuento, " & estado & ", GETDATE(), " & vbCrLf & _
+        "" & tipoprecio & ", @pDirEnvio, @pComisionProfesional, @pCodClienteProfesional, " & codruta & ", " & codcondicion & ", " & codlista & ", " & codchofer & ", @pPromedioComision, @pCodPedido, " & entregado & ", @pCuotas) " & vbCrLf & _
         "UPDATE DETPC SET ULTIMO =  @NUMORDEN " & vbCrLf & _
           "WHERE IP = @pIp AND CODEMPRESA = " & codEmpresa & " " & vbCrLf & _
           "AND CODSUCURSAL = " & codSucursal & " AND CODCOMPROBANTE = " & codCompro & " " & vbCrLf & _
+          "IF @@ROWCOUNT = 0 INSERT INTO DETPC(IP, CODEMPRESA, CODSUCURSAL, CODCOMPROBANTE, ULTIMO) VALUES (@pIp, " & codEmpresa & ", " & codSucursal & ", " & codCompro & ", @NUMORDEN) " & vbCrLf & _
           "SELECT @CODVENTA AS CODIGO, @NUMEROCOMPROBANTE AS NUMERO "
 
 
@@ -119,6 +120,20 @@ Partial Public Class Ventas
             cmd.Parameters.AddWithValue("@pIp", codigo_ip)
             cmd.Parameters.AddWithValue("@pModalidad", modalidad)
             cmd.Parameters.AddWithValue("@pDirEnvio", direnvio)
+            cmd.Parameters.AddWithValue("@pFechaVenta", fechaVenta)
+            cmd.Parameters.AddWithValue("@pPorcenDescuento", porcendescuento)
+            cmd.Parameters.AddWithValue("@pTipoVenta", tipoVenta)
+            cmd.Parameters.AddWithValue("@pCotizacion1", cotizacion1)
+            cmd.Parameters.AddWithValue("@pCotizacion2", cotizacion2)
+            cmd.Parameters.AddWithValue("@pTotalExenta", total_exenta)
+            cmd.Parameters.AddWithValue("@pTotalGravada", total_gravada)
+            cmd.Parameters.AddWithValue("@pTotalIva", total_iva)
+            cmd.Parameters.AddWithValue("@pTotalDescuento", total_descuento)
+            cmd.Parameters.AddWithValue("@pComisionProfesional", comisionprofesional)
+            cmd.Parameters.AddWithValue("@pCodClienteProfesional", ValorONulo(codClienteprofesional))
+            cmd.Parameters.AddWithValue("@pPromedioComision", promedioComision)
+            cmd.Parameters.AddWithValue("@pCodPedido", ValorONulo(codPedido))
+            cmd.Parameters.AddWithValue("@pCuotas", cuotas)
             dr = cmd.ExecuteReader
 
             If dr.HasRows Then
@@ -167,16 +182,16 @@ Partial Public Class Ventas
                 sql = "INSERT INTO VENTASDETALLE(CODPRODUCTO, CODVENTA, CODMONEDA, CANTIDADVENTA, " & vbCrLf & _
                 "PRECIOVENTABRUTO, PRECIOVENTANETO, PRECIOVENTALISTA, COSTOPROMEDIO, " & vbCrLf & _
                 "COSTOULTIMO, IVA, [DESC], PORCENCOMI, LINEANUMERO, LINEAPEDIDO,DESCRIPCIONPRODUCTO) " & vbCrLf & _
-                "VALUES (" & detalles.Rows(i).Item("Codproducto") & ", " & codigo & ", " & vbCrLf & _
-            "" & detalles.Rows(i).Item("codmoneda") & ", " & vbCrLf & cantidad & ", " & vbCrLf & _
-              precioventabruto & ", " & vbCrLf & _
-        precioventaneto & ", " & vbCrLf & _
-        PrecioLista & ", " & vbCrLf & _
-         costopromedio & ", " & vbCrLf & _
-         ultimocosto & ", " & vbCrLf & _
-         porcenIva & ", " & vbCrLf & _
-         pordesc & ", " & vbCrLf & _
-         porcencomi & ", " & i & " + 1, " & detalles.Rows(i).Item("LINEAPEDIDO") & ", " & vbCrLf & "@pDescripcion) "
+                "VALUES (@pCodProducto, " & codigo & ", " & vbCrLf & _
+            "@pCodMoneda, " & vbCrLf & "@pCantidad, " & vbCrLf & _
+              "@pPrecioVentaBruto, " & vbCrLf & _
+        "@pPrecioVentaNeto, " & vbCrLf & _
+        "@pPrecioLista, " & vbCrLf & _
+         "@pCostoPromedio, " & vbCrLf & _
+         "@pUltimoCosto, " & vbCrLf & _
+         "@pPorcenIva, " & vbCrLf & _
+         "@pPorDesc, " & vbCrLf & _
+         "@pPorcenComi, " & i & " + 1, @pLineaPedido, " & vbCrLf & "@pDescripcion) "
 
                 '---------------------------------------------------------------------------------------------------------------------------------------------------------
                 'ANALISIS PARA DESCUENTO DE EXISTENCIA DE DEPOSITO
@@ -184,6 +199,18 @@ Partial Public Class Ventas
                 cmd.CommandText = sql
                 cmd.Parameters.Clear()
                 cmd.Parameters.AddWithValue("@pDescripcion", descripcion)
+                cmd.Parameters.AddWithValue("@pCodProducto", detalles.Rows(i).Item("Codproducto"))
+                cmd.Parameters.AddWithValue("@pCodMoneda", detalles.Rows(i).Item("codmoneda"))
+                cmd.Parameters.AddWithValue("@pCantidad", cantidad)
+                cmd.Parameters.AddWithValue("@pPrecioVentaBruto", precioventabruto)
+                cmd.Parameters.AddWithValue("@pPrecioVentaNeto", precioventaneto)
+                cmd.Parameters.AddWithValue("@pPrecioLista", PrecioLista)
+                cmd.Parameters.AddWithValue("@pCostoPromedio", costopromedio)
+                cmd.Parameters.AddWithValue("@pUltimoCosto", ultimocosto)
+                cmd.Parameters.AddWithValue("@pPorcenIva", porcenIva)
+                cmd.Parameters.AddWithValue("@pPorDesc", pordesc)
+                cmd.Parameters.AddWithValue("@pPorcenComi", porcencomi)
+                cmd.Parameters.AddWithValue("@pLineaPedido", ValorONulo(Convert.ToString(detalles.Rows(i).Item("LINEAPEDIDO"))))
                 cmd.ExecuteNonQuery()
                 cmd.Parameters.Clear()
 
@@ -196,9 +223,10 @@ Partial Public Class Ventas
                 'TRAE LA CANTIDAD DE PRODUCTOS EXISTENTE DE CADA DEPOSITO
                 sql = ""
                 sql = "SELECT ISNULL(CODPRODUCTO,0) AS EXISTE, CANTIDAD AS EXISTENCIA FROM PRODUCTOSUCURSAL WHERE " & vbCrLf & _
-                 "CODSUCURSAL = " & codSucursal & " AND CODPRODUCTO = " & detalles.Rows(i).Item("CODPRODUCTO") & ""
+                 "CODSUCURSAL = " & codSucursal & " AND CODPRODUCTO = @pCodProducto"
 
                 cmd.CommandText = sql
+                cmd.Parameters.AddWithValue("@pCodProducto", detalles.Rows(i).Item("CODPRODUCTO"))
                 dr = cmd.ExecuteReader
 
                 Dim existe As Integer = 0
@@ -239,17 +267,20 @@ Partial Public Class Ventas
                 If existe = 0 Then
                     sql = ""
                     sql = "INSERT INTO PRODUCTOSUCURSAL(CODPRODUCTO, CODSUCURSAL, CANTIDAD, STOCKINICIAL, ULTIMOINVENTARIO, FECGRA) " & vbCrLf & _
-                    "VALUES (" & detalles.Rows(i).Item("Codproducto") & ", " & codSucursal & ", " & _
-                     cantidad & " *-1, 0, '" & fechaVenta & "', GETDATE())"
+                    "VALUES (@pCodProducto, " & codSucursal & ", " & _
+                     "@pCantidad *-1, 0, @pFechaVenta, GETDATE())"
 
                 Else
                     sql = ""
-                    sql = "UPDATE PRODUCTOSUCURSAL SET CANTIDAD = CANTIDAD - " & cantidad & " " & vbCrLf & _
-                "WHERE CODSUCURSAL = " & codSucursal & " AND CODPRODUCTO = " & detalles.Rows(i).Item("Codproducto") & ""
+                    sql = "UPDATE PRODUCTOSUCURSAL SET CANTIDAD = CANTIDAD - @pCantidad " & vbCrLf & _
+                "WHERE CODSUCURSAL = " & codSucursal & " AND CODPRODUCTO = @pCodProducto"
 
                 End If
                 cmd.CommandText = sql
+                cmd.Parameters.AddWithValue("@pCantidad", Decimal.Parse(cantidad, Globalization.CultureInfo.InvariantCulture))
+                cmd.Parameters.AddWithValue("@pFechaVenta", fechaVenta)
                 cmd.ExecuteNonQuery()
+                cmd.Parameters.Clear()
             Next
 
             If estado = 0 And Val(modalidad) = 1 Then
@@ -261,12 +292,14 @@ Partial Public Class Ventas
                     sql = ""
                     sql = "INSERT INTO FACTURACOBRAR(CODVENTA, CODNUMEROCUOTA, CODUSUARIO, CODEMPRESA, " & vbCrLf & _
                     "FECHAVCTO, IMPORTECUOTA, SALDOCUOTA, FECGRA) " & vbCrLf & _
-                    "VALUES (" & codigo & ", " & detcobranza.Rows(i).Item("cuota") & ", " & codUsuario & ", " & vbCrLf & _
+                    "VALUES (" & codigo & ", @pCuota, " & codUsuario & ", " & vbCrLf & _
                     "" & codEmpresa & ", @pVencimiento, " & vbCrLf & _
-                     "" & importecuota & ", " & importecuota & ", " & vbCrLf & _
+                     "@pImporteCuota, @pImporteCuota, " & vbCrLf & _
                      "" & "GETDATE())"
                     cmd.CommandText = sql
                     cmd.Parameters.Clear()
+                    cmd.Parameters.AddWithValue("@pCuota", detcobranza.Rows(i).Item("cuota"))
+                    cmd.Parameters.AddWithValue("@pImporteCuota", importecuota)
                     cmd.Parameters.AddWithValue("@pVencimiento", detcobranza.Rows(i).Item("vencimiento"))
                     cmd.ExecuteNonQuery()
                     cmd.Parameters.Clear()
@@ -294,18 +327,23 @@ Partial Public Class Ventas
 
                 sql = ""
                 sql = "DECLARE @CODIGO NUMERIC(18) " & vbCrLf & _
-                "SET @CODIGO = (SELECT ISNULL(MAX(CODINGRESO),0) + 1 FROM CAJAINGRESOS )" & vbCrLf & vbCrLf & _
+                "SET @CODIGO = (SELECT ISNULL(MAX(CODINGRESO),0) + 1 FROM CAJAINGRESOS WITH (UPDLOCK, HOLDLOCK))" & vbCrLf & vbCrLf & _
                 "INSERT INTO CAJAINGRESOS(CODINGRESO, TIPOINGRESO, CODUSUARIO, CODEMPRESA, " & vbCrLf & _
                 "NUMCAJA, CODMONEDA, COTIZACION1, COTIZACION2, VUELTO, FECINGRESO, FECGRA, OBSERVACION) " & vbCrLf & _
                 "VALUES(@CODIGO, 0, " & codUsuario & ", " & codEmpresa & ", " & vbCrLf & _
-                "" & numCaja & ", " & codMoneda & ", " & cotizacion1 & ", " & cotizacion2 & ", " & vuelto & ", " & vbCrLf & _
-                "'" & fechaVenta & "', GETDATE(), '') " & vbCrLf & vbCrLf & _
+                "" & numCaja & ", " & codMoneda & ", @pCotizacion1, @pCotizacion2, @pVuelto, " & vbCrLf & _
+                "@pFechaVenta, GETDATE(), '') " & vbCrLf & vbCrLf & _
                 "INSERT INTO CAJAFACTURASCOBRADAS(CODINGRESO, CODVENTA) " & vbCrLf & _
                 "VALUES(@CODIGO, " & codigo & ") " & vbCrLf & _
                 "SELECT @CODIGO AS CODIGO "
 
                 cmd.CommandText = sql
+                cmd.Parameters.AddWithValue("@pCotizacion1", cotizacion1)
+                cmd.Parameters.AddWithValue("@pCotizacion2", cotizacion2)
+                cmd.Parameters.AddWithValue("@pVuelto", vuelto)
+                cmd.Parameters.AddWithValue("@pFechaVenta", fechaVenta)
                 dr = cmd.ExecuteReader
+                cmd.Parameters.Clear()
 
                 If dr.HasRows Then
                     dr.Read()
@@ -337,15 +375,22 @@ Partial Public Class Ventas
 
                     sql = "INSERT INTO CAJAFORMACOBRO(CODFORMACOBRO, CODINGRESO, CODFORCOBRO, " & vbCrLf & _
                     "CODMONEDA, COTIZACION1, COTIZACION2, IMPORTE) " & vbCrLf & _
-                    "VALUES(" & dtFormaCobro.Rows(i).Item("Linea") & ", " & _
+                    "VALUES(@pLinea, " & _
                    "" & codigoFormaCobro & ", " & _
-                     dtFormaCobro.Rows(i).Item("CodForCobro") & ", " & vbCrLf & _
-                    "" & dtFormaCobro.Rows(i).Item("CodMoneda") & ", " & _
-                    "" & cot1 & ", " & cot2 & ", " & vbCrLf & _
-                    "" & importe & ")"
+                     "@pCodForCobro, " & vbCrLf & _
+                    "@pCodMoneda, " & _
+                    "@pCot1, @pCot2, " & vbCrLf & _
+                    "@pImporte)"
 
                     cmd.CommandText = sql
+                    cmd.Parameters.AddWithValue("@pLinea", dtFormaCobro.Rows(i).Item("Linea"))
+                    cmd.Parameters.AddWithValue("@pCodForCobro", dtFormaCobro.Rows(i).Item("CodForCobro"))
+                    cmd.Parameters.AddWithValue("@pCodMoneda", dtFormaCobro.Rows(i).Item("CodMoneda"))
+                    cmd.Parameters.AddWithValue("@pCot1", cot1)
+                    cmd.Parameters.AddWithValue("@pCot2", cot2)
+                    cmd.Parameters.AddWithValue("@pImporte", importe)
                     cmd.ExecuteNonQuery()
+                    cmd.Parameters.Clear()
 
 
                 Next
@@ -373,15 +418,15 @@ Partial Public Class Ventas
                     sql = "INSERT INTO CAJACHEQUESRECIBIDOS(CODFORMACOBRO, CODINGRESO, CODBANCO, NUMCHEQUE, CODMONEDA, CODSUCURSAL, " & vbCrLf & _
                     "CODESTADO, CODUSUARIO, CODEMPRESA, FECHAVCTO, IMPORTE, COTIZACION1, COTIZACION2, FECGRA, LIBRADOR) " & vbCrLf & _
                     "VALUES(" & x & ", " & codigoFormaCobro & ", " & _
-                    "" & dtCheque.Rows(i).Item("CodBanco") & ", @pNumCheque, " & vbCrLf & _
-                    "" & filaCobro.Item("CodMoneda") & ", " & codSucursal & ", " & _
-                    "" & dtCheque.Rows(i).Item("CodEstado") & ", " & _
+                    "@pCodBanco, @pNumCheque, " & vbCrLf & _
+                    "@pCodMoneda, " & codSucursal & ", " & _
+                    "@pCodEstado, " & _
                     "" & codUsuario & ", " & _
                     "" & codEmpresa & ", " & vbCrLf & _
                     "@pVencimiento, " & _
-                     "" & importe & ", " & _
-                     "" & cot1 & ", " & _
-                    "" & cot2 & ", " & _
+                     "@pImporte, " & _
+                     "@pCot1, " & _
+                    "@pCot2, " & _
                     "GETDATE(), " & _
                     "@pLibrador)"
 
@@ -390,6 +435,12 @@ Partial Public Class Ventas
                     cmd.Parameters.AddWithValue("@pNumCheque", dtCheque.Rows(i).Item("Numero"))
                     cmd.Parameters.AddWithValue("@pVencimiento", dtCheque.Rows(i).Item("Vencimiento"))
                     cmd.Parameters.AddWithValue("@pLibrador", dtCheque.Rows(i).Item("Librador"))
+                    cmd.Parameters.AddWithValue("@pCodBanco", dtCheque.Rows(i).Item("CodBanco"))
+                    cmd.Parameters.AddWithValue("@pCodMoneda", filaCobro.Item("CodMoneda"))
+                    cmd.Parameters.AddWithValue("@pCodEstado", dtCheque.Rows(i).Item("CodEstado"))
+                    cmd.Parameters.AddWithValue("@pImporte", importe)
+                    cmd.Parameters.AddWithValue("@pCot1", cot1)
+                    cmd.Parameters.AddWithValue("@pCot2", cot2)
                     cmd.ExecuteNonQuery()
                     cmd.Parameters.Clear()
                 Next
@@ -415,14 +466,21 @@ Partial Public Class Ventas
                     sql = "INSERT CAJATARJETAS(CODFORMACOBRO, CODINGRESO, CODTARJETA, NUMTARJETA, " & vbCrLf & _
                     "IMPORTE, ESTADO, CODMONEDA, COTIZACION1, COTIZACION2) " & vbCrLf & _
                     "VALUES(" & x & ", " & codigoFormaCobro & ", " & _
-                    "" & dtTarjeta.Rows(i).Item("CodTarjeta") & ", " & vbCrLf & _
-                    "" & dtTarjeta.Rows(i).Item("Numero") & ", " & _
-                    "" & importe & ", " & _
-                    "0, " & filaCobro.Item("CodMoneda") & ", " & vbCrLf & _
-                    "" & cot1 & ", " & _
-                    "" & cot2 & ")"
+                    "@pCodTarjeta, " & vbCrLf & _
+                    "@pNumTarjeta, " & _
+                    "@pImporte, " & _
+                    "0, @pCodMoneda, " & vbCrLf & _
+                    "@pCot1, " & _
+                    "@pCot2)"
                     cmd.CommandText = sql
+                    cmd.Parameters.AddWithValue("@pCodTarjeta", dtTarjeta.Rows(i).Item("CodTarjeta"))
+                    cmd.Parameters.AddWithValue("@pNumTarjeta", "" & dtTarjeta.Rows(i).Item("Numero"))
+                    cmd.Parameters.AddWithValue("@pImporte", importe)
+                    cmd.Parameters.AddWithValue("@pCodMoneda", filaCobro.Item("CodMoneda"))
+                    cmd.Parameters.AddWithValue("@pCot1", cot1)
+                    cmd.Parameters.AddWithValue("@pCot2", cot2)
                     cmd.ExecuteNonQuery()
+                    cmd.Parameters.Clear()
                 Next
 
 
@@ -452,14 +510,21 @@ Partial Public Class Ventas
                     sql = "INSERT CAJANOTACREDITO(CODFORMACOBRO, CODINGRESO, CODFORCOBRO, NUMNOTACREDITO, " & vbCrLf & _
                     "IMPORTE, ESTADO, CODMONEDA, COTIZACION1, COTIZACION2) " & vbCrLf & _
                     "VALUES(" & x & ", " & codigoFormaCobro & ", " & _
-                   filaCobro.Item("CodForCobro") & ", " & vbCrLf & _
-                    "" & dtNotaCredito.Rows(i).Item("Numero") & ", " & _
-                    "" & importe & ", " & _
-                    "0, " & filaCobro.Item("CodMoneda") & ", " & vbCrLf & _
-                    "" & cot1 & ", " & _
-                    "" & cot2 & ")"
+                   "@pCodForCobro, " & vbCrLf & _
+                    "@pNumNotaCredito, " & _
+                    "@pImporte, " & _
+                    "0, @pCodMoneda, " & vbCrLf & _
+                    "@pCot1, " & _
+                    "@pCot2)"
                     cmd.CommandText = sql
+                    cmd.Parameters.AddWithValue("@pCodForCobro", filaCobro.Item("CodForCobro"))
+                    cmd.Parameters.AddWithValue("@pNumNotaCredito", "" & dtNotaCredito.Rows(i).Item("Numero"))
+                    cmd.Parameters.AddWithValue("@pImporte", importe)
+                    cmd.Parameters.AddWithValue("@pCodMoneda", filaCobro.Item("CodMoneda"))
+                    cmd.Parameters.AddWithValue("@pCot1", cot1)
+                    cmd.Parameters.AddWithValue("@pCot2", cot2)
                     cmd.ExecuteNonQuery()
+                    cmd.Parameters.Clear()
                 Next
 
             End If
@@ -484,7 +549,6 @@ sigo:
                     Return 0
                 End If
             End Try
-            MsgBox("Error" & vbNewLine & ex.Message)
             Return 0
         Finally
             ser.Cerrar(cnn)

@@ -64,14 +64,14 @@ Partial Public Class Ventas
                   "@NUMSUCURSAL AS CHAR(3), " & vbCrLf & vbCrLf & _
                   "@NROTIMBRADO AS CHAR(3) " & vbCrLf & vbCrLf & _
                   "SET @NUMSUCURSAL = @NUMSUCURSALPERTENECE " & vbCrLf & vbCrLf & _
-                  "SET @CODVENTA = (SELECT ISNULL(MAX(CODVENTA),0)+1 FROM VENTAS) " & vbCrLf & _
+                  "SET @CODVENTA = (SELECT ISNULL(MAX(CODVENTA),0)+1 FROM VENTAS WITH (UPDLOCK, HOLDLOCK)) " & vbCrLf & _
                   "SET @CONDICION = 10 " & vbCrLf & vbCrLf & _
                   "SET @NROTIMBRADO = @PUNTOEXPEDICION " & vbCrLf & vbCrLf & _
-                  "SET @NUMORDEN = (SELECT ISNULL(D.ULTIMO + 1,1) AS ULTIMO FROM DETPC D " & vbCrLf & vbCrLf & _
+                  "SET @NUMORDEN = ISNULL((SELECT D.ULTIMO + 1 AS ULTIMO FROM DETPC D " & vbCrLf & vbCrLf & _
                   "WHERE D.CODEMPRESA = " & codEmpresa & " " & vbCrLf & vbCrLf & _
                   "AND D.CODSUCURSAL = " & codSucursal & " " & vbCrLf & vbCrLf & _
                   "AND D.IP = @IP " & vbCrLf & vbCrLf & _
-                  "AND D.CODCOMPROBANTE = " & codCompro & ") " & vbCrLf & vbCrLf & _
+                  "AND D.CODCOMPROBANTE = " & codCompro & "), 1) " & vbCrLf & vbCrLf & _
                   "WHILE @CONDICION = 10 " & vbCrLf & vbCrLf & _
                   "	BEGIN " & vbCrLf & vbCrLf & _
                   "       SET @NUMEROCOMPROBANTE1 = @NUMSUCURSAL + @NROTIMBRADO + REPLICATE('0', 7 - LEN(@NUMORDEN)) + RTRIM(@NUMORDEN) " & vbCrLf & vbCrLf & _
@@ -79,7 +79,7 @@ Partial Public Class Ventas
                   "       WHERE NUMVENTA = @NUMEROCOMPROBANTE1  " & vbCrLf & vbCrLf & _
                   "       AND CODSUCURSAL = " & codSucursal & " " & vbCrLf & vbCrLf & _
                   "       AND CODCOMPROBANTE = " & codComprobante & " " & vbCrLf & vbCrLf & _
-                  "       AND NROTIMBRADO = " & _NroTimbrado & " " & vbCrLf & vbCrLf & _
+                  "       AND NROTIMBRADO = @TIMBRADO " & vbCrLf & vbCrLf & _
                   "		IF @EXISTE = 0 " & vbCrLf & vbCrLf & _
                   "			BEGIN " & vbCrLf & vbCrLf & _
                   "				SET @NUMEROCOMPROBANTE = @NUMEROCOMPROBANTE1 " & vbCrLf & vbCrLf & _
@@ -97,16 +97,17 @@ Partial Public Class Ventas
                   "COMISIONPROFESIONAL, CODCLIENTEPROFESIONAL, CODRUTA, CODCONDICION, CODLISTA, CODCHOFER, PROMEDIOCOMISION, CODPEDIDO, ENTREGADO, CUOTAS,NROTIMBRADO, CODAPERTURA) " & vbCrLf & _
                   " VALUES (@CODVENTA, " & codMoneda & ", " & codUsuario & ", " & vbCrLf & _
                   "" & codEmpresa & ", " & codSucursal & ", " & codCliente & ", " & vbCrLf & _
-                  "" & codComprobante & ", @NUMEROCOMPROBANTE1, @NUMORDEN, '" & fechaVenta & "', " & vbCrLf & _
-                  "" & porcendescuento & ", " & codvendedor & ", " & tipoVenta & ", " & vbCrLf & _
-                  "" & cotizacion1 & ", " & cotizacion2 & ", @MODALIDAD, " & vbCrLf & _
-                  "" & total_exenta & ", " & total_gravada & ", " & vbCrLf & _
-                  "" & total_iva & ", " & vbCrLf & _
-                  "" & total_descuento & ", " & estado & ", GETDATE(), " & vbCrLf & _
-                  "" & tipoprecio & ", @DIRENVIO, " & comisionprofesional & ", " & codClienteprofesional & ", " & codruta & ", " & codcondicion & ", " & codlista & ", " & codchofer & ", " & promedioComision & ", " & codPedido & ", " & entregado & ", " & cuotas & ", " & _NroTimbrado & "," & codApertura & ") " & vbCrLf & _
+                  "" & codComprobante & ", @NUMEROCOMPROBANTE1, @NUMORDEN, @FECHAVENTA, " & vbCrLf & _
+                  "@PORCENDESCUENTO, " & codvendedor & ", @TIPOVENTA, " & vbCrLf & _
+                  "@COTIZACION1, @COTIZACION2, @MODALIDAD, " & vbCrLf & _
+                  "@TOTALEXENTA, @TOTALGRAVADA, " & vbCrLf & _
+                  "@TOTALIVA, " & vbCrLf & _
+                  "@TOTALDESCUENTO, " & estado & ", GETDATE(), " & vbCrLf & _
+                  "" & tipoprecio & ", @DIRENVIO, @COMISIONPROFESIONAL, @CODCLIENTEPROFESIONAL, @CODRUTA, " & codcondicion & ", " & codlista & ", @CODCHOFER, @PROMEDIOCOMISION, @CODPEDIDO, " & entregado & ", @CUOTAS, @TIMBRADO," & codApertura & ") " & vbCrLf & _
                   "UPDATE DETPC SET ULTIMO =  @NUMORDEN " & vbCrLf & _
                   "WHERE IP = @IP AND CODEMPRESA = " & codEmpresa & " " & vbCrLf & _
                   "AND CODSUCURSAL = " & codSucursal & " AND CODCOMPROBANTE = " & codCompro & " " & vbCrLf & _
+                  "IF @@ROWCOUNT = 0 INSERT INTO DETPC(IP, CODEMPRESA, CODSUCURSAL, CODCOMPROBANTE, ULTIMO) VALUES (@IP, " & codEmpresa & ", " & codSucursal & ", " & codCompro & ", @NUMORDEN) " & vbCrLf & _
                   "SELECT @CODVENTA AS CODIGO, @NUMEROCOMPROBANTE AS NUMERO "
 
             cmd.CommandText = sql
@@ -115,6 +116,23 @@ Partial Public Class Ventas
             cmd.Parameters.AddWithValue("@PUNTOEXPEDICION", If(PuntoExpedicion2, ""))
             cmd.Parameters.AddWithValue("@IP", If(codigo_ip, ""))
             cmd.Parameters.AddWithValue("@MODALIDAD", If(modalidad, ""))
+            cmd.Parameters.AddWithValue("@TIMBRADO", If(_NroTimbrado, ""))
+            cmd.Parameters.AddWithValue("@FECHAVENTA", fechaVenta)
+            cmd.Parameters.AddWithValue("@PORCENDESCUENTO", porcendescuento)
+            cmd.Parameters.AddWithValue("@TIPOVENTA", tipoVenta)
+            cmd.Parameters.AddWithValue("@COTIZACION1", cotizacion1)
+            cmd.Parameters.AddWithValue("@COTIZACION2", cotizacion2)
+            cmd.Parameters.AddWithValue("@TOTALEXENTA", total_exenta)
+            cmd.Parameters.AddWithValue("@TOTALGRAVADA", total_gravada)
+            cmd.Parameters.AddWithValue("@TOTALIVA", total_iva)
+            cmd.Parameters.AddWithValue("@TOTALDESCUENTO", total_descuento)
+            cmd.Parameters.AddWithValue("@COMISIONPROFESIONAL", comisionprofesional)
+            cmd.Parameters.AddWithValue("@CODCLIENTEPROFESIONAL", ValorONulo(codClienteprofesional))
+            cmd.Parameters.AddWithValue("@CODRUTA", ValorONulo(codruta))
+            cmd.Parameters.AddWithValue("@CODCHOFER", ValorONulo(codchofer))
+            cmd.Parameters.AddWithValue("@PROMEDIOCOMISION", promedioComision)
+            cmd.Parameters.AddWithValue("@CODPEDIDO", ValorONulo(codPedido))
+            cmd.Parameters.AddWithValue("@CUOTAS", cuotas)
             dr = cmd.ExecuteReader
             cmd.Parameters.Clear()
             If dr.HasRows Then
@@ -203,21 +221,37 @@ Partial Public Class Ventas
                 sql = "INSERT INTO VENTASDETALLE(CODPRODUCTO, CODVENTA, CODMONEDA, CANTIDADVENTA, " & vbCrLf & _
                       "PRECIOVENTABRUTO, PRECIOVENTANETO, PRECIOVENTALISTA, COSTOPROMEDIO, " & vbCrLf & _
                       "COSTOULTIMO, IVA, [DESC], PORCENCOMI, LINEANUMERO, LINEAPEDIDO,DESCRIPCIONPRODUCTO,NUMORDENFABRICACION, NROROLLO, CODMARCA, CODESTADOPRODUCTO) " & vbCrLf & _
-                      "VALUES (" & detalles.Rows(i).Item("Codproducto") & ", " & codfc & ", " & vbCrLf & _
-                      "" & detalles.Rows(i).Item("codmoneda") & ", " & vbCrLf & _
-                      "" & tot_ancho1 & ", " & vbCrLf & _
-                      "" & tot_precioVentaBruto & ", " & vbCrLf & _
-                      "" & tot_precioVentaNeto & ", " & vbCrLf & _
-                      "" & tot_precioVentaLista & ", " & vbCrLf & _
-                      "" & tot_costoPromedio & ", " & vbCrLf & _
-                      "" & tot_ultimoCosto & ", " & vbCrLf & _
-                      "" & tot_porc_iva & ", " & vbCrLf & _
-                      "" & tot_porc_desc & ", " & vbCrLf & _
-                      "" & tot_porc_comi & ", " & i & " + 1, " & detalles.Rows(i).Item("LINEAPEDIDO") & ", " & vbCrLf & _
-                      "'" & tot_descripcion & "', @ORDENFABRICACION," & detalles.Rows(i).Item("NROROLLO") & "," & tot_marca & "," & tot_estadoProducto & ") "
+                      "VALUES (@CODPRODUCTO, " & codfc & ", " & vbCrLf & _
+                      "@CODMONEDA, " & vbCrLf & _
+                      "@CANTIDADVENTA, " & vbCrLf & _
+                      "@PRECIOVENTABRUTO, " & vbCrLf & _
+                      "@PRECIOVENTANETO, " & vbCrLf & _
+                      "@PRECIOVENTALISTA, " & vbCrLf & _
+                      "@COSTOPROMEDIO, " & vbCrLf & _
+                      "@COSTOULTIMO, " & vbCrLf & _
+                      "@IVA, " & vbCrLf & _
+                      "@DESC, " & vbCrLf & _
+                      "@PORCENCOMI, " & i & " + 1, @LINEAPEDIDO, " & vbCrLf & _
+                      "@DESCRIPCIONPRODUCTO, @ORDENFABRICACION, @NROROLLO, @CODMARCA, @CODESTADOPRODUCTO) "
 
                 cmd.CommandText = sql
+                cmd.Parameters.AddWithValue("@CODPRODUCTO", detalles.Rows(i).Item("Codproducto"))
+                cmd.Parameters.AddWithValue("@CODMONEDA", detalles.Rows(i).Item("codmoneda"))
+                cmd.Parameters.AddWithValue("@CANTIDADVENTA", tot_ancho1)
+                cmd.Parameters.AddWithValue("@PRECIOVENTABRUTO", tot_precioVentaBruto)
+                cmd.Parameters.AddWithValue("@PRECIOVENTANETO", tot_precioVentaNeto)
+                cmd.Parameters.AddWithValue("@PRECIOVENTALISTA", tot_precioVentaLista)
+                cmd.Parameters.AddWithValue("@COSTOPROMEDIO", tot_costoPromedio)
+                cmd.Parameters.AddWithValue("@COSTOULTIMO", tot_ultimoCosto)
+                cmd.Parameters.AddWithValue("@IVA", tot_porc_iva)
+                cmd.Parameters.AddWithValue("@DESC", tot_porc_desc)
+                cmd.Parameters.AddWithValue("@PORCENCOMI", tot_porc_comi)
+                cmd.Parameters.AddWithValue("@LINEAPEDIDO", ValorONulo(Convert.ToString(detalles.Rows(i).Item("LINEAPEDIDO"))))
+                cmd.Parameters.AddWithValue("@DESCRIPCIONPRODUCTO", tot_descripcion)
                 cmd.Parameters.AddWithValue("@ORDENFABRICACION", "" & detalles.Rows(i).Item("ORDENFABRICACION"))
+                cmd.Parameters.AddWithValue("@NROROLLO", detalles.Rows(i).Item("NROROLLO"))
+                cmd.Parameters.AddWithValue("@CODMARCA", tot_marca)
+                cmd.Parameters.AddWithValue("@CODESTADOPRODUCTO", tot_estadoProducto)
                 cmd.ExecuteNonQuery()
                 cmd.Parameters.Clear()
             Next
@@ -225,8 +259,10 @@ Partial Public Class Ventas
             For i = 0 To detalles.Rows.Count - 1
                 sql = ""
                 sql = "SELECT ISNULL(CODPRODUCTO,0) AS EXISTE, CANTIDAD AS EXISTENCIA FROM PRODUCTOSUCURSAL WHERE " & vbCrLf & _
-                      "CODSUCURSAL = " & codSucursal & " AND CODPRODUCTO = " & detalles.Rows(i).Item("CODPRODUCTO") & " AND NROROLLO = " & detalles.Rows(i).Item("NroRollo") & ""
+                      "CODSUCURSAL = " & codSucursal & " AND CODPRODUCTO = @CODPRODUCTO AND NROROLLO = @NROROLLO"
                 cmd.CommandText = sql
+                cmd.Parameters.AddWithValue("@CODPRODUCTO", detalles.Rows(i).Item("CODPRODUCTO"))
+                cmd.Parameters.AddWithValue("@NROROLLO", detalles.Rows(i).Item("NroRollo"))
                 dr = cmd.ExecuteReader
 
                 Dim tot_existe As Integer = 0
@@ -259,23 +295,29 @@ Partial Public Class Ventas
                 If tot_existe = 0 Then
                     sql = ""
                     sql = "INSERT INTO PRODUCTOSUCURSAL(CODPRODUCTO, CODSUCURSAL, NROROLLO, CANTIDAD, STOCKINICIAL, ULTIMOINVENTARIO, FECGRA) " & vbCrLf & _
-                          "VALUES (" & detalles.Rows(i).Item("Codproducto") & ", " & codSucursal & ", " & detalles.Rows(i).Item("NroRollo") & ", " & _
-                          "" & tot_ancho & " *-1, 0, '" & fechaVenta & "', GETDATE())"
+                          "VALUES (@CODPRODUCTO, " & codSucursal & ", @NROROLLO, " & _
+                          "@CANTIDAD *-1, 0, @FECHAVENTA, GETDATE())"
                 Else
                     sql = ""
-                    sql = "UPDATE PRODUCTOSUCURSAL SET CANTIDAD = CANTIDAD - " & tot_ancho & " " & vbCrLf & _
-                          "WHERE CODSUCURSAL = " & codSucursal & " AND CODPRODUCTO = " & detalles.Rows(i).Item("Codproducto") & " AND NROROLLO = " & detalles.Rows(i).Item("NroRollo") & ""
+                    sql = "UPDATE PRODUCTOSUCURSAL SET CANTIDAD = CANTIDAD - @CANTIDAD " & vbCrLf & _
+                          "WHERE CODSUCURSAL = " & codSucursal & " AND CODPRODUCTO = @CODPRODUCTO AND NROROLLO = @NROROLLO"
                 End If
 
                 cmd.CommandText = sql
+                cmd.Parameters.AddWithValue("@CANTIDAD", Decimal.Parse(tot_ancho, Globalization.CultureInfo.InvariantCulture))
+                cmd.Parameters.AddWithValue("@FECHAVENTA", fechaVenta)
                 cmd.ExecuteNonQuery()
+                cmd.Parameters.Clear()
             Next
 
             For i = 0 To detalles.Rows.Count - 1
                 sql = "UPDATE AJUSTEDETALLE SET ESTADOSTOCK = 0 " & vbCrLf & _
-                      "WHERE  CODPRODUCTO = " & detalles.Rows(i).Item("Codproducto") & " AND NROROLLO = " & detalles.Rows(i).Item("NroRollo") & ""
+                      "WHERE  CODPRODUCTO = @CODPRODUCTO AND NROROLLO = @NROROLLO"
                 cmd.CommandText = sql
+                cmd.Parameters.AddWithValue("@CODPRODUCTO", detalles.Rows(i).Item("Codproducto"))
+                cmd.Parameters.AddWithValue("@NROROLLO", detalles.Rows(i).Item("NroRollo"))
                 cmd.ExecuteNonQuery()
+                cmd.Parameters.Clear()
             Next
 
             If estado = 0 And Val(modalidad) = 1 Then
@@ -288,11 +330,13 @@ Partial Public Class Ventas
                     sql = ""
                     sql = "INSERT INTO FACTURACOBRAR(CODVENTA, CODNUMEROCUOTA, CODUSUARIO, CODEMPRESA, " & vbCrLf & _
                           "FECHAVCTO, IMPORTECUOTA, SALDOCUOTA, FECGRA) " & vbCrLf & _
-                          "VALUES (" & codfc & ", " & detcobranza.Rows(i).Item("cuota") & ", " & codUsuario & ", " & vbCrLf & _
+                          "VALUES (" & codfc & ", @CUOTA, " & codUsuario & ", " & vbCrLf & _
                           "" & codEmpresa & ", @FECHAVCTO, " & vbCrLf & _
-                          "" & tot_importe & ", " & tot_importe & ", " & vbCrLf & _
+                          "@IMPORTE, @IMPORTE, " & vbCrLf & _
                           "GETDATE())"
                     cmd.CommandText = sql
+                    cmd.Parameters.AddWithValue("@CUOTA", detcobranza.Rows(i).Item("cuota"))
+                    cmd.Parameters.AddWithValue("@IMPORTE", tot_importe)
                     cmd.Parameters.AddWithValue("@FECHAVCTO", "" & detcobranza.Rows(i).Item("vencimiento"))
                     cmd.ExecuteNonQuery()
                     cmd.Parameters.Clear()
@@ -320,17 +364,23 @@ Partial Public Class Ventas
 
                 sql = ""
                 sql = "DECLARE @CODIGO NUMERIC(18) " & vbCrLf & _
-                     "SET @CODIGO = (SELECT ISNULL(MAX(CODINGRESO),0) + 1 FROM CAJAINGRESOS )" & vbCrLf & vbCrLf & _
+                     "SET @CODIGO = (SELECT ISNULL(MAX(CODINGRESO),0) + 1 FROM CAJAINGRESOS WITH (UPDLOCK, HOLDLOCK))" & vbCrLf & vbCrLf & _
                       "INSERT INTO CAJAINGRESOS(CODINGRESO, TIPOINGRESO, CODUSUARIO, CODEMPRESA, " & vbCrLf & _
                        "NUMCAJA, CODMONEDA, COTIZACION1, COTIZACION2, VUELTO, FECINGRESO, FECGRA, OBSERVACION, CODCOBRADOR, CODAPERTURA) " & vbCrLf & _
                        "VALUES(@CODIGO, 0, " & codUsuario & ", " & codEmpresa & ", " & vbCrLf & _
-                       "" & numCaja & ", " & codMoneda & ", " & cotizacion1 & ", " & cotizacion2 & ", " & vuelto & ", " & vbCrLf & _
-                       "'" & fechaVenta & "', GETDATE(), '', " & codCobrador & "," & codApertura & ") " & vbCrLf & vbCrLf & _
+                       "" & numCaja & ", " & codMoneda & ", @COTIZACION1, @COTIZACION2, @VUELTO, " & vbCrLf & _
+                       "@FECHAVENTA, GETDATE(), '', @CODCOBRADOR," & codApertura & ") " & vbCrLf & vbCrLf & _
                        "INSERT INTO CAJAFACTURASCOBRADAS(CODINGRESO, CODVENTA) " & vbCrLf & _
                        "VALUES(@CODIGO, " & codfc & ") " & vbCrLf & _
                        "SELECT @CODIGO AS CODIGO "
                 cmd.CommandText = sql
+                cmd.Parameters.AddWithValue("@COTIZACION1", cotizacion1)
+                cmd.Parameters.AddWithValue("@COTIZACION2", cotizacion2)
+                cmd.Parameters.AddWithValue("@VUELTO", vuelto)
+                cmd.Parameters.AddWithValue("@FECHAVENTA", fechaVenta)
+                cmd.Parameters.AddWithValue("@CODCOBRADOR", ValorONulo(codCobrador))
                 dr = cmd.ExecuteReader
+                cmd.Parameters.Clear()
 
                 If dr.HasRows Then
                     dr.Read()
@@ -356,11 +406,18 @@ Partial Public Class Ventas
                     sql = ""
                     sql = "INSERT INTO CAJAFORMACOBRO(CODFORMACOBRO, CODINGRESO, CODFORCOBRO, " & vbCrLf & _
                          "CODMONEDA, COTIZACION1, COTIZACION2, IMPORTE) " & vbCrLf & _
-                          "VALUES(" & dtFormaCobro.Rows(i).Item("Linea") & ", " & codigoCabeceraRecibo & ", " & dtFormaCobro.Rows(i).Item("CodForCobro") & ", " & vbCrLf & _
-                          "" & dtFormaCobro.Rows(i).Item("CodMoneda") & ", " & tot_cotizacion1 & ", " & tot_cotizacion2 & ", " & vbCrLf & _
-                          "" & importeCobro & ")"
+                          "VALUES(@LINEA, " & codigoCabeceraRecibo & ", @CODFORCOBRO, " & vbCrLf & _
+                          "@CODMONEDA, @COTIZACION1, @COTIZACION2, " & vbCrLf & _
+                          "@IMPORTE)"
                     cmd.CommandText = sql
+                    cmd.Parameters.AddWithValue("@LINEA", dtFormaCobro.Rows(i).Item("Linea"))
+                    cmd.Parameters.AddWithValue("@CODFORCOBRO", dtFormaCobro.Rows(i).Item("CodForCobro"))
+                    cmd.Parameters.AddWithValue("@CODMONEDA", dtFormaCobro.Rows(i).Item("CodMoneda"))
+                    cmd.Parameters.AddWithValue("@COTIZACION1", tot_cotizacion1)
+                    cmd.Parameters.AddWithValue("@COTIZACION2", tot_cotizacion2)
+                    cmd.Parameters.AddWithValue("@IMPORTE", importeCobro)
                     cmd.ExecuteNonQuery()
+                    cmd.Parameters.Clear()
 
                 Next
 
@@ -383,10 +440,16 @@ Partial Public Class Ventas
 
                     sql = "INSERT INTO CAJACHEQUESRECIBIDOS(CODFORMACOBRO, CODINGRESO, CODBANCO, NUMCHEQUE, CODMONEDA, CODSUCURSAL, " & vbCrLf & _
                        "CODESTADO, CODUSUARIO, CODEMPRESA, FECHAVCTO, IMPORTE, COTIZACION1, COTIZACION2, FECGRA, LIBRADOR) " & vbCrLf & _
-                       "VALUES(" & codigo & ", " & codigoCabeceraRecibo & ", " & dtCheque.Rows(i).Item("CodBanco") & ", @NUMCHEQUE, " & vbCrLf & _
-                       "" & rowFormaCobro.Item("CodMoneda") & ", " & codSucursal & ", " & dtCheque.Rows(i).Item("CodEstado") & ", " & codUsuario & ", " & codEmpresa & ", " & vbCrLf & _
-                       "@FECHAVCTO, " & importeCobro & ", " & tot_cotizacion1 & ", " & tot_cotizacion2 & ", GETDATE(), @LIBRADOR)"
+                       "VALUES(" & codigo & ", " & codigoCabeceraRecibo & ", @CODBANCO, @NUMCHEQUE, " & vbCrLf & _
+                       "@CODMONEDA, " & codSucursal & ", @CODESTADO, " & codUsuario & ", " & codEmpresa & ", " & vbCrLf & _
+                       "@FECHAVCTO, @IMPORTE, @COTIZACION1, @COTIZACION2, GETDATE(), @LIBRADOR)"
                     cmd.CommandText = sql
+                    cmd.Parameters.AddWithValue("@CODBANCO", dtCheque.Rows(i).Item("CodBanco"))
+                    cmd.Parameters.AddWithValue("@CODMONEDA", rowFormaCobro.Item("CodMoneda"))
+                    cmd.Parameters.AddWithValue("@CODESTADO", dtCheque.Rows(i).Item("CodEstado"))
+                    cmd.Parameters.AddWithValue("@IMPORTE", importeCobro)
+                    cmd.Parameters.AddWithValue("@COTIZACION1", tot_cotizacion1)
+                    cmd.Parameters.AddWithValue("@COTIZACION2", tot_cotizacion2)
                     cmd.Parameters.AddWithValue("@NUMCHEQUE", "" & dtCheque.Rows(i).Item("Numero"))
                     cmd.Parameters.AddWithValue("@FECHAVCTO", "" & dtCheque.Rows(i).Item("Vencimiento"))
                     cmd.Parameters.AddWithValue("@LIBRADOR", "" & dtCheque.Rows(i).Item("Librador"))
@@ -411,11 +474,18 @@ Partial Public Class Ventas
                     sql = ""                    
                     sql = "INSERT CAJATARJETAS(CODFORMACOBRO, CODINGRESO, CODTARJETA, NUMTARJETA, " & vbCrLf & _
                        "IMPORTE, ESTADO, CODMONEDA, COTIZACION1, COTIZACION2) " & vbCrLf & _
-                        "VALUES(" & codigo & ", " & codigoCabeceraRecibo & ", " & dtTarjeta.Rows(i).Item("CodTarjeta") & ", " & vbCrLf & _
-                       "" & dtTarjeta.Rows(i).Item("Numero") & ", " & importeCobro & ", 0, " & rowFormaCobro.Item("CodMoneda") & ", " & vbCrLf & _
-                       "" & tot_cotizacion1 & ", " & tot_cotizacion2 & ")"
+                        "VALUES(" & codigo & ", " & codigoCabeceraRecibo & ", @CODTARJETA, " & vbCrLf & _
+                       "@NUMTARJETA, @IMPORTE, 0, @CODMONEDA, " & vbCrLf & _
+                       "@COTIZACION1, @COTIZACION2)"
                     cmd.CommandText = sql
+                    cmd.Parameters.AddWithValue("@CODTARJETA", dtTarjeta.Rows(i).Item("CodTarjeta"))
+                    cmd.Parameters.AddWithValue("@NUMTARJETA", "" & dtTarjeta.Rows(i).Item("Numero"))
+                    cmd.Parameters.AddWithValue("@IMPORTE", importeCobro)
+                    cmd.Parameters.AddWithValue("@CODMONEDA", rowFormaCobro.Item("CodMoneda"))
+                    cmd.Parameters.AddWithValue("@COTIZACION1", tot_cotizacion1)
+                    cmd.Parameters.AddWithValue("@COTIZACION2", tot_cotizacion2)
                     cmd.ExecuteNonQuery()
+                    cmd.Parameters.Clear()
                 Next
 
                 Dim codNCredito As Long
@@ -441,10 +511,16 @@ Partial Public Class Ventas
                     sql = "INSERT CAJANOTACREDITO(CODFORMACOBRO, CODINGRESO, CODCOMPROBANTE, NUMNOTACREDITO, " & vbCrLf & _
                        "IMPORTE, ESTADO, CODMONEDA, COTIZACION1, COTIZACION2) " & vbCrLf & _
                         "VALUES(" & codigo & ", " & codigoCabeceraRecibo & ", " & codNCredito & ", " & vbCrLf & _
-                       "" & dtNotaCredito.Rows(i).Item("Numero") & ", " & importeCobro & ", 0, " & rowFormaCobro.Item("CodMoneda") & ", " & vbCrLf & _
-                       "" & tot_cotizacion1 & ", " & tot_cotizacion2 & ")"
+                       "@NUMNOTACREDITO, @IMPORTE, 0, @CODMONEDA, " & vbCrLf & _
+                       "@COTIZACION1, @COTIZACION2)"
                     cmd.CommandText = sql
+                    cmd.Parameters.AddWithValue("@NUMNOTACREDITO", "" & dtNotaCredito.Rows(i).Item("Numero"))
+                    cmd.Parameters.AddWithValue("@IMPORTE", importeCobro)
+                    cmd.Parameters.AddWithValue("@CODMONEDA", rowFormaCobro.Item("CodMoneda"))
+                    cmd.Parameters.AddWithValue("@COTIZACION1", tot_cotizacion1)
+                    cmd.Parameters.AddWithValue("@COTIZACION2", tot_cotizacion2)
                     cmd.ExecuteNonQuery()
+                    cmd.Parameters.Clear()
                 Next
 
             End If
@@ -469,7 +545,6 @@ Partial Public Class Ventas
                     GoTo salir
                 End If
             End Try
-            MsgBox("Error" & vbCrLf & ex.Message)
             retorno = 0
         Finally
             ser.Cerrar(cnn)

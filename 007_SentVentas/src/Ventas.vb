@@ -106,7 +106,7 @@ Partial Public Class Ventas
             ' example "001", "002" and order 42 give "001002000042". Starting from DETPC.ULTIMO +
             ' 1, the loop raises the order number until no sale of this branch and receipt type
             ' uses it. ULTIMO is then set to the order number actually used, so the next sale goes
-            ' on from there. The DETPC lookup uses codCompro, while the duplicate check and the
+            ' on from there. With no DETPC row the order number starts at 1 and the row is created. The DETPC lookup uses codCompro, while the duplicate check and the
             ' insert use codComprobante.
             sql = "DECLARE @EXISTE NUMERIC(18), " & vbNewLine & vbNewLine & _
                   "@CODVENTA NUMERIC(9), " & vbNewLine & _
@@ -117,14 +117,14 @@ Partial Public Class Ventas
                   "@NUMSUCURSAL AS CHAR(3), " & vbNewLine & vbNewLine & _
                   "@NROTIMBRADO AS CHAR(3) " & vbNewLine & vbNewLine & _
                   "SET @NUMSUCURSAL = @P_NUMSUCURSAL " & vbNewLine & vbNewLine & _
-                  "SET @CODVENTA = (SELECT ISNULL(MAX(CODVENTA),0)+1 FROM VENTAS) " & vbNewLine & _
+                  "SET @CODVENTA = (SELECT ISNULL(MAX(CODVENTA),0)+1 FROM VENTAS WITH (UPDLOCK, HOLDLOCK)) " & vbNewLine & _
                   "SET @CONDICION = 10 " & vbNewLine & vbNewLine & _
                   "SET @NROTIMBRADO = @P_NROTIMBRADO " & vbNewLine & _
-                  vbNewLine & "SET @NUMORDEN = (SELECT ISNULL(D.ULTIMO + 1,1) AS ULTIMO FROM DETPC D " & vbNewLine & vbNewLine & _
+                  vbNewLine & "SET @NUMORDEN = ISNULL((SELECT D.ULTIMO + 1 AS ULTIMO FROM DETPC D " & vbNewLine & vbNewLine & _
                   "WHERE D.CODEMPRESA = " & codEmpresa & " " & vbNewLine & vbNewLine & _
                   "AND D.CODSUCURSAL = " & codSucursal & " " & vbNewLine & vbNewLine & _
                   "AND D.IP = @P_IP " & vbNewLine & vbNewLine & _
-                  "AND D.CODCOMPROBANTE = " & codCompro & ") " & vbNewLine & vbNewLine & _
+                  "AND D.CODCOMPROBANTE = " & codCompro & "), 1) " & vbNewLine & vbNewLine & _
                   "WHILE @CONDICION = 10 " & vbNewLine & vbNewLine & _
                   "	BEGIN " & vbNewLine & vbNewLine & _
                   "       SET @NUMEROCOMPROBANTE1 = @NUMSUCURSAL + @NROTIMBRADO + REPLICATE('0', 6 - LEN(@NUMORDEN)) + RTRIM(@NUMORDEN) " & vbNewLine & vbNewLine & _
@@ -149,7 +149,7 @@ Partial Public Class Ventas
                   "COMISIONPROFESIONAL, CODCLIENTEPROFESIONAL, CODRUTA, CODCONDICION, CODLISTA, CODCHOFER, PROMEDIOCOMISION, CODPEDIDO, ENTREGADO, CUOTAS) " & vbNewLine & _
                   " VALUES (@CODVENTA, " & codMoneda & ", " & codUsuario & ", " & vbNewLine & _
                   "" & codEmpresa & ", " & codSucursal & ", " & codCliente & ", " & vbNewLine & _
-                  "" & codComprobante & ", @NUMEROCOMPROBANTE1, @NUMORDEN, '" & fechaVenta & "', " & vbNewLine & _
+                  "" & codComprobante & ", @NUMEROCOMPROBANTE1, @NUMORDEN, @P_FECHAVENTA, " & vbNewLine & _
                   "@P_PORCENDESCUENTO, " & codvendedor & ", @P_TIPOVENTA, " & vbNewLine & _
                   "@P_COTIZACION1, @P_COTIZACION2, @P_MODALIDAD, " & vbNewLine & _
                   "@P_TOTALEXENTA, @P_TOTALGRAVADA, " & vbNewLine & _
@@ -160,6 +160,7 @@ Partial Public Class Ventas
                   "UPDATE DETPC SET ULTIMO =  @NUMORDEN " & vbNewLine & _
                   "WHERE IP = @P_IP AND CODEMPRESA = " & codEmpresa & " " & vbNewLine & _
                   "AND CODSUCURSAL = " & codSucursal & " AND CODCOMPROBANTE = " & codCompro & " " & vbNewLine & _
+                  "IF @@ROWCOUNT = 0 INSERT INTO DETPC(IP, CODEMPRESA, CODSUCURSAL, CODCOMPROBANTE, ULTIMO) VALUES (@P_IP, " & codEmpresa & ", " & codSucursal & ", " & codCompro & ", @NUMORDEN) " & vbNewLine & _
                   "SELECT @CODVENTA AS CODIGO, @NUMEROCOMPROBANTE AS NUMERO "
             cmd.CommandText = sql
             ' If(x, "") sends an empty string in place of Nothing, because AddWithValue cannot
@@ -182,6 +183,7 @@ Partial Public Class Ventas
             cmd.Parameters.AddWithValue("@P_PROMEDIOCOMISION", promedioComision)
             cmd.Parameters.AddWithValue("@P_CODPEDIDO", ValorONulo(codPedido))
             cmd.Parameters.AddWithValue("@P_CUOTAS", cuotas)
+            cmd.Parameters.AddWithValue("@P_FECHAVENTA", fechaVenta)
             ' If no row comes back, codVentas stays 0 and numVentas stays Nothing. The reader has
             ' to be closed before cmd runs again on this connection.
             dr = cmd.ExecuteReader
@@ -322,7 +324,7 @@ Partial Public Class Ventas
                     sql = "INSERT INTO PRODUCTOSUCURSAL(CODPRODUCTO, CODSUCURSAL, CANTIDAD, STOCKINICIAL, ULTIMOINVENTARIO, FECGRA) " & vbNewLine & _
                           "VALUES (@P_CODPRODUCTO, " & _
                           "" & codSucursal & ", " & _
-                          "@P_CANTIDAD *-1, 0, '" & fechaVenta & "', GETDATE())"
+                          "@P_CANTIDAD *-1, 0, @P_FECHAVENTA, GETDATE())"
                 Else
                     sql = ""
                     sql = "UPDATE PRODUCTOSUCURSAL SET CANTIDAD = CANTIDAD - @P_CANTIDAD " & vbNewLine & _
@@ -331,7 +333,8 @@ Partial Public Class Ventas
                 cmd.CommandText = sql
                 cmd.Parameters.Clear()
                 cmd.Parameters.AddWithValue("@P_CODPRODUCTO", detalles.Rows(i)("Codproducto"))
-                cmd.Parameters.AddWithValue("@P_CANTIDAD", cantidad)
+                cmd.Parameters.AddWithValue("@P_CANTIDAD", Decimal.Parse(cantidad, Globalization.CultureInfo.InvariantCulture))
+                cmd.Parameters.AddWithValue("@P_FECHAVENTA", fechaVenta)
                 cmd.ExecuteNonQuery()
             Next
 
@@ -391,7 +394,6 @@ Partial Public Class Ventas
                     Return 0
                 End If
             End Try
-            MsgBox("Error" & vbNewLine & ex.Message)
             Return 0
         Finally
             ' Runs on every path, including the early exit on low stock.

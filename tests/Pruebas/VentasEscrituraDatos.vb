@@ -94,25 +94,26 @@ Public MustInherit Class VentasEscrituraDatos
     Public Shared Function Insertar(v As Ventas, detalles As DataTable, Optional detcobranza As DataTable = Nothing, Optional estado As Integer = 0,
                              Optional modalidad As String = "0", Optional formas As DataTable = Nothing, Optional cheques As DataTable = Nothing,
                              Optional tarjetas As DataTable = Nothing, Optional notas As DataTable = Nothing, Optional stocknegativo As String = "0",
-                             Optional total As String = "150000") As Long
+                             Optional total As String = "150000", Optional fecha As Date = #8/1/2025#, Optional compro As Integer = 1) As Long
         formas = If(formas, VentasEscrituraDatos.Formas())
         cheques = If(cheques, VentasEscrituraDatos.Cheques())
-        Return v.insertar(1, 1, 1, 1, 1, 1, "", FechaVenta, "1", "1", "0", total, "0", "0", "0", 1, estado, "1",
-                          detalles, If(detcobranza, Cuotas()), modalidad, Ip, 1, "Mcal. López 123", "", 1, "0", "0", "0", 1, 1, "0", "001", "2,5",
+        Return v.insertar(1, 1, 1, 1, 1, 1, "", fecha, "1", "1", "0", total, "0", "0", "0", 1, estado, "1",
+                          detalles, If(detcobranza, Cuotas()), modalidad, Ip, 1, "Mcal. López 123", "", compro, "0", "0", "0", 1, 1, "0", "001", "2,5",
                           "001", "002", 1, "0", formas, cheques, If(tarjetas, VentasEscrituraDatos.Tarjetas()), If(notas, NotasCredito()),
                           "1", stocknegativo, "12345678", 1, cuotas:="2")
     End Function
 
-    Public Shared Function Insertar15022013(v As Ventas, detalles As DataTable, formas As DataTable, notas As DataTable) As Long
+    Public Shared Function Insertar15022013(v As Ventas, detalles As DataTable, formas As DataTable, notas As DataTable,
+                                            Optional tarjetas As DataTable = Nothing, Optional compro As Integer = 1) As Long
         Dim cheques = VentasEscrituraDatos.Cheques()
         Return v.insertar_15022013(1, 1, 1, 1, 1, 1, "", FechaVenta, "1", "1", "0", "90000", "0", "0", "0", 1, 0, "1",
-                                   detalles, Cuotas(), "0", Ip, 1, "", "", 1, "0", "0", 0, 1, 1, 0, "001", "0", "001", "003",
-                                   1, "0", formas, cheques, Tarjetas(), notas)
+                                   detalles, Cuotas(), "0", Ip, 1, "", "", compro, "0", "0", 0, 1, 1, 0, "001", "0", "001", "003",
+                                   1, "0", formas, cheques, If(tarjetas, VentasEscrituraDatos.Tarjetas()), notas)
     End Function
 
-    Public Shared Function InsertarAntes(v As Ventas, detalles As DataTable, detcobranza As DataTable) As Long
+    Public Shared Function InsertarAntes(v As Ventas, detalles As DataTable, detcobranza As DataTable, Optional compro As Integer = 1) As Long
         Return v.insertar_ANTES(1, 1, 1, 1, 1, 1, "", FechaVenta, "1", "1", "0", "45000", "0", "0", "0", 1, 0, "1",
-                                detalles, detcobranza, "1", Ip, 1, "", "", 1, "0", "0", 0, 1, 1, 0, "001", "0", "001", "004")
+                                detalles, detcobranza, "1", Ip, 1, "", "", compro, "0", "0", 0, 1, 1, 0, "001", "0", "001", "004")
     End Function
 
     ''' <summary>Modificar / ModificarComision with the same header as the inserts (they take the same head).</summary>

@@ -175,6 +175,48 @@ Public Class VentasEscrituraPruebas
     End Sub
 
     <Fact>
+    Public Sub ElCobroGuardaLosNumerosDeTarjetaYNotaComoSeEscribenYLaFechaConDiaMayorADoce()
+        Producto(s, 25, 1, 10)
+        Dim lineas = VentasEscrituraDatos.Lineas()
+        Linea(lineas, 25, 1, "1", "30.000")
+        Dim formas = VentasEscrituraDatos.Formas()
+        Forma(formas, 1, 3, "20.000")
+        Forma(formas, 2, 4, "10.000")
+        Dim tarjetas = VentasEscrituraDatos.Tarjetas()
+        tarjetas.Rows.Add("1", "1", "0411")
+        Dim notas = NotasCredito()
+        notas.Rows.Add("2", "001-0042")
+        Dim ingreso = Function(cod As Long) s.Valor("SELECT CODINGRESO FROM CAJAFACTURASCOBRADAS WHERE CODVENTA = @p0", cod)
+
+        For Each cod In {Insertar(New Ventas, lineas, formas:=formas, tarjetas:=tarjetas, notas:=notas, total:="30000", fecha:=#8/15/2025 10:30:00#),
+                         Insertar15022013(New Ventas, lineas, formas, notas, tarjetas)}
+            Igual("0411", s.Valor("SELECT NUMTARJETA FROM CAJATARJETAS WHERE CODINGRESO = @p0", ingreso(cod)))
+            Igual("001-0042", s.Valor("SELECT NUMNOTACREDITO FROM CAJANOTACREDITO WHERE CODINGRESO = @p0", ingreso(cod)))
+        Next
+        Dim primera = s.Valor("SELECT MIN(CODVENTA) FROM VENTAS WHERE TOTALGRAVADA = 30000")
+        Igual(#8/15/2025 10:30:00#, s.Valor("SELECT FECHAVENTA FROM VENTAS WHERE CODVENTA = @p0", primera))
+        Igual(#8/15/2025 10:30:00#, s.Valor("SELECT FECINGRESO FROM CAJAINGRESOS WHERE CODINGRESO = @p0", ingreso(primera)))
+    End Sub
+
+    <Fact>
+    Public Sub SinFilaDeContadorLosTresInsertarNumeranDesdeUnoYCreanElContador()
+        Producto(s, 35, 1, 10)
+        Dim lineas = VentasEscrituraDatos.Lineas()
+        Linea(lineas, 35, 1, "1", "10.000")
+        Dim contador = Function(compro As Integer) s.Valor("SELECT ULTIMO FROM DETPC WHERE IP = @p0 AND CODCOMPROBANTE = @p1", Ip, compro)
+        Dim numero = Function(cod As Long) s.Valor("SELECT NUMVENTA FROM VENTAS WHERE CODVENTA = @p0", cod)
+
+        Igual("0010020000001", numero(Insertar(New Ventas, lineas, total:="10000", compro:=7)))
+        Igual("0010020000002", numero(Insertar(New Ventas, lineas, total:="10000", compro:=7)))
+        Igual(2D, contador(7))
+        Igual("0010030000001", numero(Insertar15022013(New Ventas, lineas, Formas(), NotasCredito(), compro:=8)))
+        Igual(1D, contador(8))
+        lineas.Rows(0)("LINEAPEDIDO") = DBNull.Value
+        Igual("001004000001", numero(InsertarAntes(New Ventas, lineas, Cuotas(), compro:=9)))
+        Igual(1D, contador(9))
+    End Sub
+
+    <Fact>
     Public Sub ModificarAUnaVentaPendienteDevuelveElStockSinTomarloNiDejarCuotas()
         Producto(s, 45, 1, 10)
         Dim lineas = VentasEscrituraDatos.Lineas()
