@@ -92,7 +92,7 @@ Partial Public Class Ventas
             "CODSUCURSAL = " & codSucursal & ", CODCLIENTE = " & codCliente & ", " & vbCrLf &
             "CODCOMPROBANTE = " & codComprobante & ", NUMVENTA = @NUMVENTA, " & vbCrLf &
             "PORCENTAJEDESCUENTO = @PORCENTAJEDESCUENTO, " & vbCrLf &
-            "FECHAVENTA = '" & fechaVenta & "', TIPOVENTA = @TIPOVENTA, " & vbCrLf &
+            "FECHAVENTA = @FECHAVENTA, TIPOVENTA = @TIPOVENTA, " & vbCrLf &
             "COTIZACION1 = @COTIZACION1, " & vbCrLf &
             "COTIZACION2 = @COTIZACION2, " & vbCrLf &
             "MODALIDADPAGO = @MODALIDADPAGO, ESTADO = " & estado & ", " & vbCrLf &
@@ -102,6 +102,7 @@ Partial Public Class Ventas
             "WHERE CODVENTA = " & cod_venta & ""
             cmd.CommandText = sql
             cmd.Parameters.AddWithValue("@NUMVENTA", If(numVenta, ""))
+            cmd.Parameters.AddWithValue("@FECHAVENTA", fechaVenta)
             cmd.Parameters.AddWithValue("@TIPOVENTA", If(tipoVenta, ""))
             cmd.Parameters.AddWithValue("@MODALIDADPAGO", If(modalidad, ""))
             cmd.Parameters.AddWithValue("@PORCENTAJEDESCUENTO", porcendescuento)
@@ -201,9 +202,8 @@ Partial Public Class Ventas
             Next
             cmd.Parameters.Clear()
 
-            ' Stock is taken out only for sales in state 0. The old quantities were already
-            ' returned above, whatever the state.
-            If estado = "0" Then
+            ' Stock is taken out whatever the state, as insertar does: the old quantities were
+            ' returned above whatever the state, and confirming a pending sale takes no stock.
                 nPos = detalles.Rows.Count - 1
                 For i = 0 To nPos
                     sql = ""
@@ -217,7 +217,8 @@ Partial Public Class Ventas
                     cmd.Parameters.AddWithValue("@NROROLLO", detalles.Rows(i).Item("nrorollo"))
                     ' @CANTIDAD is unused by this SELECT. It is added now because the INSERT or
                     ' UPDATE below runs with this same parameter collection.
-                    cmd.Parameters.AddWithValue("@CANTIDAD", Reemplazar(Reemplazar(detalles.Rows(i).Item("Cantidad"), ".", ""), ",", "."))
+                    cmd.Parameters.AddWithValue("@CANTIDAD", Decimal.Parse(Reemplazar(Reemplazar(detalles.Rows(i).Item("Cantidad"), ".", ""), ",", "."), CultureInfo.InvariantCulture))
+                    cmd.Parameters.AddWithValue("@FECHAVENTA", fechaVenta)
                     dr = cmd.ExecuteReader
                     Dim existepr As Integer = 0
                     Try
@@ -237,7 +238,7 @@ Partial Public Class Ventas
                         ' A roll with no stock row in this branch starts with a negative
                         ' quantity, minus the quantity sold. STOCKINICIAL starts at 0.
                         sql = "INSERT INTO PRODUCTOSUCURSAL(CODPRODUCTO, CODSUCURSAL, NROROLLO, CANTIDAD, STOCKINICIAL, ULTIMOINVENTARIO, FECGRA) " & vbCrLf &
-                    "VALUES (@CODPRODUCTO, " & codSucursal & ", @NROROLLO, @CANTIDAD *-1, 0, '" & fechaVenta & "', '" & strFecha & "')"
+                    "VALUES (@CODPRODUCTO, " & codSucursal & ", @NROROLLO, @CANTIDAD *-1, 0, @FECHAVENTA, '" & strFecha & "')"
 
                     Else
                         sql = ""
@@ -248,7 +249,6 @@ Partial Public Class Ventas
                     cmd.ExecuteNonQuery()
                 Next
                 cmd.Parameters.Clear()
-            End If
 
 
             sql = ""
@@ -350,7 +350,7 @@ Partial Public Class Ventas
                 ' row. The first row ever gets 1, and each later row in the loop sees the row
                 ' inserted before it.
                 sql = "DECLARE @CODVTAGARANTIA NUMERIC(18) " & vbCrLf & vbCrLf &
-                "SET @CODVTAGARANTIA = (SELECT ISNULL(MAX(CODVTAGARANTIA), 0) + 1 FROM VENTASGARANTIA)" & vbCrLf & vbCrLf &
+                "SET @CODVTAGARANTIA = (SELECT ISNULL(MAX(CODVTAGARANTIA), 0) + 1 FROM VENTASGARANTIA WITH (UPDLOCK, HOLDLOCK))" & vbCrLf & vbCrLf &
                 "INSERT INTO VENTASGARANTIA(CODVTAGARANTIA, CODVENTA, CODPRODUCTO, CODEMPRESA, " & vbCrLf & vbCrLf &
                 "SERIE, GARANTIA, TIPOGARANTIA, FECINIGARANTIA, FECFINGARANTIA, CODUSUARIO, " & vbCrLf & vbCrLf &
                 "FECGRA, CODCLIENTEMAYORISTA, CODCLIENTEFINAL)" & vbCrLf & vbCrLf &

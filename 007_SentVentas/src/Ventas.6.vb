@@ -119,11 +119,12 @@ Partial Public Class Ventas
         Try
             cmd.Connection = sqlc
             cmd.CommandText = sql
-            ' Any error is caught and ignored, so a failed query returns the table as cleared
-            ' above, with no rows.
+            ' Any error is shown, and a failed query returns the table as cleared above, with no
+            ' rows.
             da = New SqlDataAdapter(cmd)
             da.Fill(dtDescripcion)
         Catch ex As Exception
+            MsgBox(ex.ToString)
 
         Finally
             ser.Cerrar(sqlc)
@@ -145,17 +146,18 @@ Partial Public Class Ventas
         & "INNER JOIN IVA I ON I.CODIVA = P.CODIVA " & vbNewLine & vbNewLine _
         & "WHERE V.CODVENTA = " & codigo_venta & " order by v.LINEANUMERO"
         Try
-            ' The connection is not closed here. It stays open until the caller closes the
-            ' returned reader.
+            ' On success the connection is not closed here. It stays open until the caller closes
+            ' the returned reader.
             cmd = New SqlCommand(sql, cnn)
             ' The timeout is in seconds, so 5000 allows over 80 minutes.
             cmd.CommandTimeout = 5000
             dr = cmd.ExecuteReader
             Return dr
         Catch ex As Exception
-            ' On error a message box is shown and Nothing is returned, so callers must check for
-            ' Nothing before reading.
+            ' On error a message box is shown, the connection is closed and Nothing is returned,
+            ' so callers must check for Nothing before reading.
             MsgBox(ex.ToString)
+            ser.Cerrar(cnn)
         Finally
         End Try
     End Function
@@ -182,6 +184,7 @@ Partial Public Class Ventas
             Return dr
         Catch ex As Exception
             MsgBox(ex.ToString)
+            ser.Cerrar(cnn)
         Finally
 
         End Try
@@ -233,7 +236,8 @@ Partial Public Class Ventas
         & "AND PR.CODSUCURSAL = @SUCU AND PR.CODLISTA = @TIPOLI AND PR.CODMONEDA = @MONEDAVENTA " & vbNewLine _
         & "AND PR.CODPRIORIDAD = PP.CODPRIORIDAD AND PP.ORDEN = 1),0) AS PRECIOVENTA " & vbNewLine _
         & "FROM PRODUCTOS P " & vbNewLine _
-        & "LEFT OUTER JOIN PRECIO PR ON PR.CODPRODUCTO = P.CODPRODUCTO " & vbNewLine _
+        & "LEFT OUTER JOIN PRECIO PR ON PR.CODPRODUCTO = P.CODPRODUCTO AND PR.CODEMPRESA = @EMPRE AND PR.CODSUCURSAL = @SUCU " & vbNewLine _
+        & "AND PR.CODLISTA = @TIPOLI AND PR.CODMONEDA = @MONEDAVENTA " & vbNewLine _
         & "LEFT OUTER JOIN TIPOLISTA TL ON PR.CODLISTA = TL.CODLISTA " & vbNewLine _
         & "WHERE P.CODPRODUCTO = " & codigo_de_producto & " AND P.CODEMPRESA = " & codigo_empresa & ""
         da = New SqlDataAdapter(sql, cnn)
@@ -260,11 +264,13 @@ Partial Public Class Ventas
         & "FROM VENTASCONFIG V WHERE V.CODEMPRESA = " & Codigo_Empresa & ""
         Try
             cmd = New SqlCommand(sql, cnn)
-            ' On error the Catch returns Nothing. Otherwise the caller owns the reader and must
-            ' close it to release the connection.
+            ' On error the Catch shows it, closes the connection and returns Nothing. Otherwise the
+            ' caller owns the reader and must close it to release the connection.
             dr = cmd.ExecuteReader
             Return dr
-        Catch
+        Catch ex As Exception
+            MsgBox(ex.ToString)
+            ser.Cerrar(cnn)
         Finally
 
         End Try
@@ -306,7 +312,9 @@ Partial Public Class Ventas
             cmd = New SqlCommand(sql, cnn)
             dr = cmd.ExecuteReader
             Return dr
-        Catch
+        Catch ex As Exception
+            MsgBox(ex.ToString)
+            ser.Cerrar(cnn)
         Finally
 
         End Try
@@ -329,7 +337,9 @@ Partial Public Class Ventas
             cmd.Parameters.AddWithValue("@NROROLLO", NumeroRollo)
             dr = cmd.ExecuteReader
             Return dr
-        Catch
+        Catch ex As Exception
+            MsgBox(ex.ToString)
+            ser.Cerrar(cnn)
         Finally
 
         End Try

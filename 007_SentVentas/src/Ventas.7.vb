@@ -28,6 +28,7 @@ Partial Public Class Ventas
             Return ds
         Catch ex As Exception
             MsgBox(ex.ToString)
+            ser.Cerrar(cnn)
         Finally
         End Try
     End Function
@@ -147,7 +148,7 @@ Partial Public Class Ventas
                             End If
 
                             Dim str_cantidad_cuota As String = ""
-                            str_cantidad_cuota = cantidad_cuota
+                            str_cantidad_cuota = cantidad_cuota.ToString(formato)
                             str_cantidad_cuota = str_cantidad_cuota.Replace(".", "")
                             str_cantidad_cuota = str_cantidad_cuota.Replace(",", ".")
 
@@ -162,8 +163,10 @@ Partial Public Class Ventas
                                   "FECHAVCTO, SALDOCUOTA,IMPORTECUOTA, FECGRA)" & vbCrLf & _
                                   "VALUES(" & codigo_fecha & ", " & usuCodigo & ", " & empCodigo & ", " & _
                                     dtGenerar.Rows(i).Item("codventa") & ", " & vbCrLf & _
-                                  "'" & fecha & "', " & str_cantidad_cuota & ", " & str_cantidad_cuota & ", GETDATE())"
+                                  "@FECHAVCTO, " & str_cantidad_cuota & ", " & str_cantidad_cuota & ", GETDATE())"
                             cmd2.CommandText = sql
+                            cmd2.Parameters.Clear()
+                            cmd2.Parameters.AddWithValue("@FECHAVCTO", fecha)
                             cmd2.ExecuteNonQuery()
                         Next
 
@@ -204,7 +207,7 @@ Partial Public Class Ventas
         Catch ex As Exception
             MsgBox(ex.ToString)
         Finally
-            dr.Close()
+            If dr IsNot Nothing Then dr.Close()
             ser.Cerrar(cnn)
         End Try
     End Function
@@ -224,6 +227,7 @@ Partial Public Class Ventas
             Return dr
         Catch ex As Exception
             MsgBox(ex.ToString)
+            ser.Cerrar(cnn)
         Finally
         End Try
     End Function
@@ -266,10 +270,11 @@ Partial Public Class Ventas
             da = New SqlDataAdapter(sql, cnn)
             ds = New DataSet
             da.Fill(ds)
-            ser.Cerrar(cnn)
             Return ds
-        Catch
+        Catch ex As Exception
+            MsgBox(ex.ToString)
         Finally
+            ser.Cerrar(cnn)
         End Try
     End Function
     Private Function InsertardetalleMIVA(ByVal detalleMIVA As DataTable, ByVal myTrans As SqlTransaction, ByVal cnn As SqlConnection, _

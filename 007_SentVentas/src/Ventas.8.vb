@@ -96,7 +96,7 @@ Partial Public Class Ventas
 
     ''' <summary>
     ''' The inner join with DESCUENTOPRODUCTO means a product with no matching discount row comes
-    ''' back as an empty table. Errors are swallowed and also give an empty table.
+    ''' back as an empty table. Errors are shown and also give an empty table.
     ''' </summary>
     Public Function ProductoDatos(codigoProducto As Long) As DataTable
 
@@ -116,6 +116,7 @@ Partial Public Class Ventas
             da = New SqlDataAdapter(cmd)
             da.Fill(dtProducto)
         Catch ex As Exception
+            MsgBox(ex.ToString)
         Finally
             ser.Cerrar(sqlc)
         End Try
@@ -414,6 +415,7 @@ Partial Public Class Ventas
             da.Fill(dtDescripcion)
 
         Catch ex As Exception
+            MsgBox(ex.ToString)
         Finally
             ser.Cerrar(sqlc)
         End Try
@@ -445,6 +447,7 @@ Partial Public Class Ventas
             da.Fill(dtDetalle)
 
         Catch ex As Exception
+            MsgBox(ex.ToString)
         Finally
             ser.Cerrar(sqlc)
         End Try
@@ -472,6 +475,7 @@ Partial Public Class Ventas
             da.Fill(dtTarjeta)
 
         Catch ex As Exception
+            MsgBox(ex.ToString)
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -506,6 +510,7 @@ Partial Public Class Ventas
             da.Fill(dtCheque)
 
         Catch ex As Exception
+            MsgBox(ex.ToString)
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -532,6 +537,7 @@ Partial Public Class Ventas
             da.Fill(dtNotaCredito)
 
         Catch ex As Exception
+            MsgBox(ex.ToString)
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -565,6 +571,7 @@ Partial Public Class Ventas
             da.Fill(dtFormaCobro)
 
         Catch ex As Exception
+            MsgBox(ex.ToString)
         Finally
             ser.Cerrar(sqlc)
         End Try

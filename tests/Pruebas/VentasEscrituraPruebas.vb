@@ -188,12 +188,13 @@ Public Class VentasEscrituraPruebas
         notas.Rows.Add("2", "001-0042")
         Dim ingreso = Function(cod As Long) s.Valor("SELECT CODINGRESO FROM CAJAFACTURASCOBRADAS WHERE CODVENTA = @p0", cod)
 
-        For Each cod In {Insertar(New Ventas, lineas, formas:=formas, tarjetas:=tarjetas, notas:=notas, total:="30000", fecha:=#8/15/2025 10:30:00#),
-                         Insertar15022013(New Ventas, lineas, formas, notas, tarjetas)}
+        Dim cods = {Insertar(New Ventas, lineas, formas:=formas, tarjetas:=tarjetas, notas:=notas, total:="30000", fecha:=#8/15/2025 10:30:00#),
+                    Insertar15022013(New Ventas, lineas, formas, notas, tarjetas)}
+        For Each cod In cods
             Igual("0411", s.Valor("SELECT NUMTARJETA FROM CAJATARJETAS WHERE CODINGRESO = @p0", ingreso(cod)))
             Igual("001-0042", s.Valor("SELECT NUMNOTACREDITO FROM CAJANOTACREDITO WHERE CODINGRESO = @p0", ingreso(cod)))
         Next
-        Dim primera = s.Valor("SELECT MIN(CODVENTA) FROM VENTAS WHERE TOTALGRAVADA = 30000")
+        Dim primera = cods(0)
         Igual(#8/15/2025 10:30:00#, s.Valor("SELECT FECHAVENTA FROM VENTAS WHERE CODVENTA = @p0", primera))
         Igual(#8/15/2025 10:30:00#, s.Valor("SELECT FECINGRESO FROM CAJAINGRESOS WHERE CODINGRESO = @p0", ingreso(primera)))
     End Sub
@@ -217,16 +218,20 @@ Public Class VentasEscrituraPruebas
     End Sub
 
     <Fact>
-    Public Sub ModificarAUnaVentaPendienteDevuelveElStockSinTomarloNiDejarCuotas()
+    Public Sub ModificarAUnaVentaPendienteLeDejaSuStockTomadoSinCuotas()
         Producto(s, 45, 1, 10)
         Dim lineas = VentasEscrituraDatos.Lineas()
         Linea(lineas, 45, 1, "4", "10.000")
         Dim cod = Insertar(New Ventas, lineas, Cuotas({"40.000", "0", "01/09/2025"}), 0, "1", total:="40000")
         Igual(6D, Stock(s, 45))
 
+        ' Changed twice while pending, the second time to 3: its stock stays taken, as insertar takes it for a pending sale.
         Assert.True(Modificar(New Ventas, cod, lineas, Cuotas({"40.000", "0", "01/09/2025"}), 9, "40000"))
+        Igual(6D, Stock(s, 45))
+        lineas.Rows(0)("cantidad") = "3"
+        Assert.True(Modificar(New Ventas, cod, lineas, Cuotas(), 9, "30000"))
 
-        Igual(10D, Stock(s, 45))
+        Igual(7D, Stock(s, 45))
         Igual(9, s.Valor("SELECT ESTADO FROM VENTAS WHERE CODVENTA = @p0", cod))
         Igual(0, s.Valor("SELECT COUNT(*) FROM FACTURACOBRAR WHERE CODVENTA = @p0", cod))
     End Sub
@@ -370,6 +375,30 @@ Public Class VentasEscrituraPruebas
         Dim g = s.Tabla("SELECT CODPRODUCTO, SERIE, GARANTIA, FECINIGARANTIA, FECFINGARANTIA, CODCLIENTEMAYORISTA, CODCLIENTEFINAL FROM VENTASGARANTIA WHERE CODVENTA = @p0", pendiente)
         Igual(Fila(60D, "SN-001", 12, #8/1/2025#, DBNull.Value, 2D, DBNull.Value), g.Rows(0).ItemArray)
         Igual(1, s.Valor("SELECT COUNT(*) FROM AUDITORIATABLA WHERE TABLA = 'Ventas Garantía' AND CODIGO = @p0 AND ALTA = 1", CStr(pendiente)))
+    End Sub
+
+    <Fact>
+    Public Sub ConfirmarConPuntoDecimalEnLaConfiguracionGuardaLasCuotasConSusDecimales()
+        Producto(s, 62, 1, 10)
+        Dim lineas = VentasEscrituraDatos.Lineas()
+        Linea(lineas, 62, 1, "1", "100.000")
+        Dim cod = Insertar(New Ventas, lineas, estado:=9, modalidad:="1", total:="100000")
+        Dim dt = Generar()
+        dt.Rows.Add(True, cod, 3, 30, 2, #8/1/2025#, 100000D)
+        Dim hilo = Threading.Thread.CurrentThread
+        Dim cultura = hilo.CurrentCulture
+        Dim punto = CType(cultura.Clone(), Globalization.CultureInfo)
+        punto.NumberFormat.NumberDecimalSeparator = "."
+        punto.NumberFormat.NumberGroupSeparator = ","
+        hilo.CurrentCulture = punto
+        Try
+            Assert.True(New Ventas().ModificaEstado(dt, 1, 1))
+        Finally
+            hilo.CurrentCulture = cultura
+        End Try
+
+        Dim fc = s.Tabla("SELECT IMPORTECUOTA FROM FACTURACOBRAR WHERE CODVENTA = @p0 ORDER BY CODNUMEROCUOTA", cod)
+        Igual({33333.33D, 33333.33D, 33333.34D}, fc.Rows.Cast(Of DataRow)().Select(Function(r) r(0)).ToArray())
     End Sub
 
     <Fact>
