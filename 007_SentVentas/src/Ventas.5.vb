@@ -27,8 +27,8 @@ Partial Public Class Ventas
         Dim tr As SqlTransaction = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "Comprobanteventas")
         cmd.Connection = cnn
         cmd.Transaction = tr
-        ' Takes the current time as a Date through the culture in formato. strFecha is the text
-        ' written to FECGRA on every row this call inserts or updates.
+        ' Takes the current time as a Date through the culture in formato. b is the time written
+        ' to FECGRA on every row this call inserts or updates; strFecha keeps it as text.
         b = Date.Parse(CStr(Now), formato)
         strFecha = b
         Try
@@ -98,11 +98,12 @@ Partial Public Class Ventas
             "MODALIDADPAGO = @MODALIDADPAGO, ESTADO = " & estado & ", " & vbCrLf &
             "TOTALEXENTA = @TOTALEXENTA, TOTALGRAVADA = @TOTALGRAVADA, " & vbCrLf &
             "TOTALIVA = @TOTALIVA, CODRUTA = " & codruta & ", " & vbCrLf &
-            "TOTALDESCUENTO = @TOTALDESCUENTO, FECGRA = '" & strFecha & "', PROMEDIOCOMISION = @PROMEDIOCOMISION " & vbCrLf &
+            "TOTALDESCUENTO = @TOTALDESCUENTO, FECGRA = @FECGRA, PROMEDIOCOMISION = @PROMEDIOCOMISION " & vbCrLf &
             "WHERE CODVENTA = " & cod_venta & ""
             cmd.CommandText = sql
             cmd.Parameters.AddWithValue("@NUMVENTA", If(numVenta, ""))
             cmd.Parameters.AddWithValue("@FECHAVENTA", fechaVenta)
+            cmd.Parameters.AddWithValue("@FECGRA", b)
             cmd.Parameters.AddWithValue("@TIPOVENTA", If(tipoVenta, ""))
             cmd.Parameters.AddWithValue("@MODALIDADPAGO", If(modalidad, ""))
             cmd.Parameters.AddWithValue("@PORCENTAJEDESCUENTO", porcendescuento)
@@ -219,6 +220,7 @@ Partial Public Class Ventas
                     ' UPDATE below runs with this same parameter collection.
                     cmd.Parameters.AddWithValue("@CANTIDAD", Decimal.Parse(Reemplazar(Reemplazar(detalles.Rows(i).Item("Cantidad"), ".", ""), ",", "."), CultureInfo.InvariantCulture))
                     cmd.Parameters.AddWithValue("@FECHAVENTA", fechaVenta)
+                    cmd.Parameters.AddWithValue("@FECGRA", b)
                     dr = cmd.ExecuteReader
                     Dim existepr As Integer = 0
                     Try
@@ -238,7 +240,7 @@ Partial Public Class Ventas
                         ' A roll with no stock row in this branch starts with a negative
                         ' quantity, minus the quantity sold. STOCKINICIAL starts at 0.
                         sql = "INSERT INTO PRODUCTOSUCURSAL(CODPRODUCTO, CODSUCURSAL, NROROLLO, CANTIDAD, STOCKINICIAL, ULTIMOINVENTARIO, FECGRA) " & vbCrLf &
-                    "VALUES (@CODPRODUCTO, " & codSucursal & ", @NROROLLO, @CANTIDAD *-1, 0, @FECHAVENTA, '" & strFecha & "')"
+                    "VALUES (@CODPRODUCTO, " & codSucursal & ", @NROROLLO, @CANTIDAD *-1, 0, @FECHAVENTA, @FECGRA)"
 
                     Else
                         sql = ""
@@ -273,12 +275,13 @@ Partial Public Class Ventas
                     "VALUES (" & cod_venta & ", @CODNUMEROCUOTA, " & codUsuario & ", " & vbCrLf &
                     "" & codEmpresa & ", @FECHAVCTO, " & vbCrLf &
                     "@IMPORTE, @IMPORTE, " & vbCrLf &
-                    "'" & strFecha & "')"
+                    "@FECGRA)"
                     cmd.CommandText = sql
                     cmd.Parameters.Clear()
                     cmd.Parameters.AddWithValue("@CODNUMEROCUOTA", detcobranza.Rows(i).Item("cuota"))
                     cmd.Parameters.AddWithValue("@FECHAVCTO", Convert.ToString(detcobranza.Rows(i).Item("vencimiento")))
                     cmd.Parameters.AddWithValue("@IMPORTE", importe)
+                    cmd.Parameters.AddWithValue("@FECGRA", b)
                     cmd.ExecuteNonQuery()
                 Next
                 cmd.Parameters.Clear()

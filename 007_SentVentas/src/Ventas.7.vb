@@ -97,9 +97,11 @@ Partial Public Class Ventas
 
                         sql = ""
                         sql = "UPDATE VENTAS SET ESTADO = 0, CODUSUARIO = " & usuCodigo & ", " & vbCrLf & _
-                              "FECGRA = '" & strFecha & "' " & vbCrLf & _
+                              "FECGRA = @FECGRA " & vbCrLf & _
                               "WHERE CODVENTA = " & dtGenerar.Rows(i).Item("codventa") & " "
                         cmd2.CommandText = sql
+                        cmd2.Parameters.Clear()
+                        cmd2.Parameters.AddWithValue("@FECGRA", b)
                         cmd2.ExecuteNonQuery()
 
                         Dim codigo_fecha As Integer = 0 'corresponde al codigo de la fecha
