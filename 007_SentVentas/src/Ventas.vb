@@ -106,8 +106,9 @@ Partial Public Class Ventas
             ' example "001", "002" and order 42 give "001002000042". Starting from DETPC.ULTIMO +
             ' 1, the loop raises the order number until no sale of this branch and receipt type
             ' uses it. ULTIMO is then set to the order number actually used, so the next sale goes
-            ' on from there. With no DETPC row the order number starts at 1 and the row is created. The DETPC lookup uses codCompro, while the duplicate check and the
-            ' insert use codComprobante.
+            ' on from there. With no DETPC row the order number starts at 1 and the row is created.
+            ' The DETPC lookup uses codCompro, while the duplicate check and the insert use
+            ' codComprobante.
             sql = "DECLARE @EXISTE NUMERIC(18), " & vbNewLine & vbNewLine & _
                   "@CODVENTA NUMERIC(9), " & vbNewLine & _
                   "@CONDICION INTEGER, " & vbNewLine & vbNewLine & _
