@@ -1,4 +1,4 @@
-' Test of the report layout of 004_TalnoTec (Informes.xml, beside the TalnoTec assembly) as
+' Test of the report layout of TalnoTec (Informes.xml, beside the TalnoTec assembly) as
 ' Informes.ImpTransferencia fills it: one Cabecera row and the Detalle lines of a transfer.
 Imports TalnoTec
 

@@ -1,4 +1,4 @@
-' Tests of 001_SentOrdenfabricacion (class Ordenfabricacion): production orders, stock adjustments and
+' Tests of SentOrdenfabricacion (class Ordenfabricacion): production orders, stock adjustments and
 ' their reads, on the data of OrdenfabricacionDatos (rewritten before every test).
 Imports SentOrdenfabricacion
 

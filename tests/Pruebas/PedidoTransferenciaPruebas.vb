@@ -1,4 +1,4 @@
-' Tests of 003_SentPedidotransferencia: stock adjustments by roll through PedidoTransferencia, on the
+' Tests of SentPedidotransferencia: stock adjustments by roll through PedidoTransferencia, on the
 ' SQL Server stand-in. Reference rows and the lines grid come from PedidoTransferenciaDatos.
 Public Class PedidoTransferenciaPruebas
     Implements IClassFixture(Of Servidor)

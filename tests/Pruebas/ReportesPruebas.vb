@@ -1,4 +1,4 @@
-' Tests of 006_Reportes over the Crystal Reports stand-in (stubs/CrystalDecisions): each typed report
+' Tests of Reportes over the Crystal Reports stand-in (stubs/CrystalDecisions): each typed report
 ' opens its placeholder layout embedded in Reportes and each Cached class builds its report.
 Imports System.ComponentModel
 Imports System.Reflection

@@ -1,4 +1,4 @@
-' Shared data of the tests of 002_SentCurvatalle and 005_SentTalle: rows written straight into the
+' Shared data of the tests of SentCurvatalle and SentTalle: rows written straight into the
 ' database before a job runs, and the audit rows read back.
 Public Module TallesDatos
 

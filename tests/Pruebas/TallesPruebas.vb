@@ -1,4 +1,4 @@
-' Tests of 002_SentCurvatalle (Curvatalle: size curves) and 005_SentTalle (Talle: sizes). Each test
+' Tests of SentCurvatalle (Curvatalle: size curves) and SentTalle (Talle: sizes). Each test
 ' uses its own companies, so the tests of the class do not see each other's rows.
 Imports SentCurvatalle
 Imports SentTalle

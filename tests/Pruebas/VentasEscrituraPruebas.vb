@@ -1,4 +1,4 @@
-' Tests of the writes of 007_SentVentas (class Ventas): record, change, delete or void a sale, confirm
+' Tests of the writes of SentVentas (class Ventas): record, change, delete or void a sale, confirm
 ' pending sales and their warranties, on data each test writes first (VentasEscrituraDatos).
 Imports SentVentas
 

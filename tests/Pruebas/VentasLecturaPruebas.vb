@@ -1,4 +1,4 @@
-' Tests of the reads of 007_SentVentas (class Ventas) on the SQL Server stand-in: sales, what a sale is
+' Tests of the reads of SentVentas (class Ventas) on the SQL Server stand-in: sales, what a sale is
 ' made from, a receipt's payments, products/prices/stock and settings. Data from VentasLecturaDatos.
 Public Class VentasLecturaPruebas
     Implements IClassFixture(Of Servidor)
