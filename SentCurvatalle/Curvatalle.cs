@@ -74,7 +74,7 @@ namespace SentCurvatalle
                 // The key is concatenated as a number while every other value is bound as a
                 // parameter; parameters are cleared first because the command object is shared by
                 // every method of this instance.
-                string db1 = @"
+                string sqlInsertar = @"
         INSERT INTO CURVA_TALLE
         (CODCURVATALLE,NUMCURVATALLE, DESCRIPCION, T1, T2, T3, T4, T5, T6, T7, T8, T9, T10, T11, T12, T13, T14, T15,codusuario,codempresa,fecgra)
         VALUES
@@ -82,7 +82,7 @@ namespace SentCurvatalle
          @T1,@T2,@T3,@T4,@T5,
          @T6,@T7,@T8,@T9,@T10,
          @T11,@T12,@T13,@T14,@T15, @codusuario, @codempresa,GETDATE())";
-                cmd.CommandText = db1;
+                cmd.CommandText = sqlInsertar;
                 AgregarParametro("@NUM", NUM);
                 AgregarParametro("@DESCRIPCION", DESCRIPCION);
                 AgregarTalles(T1, T2, T3, T4, T5, T6, T7, T8, T9, T10, T11, T12, T13, T14, T15);
