@@ -92,11 +92,11 @@ Public Class PedidoTransferencia
             cmd.Parameters.AddWithValue("@TOTALCOSTO", If(totalCosto, ""))
             dr = cmd.ExecuteReader()
             Dim codigoAjuste As Long
-            Dim numeroAjusteX As String
+            Dim numeroAjusteGuardado As String
             If dr.HasRows Then
                 dr.Read()
                 codigoAjuste = dr.Item("CODIGO")
-                numeroAjusteX = dr.Item("NUMERO")
+                numeroAjusteGuardado = dr.Item("NUMERO")
                 ' The reader must be closed before the next command runs on this connection.
                 dr.Close()
             End If
@@ -213,10 +213,10 @@ Public Class PedidoTransferencia
             descrip = "Sucursal :  " & funcion.Descripcion_Tabla("RTRIM(DESSUCURSAL)", "SUCURSAL", "CODSUCURSAL", codigoSucursal, codigoEmpresa) & " | Detalle de Ajuste: | " & mensajeProducto
             ' The audit call receives cmd, which still carries this transaction. Commit runs only
             ' after the call returns, so an exception in the audit rolls back the whole
-            ' adjustment. The audit records numeroAjusteX, which is the number actually stored.
+            ' adjustment. The audit records numeroAjusteGuardado, which is the number actually stored.
             ' The three flags after the row count are 1,0,0 here, 0,1,0 in Modificar and 0,0,1 in
             ' Eliminar.
-            auditoria.InsertarMovimiento("Ajustes", funcion.Descripcion_Tabla("DESSUCURSAL", "SUCURSAL", "CODSUCURSAL", codigoSucursal, codigoEmpresa), funcion.Descripcion_Tabla("DESCOMPROBANTE", "TIPOCOMPROBANTE", "CODCOMPROBANTE", codigoComprobante, codigoEmpresa) & " " & tipo & " ", numeroAjusteX & " ", funcion.Descripcion_Tabla("DESMONEDA", "MONEDA", "CODMONEDA", codigoMoneda, codigoEmpresa), cotizacion1, cotizacion2, fechaAjuste, Now.ToShortDateString(), descrip, totalCosto, detalles.Rows.Count, 1, 0, 0, codigoUsuario, codigoEmpresa, cmd)
+            auditoria.InsertarMovimiento("Ajustes", funcion.Descripcion_Tabla("DESSUCURSAL", "SUCURSAL", "CODSUCURSAL", codigoSucursal, codigoEmpresa), funcion.Descripcion_Tabla("DESCOMPROBANTE", "TIPOCOMPROBANTE", "CODCOMPROBANTE", codigoComprobante, codigoEmpresa) & " " & tipo & " ", numeroAjusteGuardado & " ", funcion.Descripcion_Tabla("DESMONEDA", "MONEDA", "CODMONEDA", codigoMoneda, codigoEmpresa), cotizacion1, cotizacion2, fechaAjuste, Now.ToShortDateString(), descrip, totalCosto, detalles.Rows.Count, 1, 0, 0, codigoUsuario, codigoEmpresa, cmd)
 
             myTrans.Commit()
             Return codigoAjuste
