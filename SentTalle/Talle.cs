@@ -96,7 +96,7 @@ namespace SentTalle {
                 // The audit row goes through the same command, which still carries the open
                 // transaction. The flags 1,0,0 mark an insert; Modificar passes 0,1,0 and Eliminar
                 // passes 0,0,1.
-                this.auditoria.InsertarTabla(((producto5 == null) ? "" : (producto5 ?? "")), codigo, descripcion, ((byte)(1)), ((byte)(0)), ((byte)(0)), codUsuario, codEmpresa, this.cmd);
+                this.auditoria.InsertarTabla(producto5 ?? "", codigo, descripcion, 1, 0, 0, codUsuario, codEmpresa, this.cmd);
                 // The commit runs only after both the insert and the audit call return without
                 // throwing. Any exception before this point rolls both back.
                 this.myTrans.Commit();
@@ -148,7 +148,7 @@ namespace SentTalle {
                 this.cmd.Parameters.AddWithValue("@codigo", codigo ?? "");
                 this.cmd.ExecuteNonQuery();
                 this.cmd.Parameters.Clear();
-                this.auditoria.InsertarTabla(((producto5 == null) ? "" : (producto5 ?? "")), codigo, descripcion, ((byte)(0)), ((byte)(1)), ((byte)(0)), codUsuario, codEmpresa, this.cmd);
+                this.auditoria.InsertarTabla(producto5 ?? "", codigo, descripcion, 0, 1, 0, codUsuario, codEmpresa, this.cmd);
                 this.myTrans.Commit();
                 resultado = true;
             }
@@ -193,7 +193,7 @@ namespace SentTalle {
                 this.cmd.Parameters.AddWithValue("@codempresa", codEmpresa);
                 this.cmd.ExecuteNonQuery();
                 this.cmd.Parameters.Clear();
-                this.auditoria.InsertarTabla(((producto5 == null) ? "" : (producto5 ?? "")), codigo, descripcion, ((byte)(0)), ((byte)(0)), ((byte)(1)), codUsuario, codEmpresa, this.cmd);
+                this.auditoria.InsertarTabla(producto5 ?? "", codigo, descripcion, 0, 0, 1, codUsuario, codEmpresa, this.cmd);
                 this.myTrans.Commit();
                 resultado = true;
             }
