@@ -59,8 +59,7 @@ namespace SentTalle {
             }
             catch (Exception ex) {
                 ProjectData.SetProjectError(ex);
-                Exception e = ex;
-                Interaction.MsgBox(e.Message, MsgBoxStyle.OkOnly, null);
+                Interaction.MsgBox(ex.Message, MsgBoxStyle.OkOnly, null);
                 ProjectData.ClearProjectError();
             }
             finally {
@@ -154,7 +153,6 @@ namespace SentTalle {
             }
             catch (Exception ex) {
                 ProjectData.SetProjectError(ex);
-                Exception e = ex;
                 try {
                     this.myTrans.Rollback("ModificarTalle");
                 }
@@ -168,7 +166,7 @@ namespace SentTalle {
                 }
                 // Unlike Insertar and Eliminar, a failed update shows the full exception text in a
                 // message box before returning false.
-                Interaction.MsgBox(e.ToString(), MsgBoxStyle.OkOnly, null);
+                Interaction.MsgBox(ex.ToString(), MsgBoxStyle.OkOnly, null);
                 resultado = false;
                 ProjectData.ClearProjectError();
             }
