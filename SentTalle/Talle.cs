@@ -226,7 +226,7 @@ namespace SentTalle {
             // RTRIM removes the trailing padding from stored codes. For example, 'M   ' comes back
             // as 'M'.
             this.sql = ("SELECT RTRIM(NUMTALLE) AS NUMTALLE FROM TALLE WHERE CODEMPRESA = " 
-                        + (Conversions.ToString(codigo_empresa) ?? ""));
+                        + Conversions.ToString(codigo_empresa));
 
             try {
                 this.cmd.Connection = this.sqlc;
