@@ -53,7 +53,7 @@ Public Class infRangoClienteSinMovimiento
     Public ReadOnly Property Section1() As Section
         Get
             ' Here the names follow index order, Section1 through Section5 at 0 through 4. That is
-            ' unlike the other reports, so this ordering should not be assumed elsewhere.
+            ' unlike most other reports here, so this ordering should not be assumed elsewhere.
             Return Me.ReportDefinition.Sections(0)
         End Get
     End Property

@@ -4,7 +4,7 @@ Imports CrystalDecisions.CrystalReports.Engine
 Imports CrystalDecisions.ReportSource
 Imports CrystalDecisions.Shared
 ''' <summary>
-''' Typed wrapper over the embedded infRangoDevolucionCompra.rpt, the largest layout here with
+''' Typed wrapper over the embedded infRangoDevolucionCompra.rpt, with
 ''' fourteen sections reached by index.
 ''' </summary>
 Public Class infRangoDevolucionCompra
