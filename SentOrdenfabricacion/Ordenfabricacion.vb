@@ -61,49 +61,49 @@ Public Class Ordenfabricacion
                       ByVal Actual14 As Decimal, ByVal Utilizado14 As Decimal, ByVal Actua14 As Decimal, _
                       ByVal Actual15 As Decimal, ByVal Utilizado15 As Decimal, ByVal Actua15 As Decimal) As Long
         ' Empty size quantities become "0" so every CANTIDADn column in the header gets a value.
-        If CStr(Cantidad1) = "0" Or CStr(Cantidad1) = "" Then
+        If Cantidad1 = "0" Or Cantidad1 = "" Then
             Cantidad1 = "0"
         End If
-        If CStr(Cantidad2) = "0" Or CStr(Cantidad2) = "" Then
+        If Cantidad2 = "0" Or Cantidad2 = "" Then
             Cantidad2 = "0"
         End If
-        If CStr(Cantidad3) = "0" Or CStr(Cantidad3) = "" Then
+        If Cantidad3 = "0" Or Cantidad3 = "" Then
             Cantidad3 = "0"
         End If
-        If CStr(Cantidad4) = "0" Or CStr(Cantidad4) = "" Then
+        If Cantidad4 = "0" Or Cantidad4 = "" Then
             Cantidad4 = "0"
         End If
-        If CStr(Cantidad5) = "0" Or CStr(Cantidad5) = "" Then
+        If Cantidad5 = "0" Or Cantidad5 = "" Then
             Cantidad5 = "0"
         End If
-        If CStr(Cantidad6) = "0" Or CStr(Cantidad6) = "" Then
+        If Cantidad6 = "0" Or Cantidad6 = "" Then
             Cantidad6 = "0"
         End If
-        If CStr(Cantidad7) = "0" Or CStr(Cantidad7) = "" Then
+        If Cantidad7 = "0" Or Cantidad7 = "" Then
             Cantidad7 = "0"
         End If
-        If CStr(Cantidad8) = "0" Or CStr(Cantidad8) = "" Then
+        If Cantidad8 = "0" Or Cantidad8 = "" Then
             Cantidad8 = "0"
         End If
-        If CStr(Cantidad9) = "0" Or CStr(Cantidad9) = "" Then
+        If Cantidad9 = "0" Or Cantidad9 = "" Then
             Cantidad9 = "0"
         End If
-        If CStr(Cantidad10) = "0" Or CStr(Cantidad10) = "" Then
+        If Cantidad10 = "0" Or Cantidad10 = "" Then
             Cantidad10 = "0"
         End If
-        If CStr(Cantidad11) = "0" Or CStr(Cantidad11) = "" Then
+        If Cantidad11 = "0" Or Cantidad11 = "" Then
             Cantidad11 = "0"
         End If
-        If CStr(Cantidad12) = "0" Or CStr(Cantidad12) = "" Then
+        If Cantidad12 = "0" Or Cantidad12 = "" Then
             Cantidad12 = "0"
         End If
-        If CStr(Cantidad13) = "0" Or CStr(Cantidad13) = "" Then
+        If Cantidad13 = "0" Or Cantidad13 = "" Then
             Cantidad13 = "0"
         End If
-        If CStr(Cantidad14) = "0" Or CStr(Cantidad14) = "" Then
+        If Cantidad14 = "0" Or Cantidad14 = "" Then
             Cantidad14 = "0"
         End If
-        If CStr(Cantidad15) = "0" Or CStr(Cantidad15) = "" Then
+        If Cantidad15 = "0" Or Cantidad15 = "" Then
             Cantidad15 = "0"
         End If
 
@@ -190,18 +190,18 @@ Public Class Ordenfabricacion
                     For numtalle As Integer = 1 To 15
                         Dim descripcionTalle As String = ""
                         Dim detalleVar As Decimal = 0
-                        If IsDBNull(dtCurvaTalle.Rows(0)("T" & CStr(numtalle))) Then
+                        If IsDBNull(dtCurvaTalle.Rows(0)("T" & numtalle)) Then
                         Else
-                            descripcionTalle = dtCurvaTalle.Rows(0)("T" & CStr(numtalle)).ToString.Trim()
+                            descripcionTalle = dtCurvaTalle.Rows(0)("T" & numtalle).ToString.Trim()
                         End If
                         If descripcionTalle <> "" Then
-                            If IsDBNull(detalles.Rows(i)("TALLE" & CStr(numtalle))) Then
+                            If IsDBNull(detalles.Rows(i)("TALLE" & numtalle)) Then
 
                             Else
                                 ' Val keeps the leading number of the cell, so "12 u" gives 12 and
                                 ' text without leading digits gives 0. That line is still
                                 ' inserted. Null cells add no line.
-                                detalleVar = Val(detalles.Rows(i)("TALLE" & CStr(numtalle)))
+                                detalleVar = Val(detalles.Rows(i)("TALLE" & numtalle))
                                 ' Size labels are shared across colour rows. Each @NUMTALLEn is
                                 ' added once and reused by every colour row that has a value for
                                 ' that size.
