@@ -109,7 +109,7 @@ Public Class Ordenfabricacion
 
         ' Holds the new CODORDENFABRICACION. It stays 0 on failure, and 0 is what callers get back
         ' then.
-        Dim codigo_ajuste As Long = 0
+        Dim codigo_orden As Long = 0
         ser.Abrir(sqlc)
         ' The transaction starts before the MAX query, so the code read and both inserts commit or
         ' roll back together; its lock hints make a second order wait for this one's commit.
@@ -123,7 +123,7 @@ Public Class Ordenfabricacion
             ' order gets 42.
             campos = "SELECT ISNULL(MAX(CODORDENFABRICACION),0)+1 FROM ORDENFABRICACION WITH (UPDLOCK, HOLDLOCK)"
             cmd.CommandText = campos
-            codigo_ajuste = cmd.ExecuteScalar
+            codigo_orden = cmd.ExecuteScalar
             'INSERTAR EN TABLA ORDENFABRICACION
             campos = ""
             ' cmd is a shared field, so leftovers from an earlier call are removed before the
@@ -159,7 +159,7 @@ Public Class Ordenfabricacion
                      "CANTIDAD4,CANTIDAD5,CANTIDAD6,CANTIDAD7,CANTIDAD8,CANTIDAD9, " & _
                      "CANTIDAD10, CANTIDAD11,CANTIDAD12,CANTIDAD13,CANTIDAD14,CANTIDAD15, " & _
                      "CONSUMOPROMEDIO1) " & _
-                     "VALUES(" & codigo_ajuste & ", @FECHA, " & CodRubro & ", " & CodLinea & ", @MODELO" & _
+                     "VALUES(" & codigo_orden & ", @FECHA, " & CodRubro & ", " & CodLinea & ", @MODELO" & _
                      ", " & inv(Cantidad) & ", @OBSERVACION, 1, GETDATE(), @NUMORDEN, " & CodEmpresa & " , @CODCURVATALLE" & _
                      ", @CANTIDAD1, @CANTIDAD2, @CANTIDAD3,@CANTIDAD4, @CANTIDAD5" & _
                      ", @CANTIDAD6, @CANTIDAD7, @CANTIDAD8, @CANTIDAD9, @CANTIDAD10" & _
@@ -215,7 +215,7 @@ Public Class Ordenfabricacion
                                 ' sizes each give six inserts.
                                 campos += "INSERT INTO ORDENFABRICACIONDETALLE (CODORDENFABRICACION, CODEMPRESA, NUMCOLOR, NUMTALLE, CANTIDADTOTAL, FECGRA,ORDENGRILLA,LINEA,CODPRODUCTO,METRAJEACT1,UTILIZADO1,METRAJEACT2,UTILIZADO2," & vbCrLf & _
                                       "                                      METRAJEACT3,UTILIZADO3,METRAJEACT4,UTILIZADO4,METRAJEACT5,UTILIZADO5,METRAJEACT6,UTILIZADO6,METRAJEACT7,UTILIZADO7,METRAJEACT8,UTILIZADO8,METRAJEACT9,UTILIZADO9,METRAJEACT10,UTILIZADO10," & vbCrLf & _
-                                      "                                      METRAJEACT11,UTILIZADO11,METRAJEACT12,UTILIZADO12,METRAJEACT13,UTILIZADO13,METRAJEACT14,UTILIZADO14,METRAJEACT15,UTILIZADO15) VALUES (" & codigo_ajuste & ", " & CodEmpresa & ", @NUMCOLOR" & i & ", @NUMTALLE" & numtalle & ", " & inv(detalleVar) & ", GETDATE(),1," & i & ",@TAGTELA" & i & "," & inv(Actual1) & ", " & inv(Utilizado1) & ", " & inv(Actual2) & ", " & inv(Utilizado2) & "," & inv(Actual3) & ", " & inv(Utilizado3) & "," & vbCrLf & _
+                                      "                                      METRAJEACT11,UTILIZADO11,METRAJEACT12,UTILIZADO12,METRAJEACT13,UTILIZADO13,METRAJEACT14,UTILIZADO14,METRAJEACT15,UTILIZADO15) VALUES (" & codigo_orden & ", " & CodEmpresa & ", @NUMCOLOR" & i & ", @NUMTALLE" & numtalle & ", " & inv(detalleVar) & ", GETDATE(),1," & i & ",@TAGTELA" & i & "," & inv(Actual1) & ", " & inv(Utilizado1) & ", " & inv(Actual2) & ", " & inv(Utilizado2) & "," & inv(Actual3) & ", " & inv(Utilizado3) & "," & vbCrLf & _
                                       "                                      " & inv(Actual4) & ", " & inv(Utilizado4) & "," & inv(Actual5) & ", " & inv(Utilizado5) & "," & inv(Actual6) & ", " & inv(Utilizado6) & "," & inv(Actual7) & ", " & inv(Utilizado7) & "," & inv(Actual8) & ", " & inv(Utilizado8) & "," & vbCrLf & _
                                       "                                      " & inv(Actual9) & ", " & inv(Utilizado9) & "," & inv(Actual10) & "," & inv(Utilizado10) & "," & inv(Actual11) & ", " & inv(Utilizado11) & "," & inv(Actual12) & ", " & inv(Utilizado12) & "," & inv(Actual13) & ", " & inv(Utilizado13) & "," & inv(Actual14) & ", " & inv(Utilizado14) & "," & vbCrLf & _
                                       "                                      " & inv(Actual15) & ", " & inv(Utilizado15) & ") "
@@ -236,7 +236,7 @@ Public Class Ordenfabricacion
             cmd.ExecuteNonQuery()
             ' Commit happens only after the header and the detail batch have both run.
             myTrans.Commit()
-            Return codigo_ajuste
+            Return codigo_orden
         Catch ex As Exception
             Try
                 ' A failing rollback is swallowed so the original error still reaches the message
