@@ -189,7 +189,7 @@ Public Class Ordenfabricacion
                     ' row.
                     For numtalle As Integer = 1 To 15
                         Dim descripcionTalle As String = ""
-                        Dim detalleVar As Decimal = 0
+                        Dim cantidadTalle As Decimal = 0
                         If IsDBNull(dtCurvaTalle.Rows(0)("T" & numtalle)) Then
                         Else
                             descripcionTalle = dtCurvaTalle.Rows(0)("T" & numtalle).ToString.Trim()
@@ -201,7 +201,7 @@ Public Class Ordenfabricacion
                                 ' Val keeps the leading number of the cell, so "12 u" gives 12 and
                                 ' text without leading digits gives 0. That line is still
                                 ' inserted. Null cells add no line.
-                                detalleVar = Val(detalles.Rows(i)("TALLE" & numtalle))
+                                cantidadTalle = Val(detalles.Rows(i)("TALLE" & numtalle))
                                 ' Size labels are shared across colour rows. Each @NUMTALLEn is
                                 ' added once and reused by every colour row that has a value for
                                 ' that size.
@@ -215,7 +215,7 @@ Public Class Ordenfabricacion
                                 ' sizes each give six inserts.
                                 campos += "INSERT INTO ORDENFABRICACIONDETALLE (CODORDENFABRICACION, CODEMPRESA, NUMCOLOR, NUMTALLE, CANTIDADTOTAL, FECGRA,ORDENGRILLA,LINEA,CODPRODUCTO,METRAJEACT1,UTILIZADO1,METRAJEACT2,UTILIZADO2," & vbCrLf & _
                                       "                                      METRAJEACT3,UTILIZADO3,METRAJEACT4,UTILIZADO4,METRAJEACT5,UTILIZADO5,METRAJEACT6,UTILIZADO6,METRAJEACT7,UTILIZADO7,METRAJEACT8,UTILIZADO8,METRAJEACT9,UTILIZADO9,METRAJEACT10,UTILIZADO10," & vbCrLf & _
-                                      "                                      METRAJEACT11,UTILIZADO11,METRAJEACT12,UTILIZADO12,METRAJEACT13,UTILIZADO13,METRAJEACT14,UTILIZADO14,METRAJEACT15,UTILIZADO15) VALUES (" & codigo_orden & ", " & CodEmpresa & ", @NUMCOLOR" & i & ", @NUMTALLE" & numtalle & ", " & inv(detalleVar) & ", GETDATE(),1," & i & ",@TAGTELA" & i & "," & inv(Actual1) & ", " & inv(Utilizado1) & ", " & inv(Actual2) & ", " & inv(Utilizado2) & "," & inv(Actual3) & ", " & inv(Utilizado3) & "," & vbCrLf & _
+                                      "                                      METRAJEACT11,UTILIZADO11,METRAJEACT12,UTILIZADO12,METRAJEACT13,UTILIZADO13,METRAJEACT14,UTILIZADO14,METRAJEACT15,UTILIZADO15) VALUES (" & codigo_orden & ", " & CodEmpresa & ", @NUMCOLOR" & i & ", @NUMTALLE" & numtalle & ", " & inv(cantidadTalle) & ", GETDATE(),1," & i & ",@TAGTELA" & i & "," & inv(Actual1) & ", " & inv(Utilizado1) & ", " & inv(Actual2) & ", " & inv(Utilizado2) & "," & inv(Actual3) & ", " & inv(Utilizado3) & "," & vbCrLf & _
                                       "                                      " & inv(Actual4) & ", " & inv(Utilizado4) & "," & inv(Actual5) & ", " & inv(Utilizado5) & "," & inv(Actual6) & ", " & inv(Utilizado6) & "," & inv(Actual7) & ", " & inv(Utilizado7) & "," & inv(Actual8) & ", " & inv(Utilizado8) & "," & vbCrLf & _
                                       "                                      " & inv(Actual9) & ", " & inv(Utilizado9) & "," & inv(Actual10) & "," & inv(Utilizado10) & "," & inv(Actual11) & ", " & inv(Utilizado11) & "," & inv(Actual12) & ", " & inv(Utilizado12) & "," & inv(Actual13) & ", " & inv(Utilizado13) & "," & inv(Actual14) & ", " & inv(Utilizado14) & "," & vbCrLf & _
                                       "                                      " & inv(Actual15) & ", " & inv(Utilizado15) & ") "
