@@ -61,55 +61,55 @@ Public Class Ordenfabricacion
                       ByVal Actual14 As Decimal, ByVal Utilizado14 As Decimal, ByVal Actua14 As Decimal, _
                       ByVal Actual15 As Decimal, ByVal Utilizado15 As Decimal, ByVal Actua15 As Decimal) As Long
         ' Empty size quantities become "0" so every CANTIDADn column in the header gets a value.
-        If CStr(Cantidad1) = "0" Or CStr(Cantidad1) = "" Then
+        If Cantidad1 = "0" Or Cantidad1 = "" Then
             Cantidad1 = "0"
         End If
-        If CStr(Cantidad2) = "0" Or CStr(Cantidad2) = "" Then
+        If Cantidad2 = "0" Or Cantidad2 = "" Then
             Cantidad2 = "0"
         End If
-        If CStr(Cantidad3) = "0" Or CStr(Cantidad3) = "" Then
+        If Cantidad3 = "0" Or Cantidad3 = "" Then
             Cantidad3 = "0"
         End If
-        If CStr(Cantidad4) = "0" Or CStr(Cantidad4) = "" Then
+        If Cantidad4 = "0" Or Cantidad4 = "" Then
             Cantidad4 = "0"
         End If
-        If CStr(Cantidad5) = "0" Or CStr(Cantidad5) = "" Then
+        If Cantidad5 = "0" Or Cantidad5 = "" Then
             Cantidad5 = "0"
         End If
-        If CStr(Cantidad6) = "0" Or CStr(Cantidad6) = "" Then
+        If Cantidad6 = "0" Or Cantidad6 = "" Then
             Cantidad6 = "0"
         End If
-        If CStr(Cantidad7) = "0" Or CStr(Cantidad7) = "" Then
+        If Cantidad7 = "0" Or Cantidad7 = "" Then
             Cantidad7 = "0"
         End If
-        If CStr(Cantidad8) = "0" Or CStr(Cantidad8) = "" Then
+        If Cantidad8 = "0" Or Cantidad8 = "" Then
             Cantidad8 = "0"
         End If
-        If CStr(Cantidad9) = "0" Or CStr(Cantidad9) = "" Then
+        If Cantidad9 = "0" Or Cantidad9 = "" Then
             Cantidad9 = "0"
         End If
-        If CStr(Cantidad10) = "0" Or CStr(Cantidad10) = "" Then
+        If Cantidad10 = "0" Or Cantidad10 = "" Then
             Cantidad10 = "0"
         End If
-        If CStr(Cantidad11) = "0" Or CStr(Cantidad11) = "" Then
+        If Cantidad11 = "0" Or Cantidad11 = "" Then
             Cantidad11 = "0"
         End If
-        If CStr(Cantidad12) = "0" Or CStr(Cantidad12) = "" Then
+        If Cantidad12 = "0" Or Cantidad12 = "" Then
             Cantidad12 = "0"
         End If
-        If CStr(Cantidad13) = "0" Or CStr(Cantidad13) = "" Then
+        If Cantidad13 = "0" Or Cantidad13 = "" Then
             Cantidad13 = "0"
         End If
-        If CStr(Cantidad14) = "0" Or CStr(Cantidad14) = "" Then
+        If Cantidad14 = "0" Or Cantidad14 = "" Then
             Cantidad14 = "0"
         End If
-        If CStr(Cantidad15) = "0" Or CStr(Cantidad15) = "" Then
+        If Cantidad15 = "0" Or Cantidad15 = "" Then
             Cantidad15 = "0"
         End If
 
         ' Holds the new CODORDENFABRICACION. It stays 0 on failure, and 0 is what callers get back
         ' then.
-        Dim codigo_ajuste As Long = 0
+        Dim codigo_orden As Long = 0
         ser.Abrir(sqlc)
         ' The transaction starts before the MAX query, so the code read and both inserts commit or
         ' roll back together; its lock hints make a second order wait for this one's commit.
@@ -123,7 +123,7 @@ Public Class Ordenfabricacion
             ' order gets 42.
             campos = "SELECT ISNULL(MAX(CODORDENFABRICACION),0)+1 FROM ORDENFABRICACION WITH (UPDLOCK, HOLDLOCK)"
             cmd.CommandText = campos
-            codigo_ajuste = cmd.ExecuteScalar
+            codigo_orden = cmd.ExecuteScalar
             'INSERTAR EN TABLA ORDENFABRICACION
             campos = ""
             ' cmd is a shared field, so leftovers from an earlier call are removed before the
@@ -159,7 +159,7 @@ Public Class Ordenfabricacion
                      "CANTIDAD4,CANTIDAD5,CANTIDAD6,CANTIDAD7,CANTIDAD8,CANTIDAD9, " & _
                      "CANTIDAD10, CANTIDAD11,CANTIDAD12,CANTIDAD13,CANTIDAD14,CANTIDAD15, " & _
                      "CONSUMOPROMEDIO1) " & _
-                     "VALUES(" & codigo_ajuste & ", @FECHA, " & CodRubro & ", " & CodLinea & ", @MODELO" & _
+                     "VALUES(" & codigo_orden & ", @FECHA, " & CodRubro & ", " & CodLinea & ", @MODELO" & _
                      ", " & inv(Cantidad) & ", @OBSERVACION, 1, GETDATE(), @NUMORDEN, " & CodEmpresa & " , @CODCURVATALLE" & _
                      ", @CANTIDAD1, @CANTIDAD2, @CANTIDAD3,@CANTIDAD4, @CANTIDAD5" & _
                      ", @CANTIDAD6, @CANTIDAD7, @CANTIDAD8, @CANTIDAD9, @CANTIDAD10" & _
@@ -189,19 +189,19 @@ Public Class Ordenfabricacion
                     ' row.
                     For numtalle As Integer = 1 To 15
                         Dim descripcionTalle As String = ""
-                        Dim detalleVar As Decimal = 0
-                        If IsDBNull(dtCurvaTalle.Rows(0)("T" & CStr(numtalle))) Then
+                        Dim cantidadTalle As Decimal = 0
+                        If IsDBNull(dtCurvaTalle.Rows(0)("T" & numtalle)) Then
                         Else
-                            descripcionTalle = dtCurvaTalle.Rows(0)("T" & CStr(numtalle)).ToString.Trim()
+                            descripcionTalle = dtCurvaTalle.Rows(0)("T" & numtalle).ToString.Trim()
                         End If
                         If descripcionTalle <> "" Then
-                            If IsDBNull(detalles.Rows(i)("TALLE" & CStr(numtalle))) Then
+                            If IsDBNull(detalles.Rows(i)("TALLE" & numtalle)) Then
 
                             Else
                                 ' Val keeps the leading number of the cell, so "12 u" gives 12 and
                                 ' text without leading digits gives 0. That line is still
                                 ' inserted. Null cells add no line.
-                                detalleVar = Val(detalles.Rows(i)("TALLE" & CStr(numtalle)))
+                                cantidadTalle = Val(detalles.Rows(i)("TALLE" & numtalle))
                                 ' Size labels are shared across colour rows. Each @NUMTALLEn is
                                 ' added once and reused by every colour row that has a value for
                                 ' that size.
@@ -215,7 +215,7 @@ Public Class Ordenfabricacion
                                 ' sizes each give six inserts.
                                 campos += "INSERT INTO ORDENFABRICACIONDETALLE (CODORDENFABRICACION, CODEMPRESA, NUMCOLOR, NUMTALLE, CANTIDADTOTAL, FECGRA,ORDENGRILLA,LINEA,CODPRODUCTO,METRAJEACT1,UTILIZADO1,METRAJEACT2,UTILIZADO2," & vbCrLf & _
                                       "                                      METRAJEACT3,UTILIZADO3,METRAJEACT4,UTILIZADO4,METRAJEACT5,UTILIZADO5,METRAJEACT6,UTILIZADO6,METRAJEACT7,UTILIZADO7,METRAJEACT8,UTILIZADO8,METRAJEACT9,UTILIZADO9,METRAJEACT10,UTILIZADO10," & vbCrLf & _
-                                      "                                      METRAJEACT11,UTILIZADO11,METRAJEACT12,UTILIZADO12,METRAJEACT13,UTILIZADO13,METRAJEACT14,UTILIZADO14,METRAJEACT15,UTILIZADO15) VALUES (" & codigo_ajuste & ", " & CodEmpresa & ", @NUMCOLOR" & i & ", @NUMTALLE" & numtalle & ", " & inv(detalleVar) & ", GETDATE(),1," & i & ",@TAGTELA" & i & "," & inv(Actual1) & ", " & inv(Utilizado1) & ", " & inv(Actual2) & ", " & inv(Utilizado2) & "," & inv(Actual3) & ", " & inv(Utilizado3) & "," & vbCrLf & _
+                                      "                                      METRAJEACT11,UTILIZADO11,METRAJEACT12,UTILIZADO12,METRAJEACT13,UTILIZADO13,METRAJEACT14,UTILIZADO14,METRAJEACT15,UTILIZADO15) VALUES (" & codigo_orden & ", " & CodEmpresa & ", @NUMCOLOR" & i & ", @NUMTALLE" & numtalle & ", " & inv(cantidadTalle) & ", GETDATE(),1," & i & ",@TAGTELA" & i & "," & inv(Actual1) & ", " & inv(Utilizado1) & ", " & inv(Actual2) & ", " & inv(Utilizado2) & "," & inv(Actual3) & ", " & inv(Utilizado3) & "," & vbCrLf & _
                                       "                                      " & inv(Actual4) & ", " & inv(Utilizado4) & "," & inv(Actual5) & ", " & inv(Utilizado5) & "," & inv(Actual6) & ", " & inv(Utilizado6) & "," & inv(Actual7) & ", " & inv(Utilizado7) & "," & inv(Actual8) & ", " & inv(Utilizado8) & "," & vbCrLf & _
                                       "                                      " & inv(Actual9) & ", " & inv(Utilizado9) & "," & inv(Actual10) & "," & inv(Utilizado10) & "," & inv(Actual11) & ", " & inv(Utilizado11) & "," & inv(Actual12) & ", " & inv(Utilizado12) & "," & inv(Actual13) & ", " & inv(Utilizado13) & "," & inv(Actual14) & ", " & inv(Utilizado14) & "," & vbCrLf & _
                                       "                                      " & inv(Actual15) & ", " & inv(Utilizado15) & ") "
@@ -236,7 +236,7 @@ Public Class Ordenfabricacion
             cmd.ExecuteNonQuery()
             ' Commit happens only after the header and the detail batch have both run.
             myTrans.Commit()
-            Return codigo_ajuste
+            Return codigo_orden
         Catch ex As Exception
             Try
                 ' A failing rollback is swallowed so the original error still reaches the message
