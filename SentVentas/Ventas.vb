@@ -288,29 +288,29 @@ Partial Public Class Ventas
                 cmd.Parameters.Clear()
                 cmd.Parameters.AddWithValue("@P_CODPRODUCTO", detalles.Rows(i)("CODPRODUCTO"))
                 dr = cmd.ExecuteReader
-                ' a records whether the branch has a row for the product, and b holds its stock.
-                ' This local b shadows the Date field b. If no row exists, Read returns False,
-                ' reading the column throws, and the empty Catch leaves a = 0 and b = 0.
-                Dim a As Integer = 0
-                Dim b As Decimal = 0
+                ' existe records whether the branch has a row for the product, and existencia
+                ' holds its stock. If no row exists, Read returns False, reading the column throws,
+                ' and the empty Catch leaves existe = 0 and existencia = 0.
+                Dim existe As Integer = 0
+                Dim existencia As Decimal = 0
                 Try
                     dr.Read()
                     If (dr("existe") = 0) Then
-                        a = 0
+                        existe = 0
                     Else
-                        a = 1
-                        b = dr("EXISTENCIA")
+                        existe = 1
+                        existencia = dr("EXISTENCIA")
                     End If
                 Catch
                 Finally
                     dr.Close()
                 End Try
-                Dim c As Decimal
+                Dim cantidadDescontar As Decimal
                 ' Compares the raw cell value, not the converted text used in the SQL.
-                c = detalles.Rows(i)("cantidad")
-                ' With b = 0 for a missing row, only a quantity of zero or less gets past this
-                ' check.
-                If ((c > b)) Then
+                cantidadDescontar = detalles.Rows(i)("cantidad")
+                ' With existencia = 0 for a missing row, only a quantity of zero or less gets past
+                ' this check.
+                If ((cantidadDescontar > existencia)) Then
                     codVentas = 0
                     MsgBox("El producto: " + detalles.Rows(i)("CODIGO") + " " + detalles.Rows(i)("DESCRIPCION") + " no tiene suficiente stock!!!...", MsgBoxStyle.Critical, "ADVERTENCIA !!!")
                     ' Exit Function returns the function's default value of 0. Setting codVentas
@@ -320,7 +320,7 @@ Partial Public Class Ventas
                 cantidad = detalles.Rows(i)("cantidad")
                 cantidad = cantidad.Replace(".", "")
                 cantidad = cantidad.Replace(",", ".")
-                If (a = 0) Then
+                If (existe = 0) Then
                     sql = ""
                     sql = "INSERT INTO PRODUCTOSUCURSAL(CODPRODUCTO, CODSUCURSAL, CANTIDAD, STOCKINICIAL, ULTIMOINVENTARIO, FECGRA) " & vbNewLine & _
                           "VALUES (@P_CODPRODUCTO, " & _
