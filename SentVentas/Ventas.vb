@@ -37,7 +37,7 @@ Partial Public Class Ventas
     Private myTrans As SqlTransaction
 
     Private strFecha As String
-    Private fecha, b As Date
+    Private fecha, fechaGrabacion As Date
 
     ''' <summary>
     ''' Maps Nothing and the literal text "NULL" to DBNull, so those columns get SQL NULL instead of
@@ -87,8 +87,8 @@ Partial Public Class Ventas
         If codClienteprofesional = 0 Then
             codClienteprofesional = "NULL"
         End If
-        b = Date.Parse(Now, formato)
-        strFecha = b
+        fechaGrabacion = Date.Parse(Now, formato)
+        strFecha = fechaGrabacion
         ' This local shadows the field myTrans. Every command runs on cmd with this transaction,
         ' so nothing is kept until the Commit below. The name must match the one given to
         ' Rollback.

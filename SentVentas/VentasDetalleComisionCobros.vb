@@ -295,8 +295,8 @@ Partial Public Class Ventas
         cmd.Connection = cnn
         cmd.Transaction = transaction
 
-        b = Date.Parse(Now, formato)
-        strFecha = CStr(b)
+        fechaGrabacion = Date.Parse(Now, formato)
+        strFecha = CStr(fechaGrabacion)
 
         Try
             Dim i As Integer

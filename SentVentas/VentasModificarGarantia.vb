@@ -27,10 +27,11 @@ Partial Public Class Ventas
         Dim tr As SqlTransaction = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "Comprobanteventas")
         cmd.Connection = cnn
         cmd.Transaction = tr
-        ' Takes the current time as a Date through the culture in formato. b is the time written
-        ' to FECGRA on every row this call inserts or updates; strFecha keeps it as text.
-        b = Date.Parse(CStr(Now), formato)
-        strFecha = b
+        ' Takes the current time as a Date through the culture in formato. fechaGrabacion is the
+        ' time written to FECGRA on every row this call inserts or updates; strFecha keeps it as
+        ' text.
+        fechaGrabacion = Date.Parse(CStr(Now), formato)
+        strFecha = fechaGrabacion
         Try
             sql = ""
             sql = "select * from ventasdetalle where codventa = " & cod_venta & ""
@@ -103,7 +104,7 @@ Partial Public Class Ventas
             cmd.CommandText = sql
             cmd.Parameters.AddWithValue("@NUMVENTA", If(numVenta, ""))
             cmd.Parameters.AddWithValue("@FECHAVENTA", fechaVenta)
-            cmd.Parameters.AddWithValue("@FECGRA", b)
+            cmd.Parameters.AddWithValue("@FECGRA", fechaGrabacion)
             cmd.Parameters.AddWithValue("@TIPOVENTA", If(tipoVenta, ""))
             cmd.Parameters.AddWithValue("@MODALIDADPAGO", If(modalidad, ""))
             cmd.Parameters.AddWithValue("@PORCENTAJEDESCUENTO", porcendescuento)
@@ -220,7 +221,7 @@ Partial Public Class Ventas
                     ' UPDATE below runs with this same parameter collection.
                     cmd.Parameters.AddWithValue("@CANTIDAD", Decimal.Parse(Reemplazar(Reemplazar(detalles.Rows(i).Item("Cantidad"), ".", ""), ",", "."), CultureInfo.InvariantCulture))
                     cmd.Parameters.AddWithValue("@FECHAVENTA", fechaVenta)
-                    cmd.Parameters.AddWithValue("@FECGRA", b)
+                    cmd.Parameters.AddWithValue("@FECGRA", fechaGrabacion)
                     dr = cmd.ExecuteReader
                     Dim existepr As Integer = 0
                     Try
@@ -281,7 +282,7 @@ Partial Public Class Ventas
                     cmd.Parameters.AddWithValue("@CODNUMEROCUOTA", detcobranza.Rows(i).Item("cuota"))
                     cmd.Parameters.AddWithValue("@FECHAVCTO", Convert.ToString(detcobranza.Rows(i).Item("vencimiento")))
                     cmd.Parameters.AddWithValue("@IMPORTE", importe)
-                    cmd.Parameters.AddWithValue("@FECGRA", b)
+                    cmd.Parameters.AddWithValue("@FECGRA", fechaGrabacion)
                     cmd.ExecuteNonQuery()
                 Next
                 cmd.Parameters.Clear()

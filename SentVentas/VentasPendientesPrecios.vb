@@ -85,8 +85,8 @@ Partial Public Class Ventas
         Dim myTrans As SqlTransaction = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "ComprobanteDesmarca")
         cmd2.Connection = cnn
         cmd2.Transaction = myTrans
-        b = Date.Parse(Now, formato)
-        strFecha = b
+        fechaGrabacion = Date.Parse(Now, formato)
+        strFecha = fechaGrabacion
         Try
             Dim i As Integer
             'recorro la grilla
@@ -101,7 +101,7 @@ Partial Public Class Ventas
                               "WHERE CODVENTA = " & dtGenerar.Rows(i).Item("codventa") & " "
                         cmd2.CommandText = sql
                         cmd2.Parameters.Clear()
-                        cmd2.Parameters.AddWithValue("@FECGRA", b)
+                        cmd2.Parameters.AddWithValue("@FECGRA", fechaGrabacion)
                         cmd2.ExecuteNonQuery()
 
                         Dim codigo_fecha As Integer = 0 'corresponde al codigo de la fecha
