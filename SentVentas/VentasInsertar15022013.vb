@@ -55,7 +55,7 @@ Partial Public Class Ventas
 
         Try
             Dim i As Integer
-            Dim x As Integer
+            Dim linea As Integer
             Dim precioventabruto, precioventaneto, PrecioLista, costopromedio, ultimocosto, porcenIva, pordesc, porcencomi, codigoProducto, descripcion As String
             sql = ""
             sql = "DECLARE @EXISTE NUMERIC(18), " & vbCrLf & vbCrLf & _
@@ -399,8 +399,8 @@ Partial Public Class Ventas
                 sql = ""
                 For i = 0 To dtCheque.Rows.Count - 1
 
-                    x = dtCheque.Rows(i).Item("Linea")
-                    filaCobro = dtFormaCobro.Rows.Find(x)
+                    linea = dtCheque.Rows(i).Item("Linea")
+                    filaCobro = dtFormaCobro.Rows.Find(linea)
                     cot1 = filaCobro.Item("Cotizacion1")
                     cot2 = filaCobro.Item("Cotizacion2")
                     importe = filaCobro.Item("ImporteFormaCobro")
@@ -417,7 +417,7 @@ Partial Public Class Ventas
                     sql = ""
                     sql = "INSERT INTO CAJACHEQUESRECIBIDOS(CODFORMACOBRO, CODINGRESO, CODBANCO, NUMCHEQUE, CODMONEDA, CODSUCURSAL, " & vbCrLf & _
                     "CODESTADO, CODUSUARIO, CODEMPRESA, FECHAVCTO, IMPORTE, COTIZACION1, COTIZACION2, FECGRA, LIBRADOR) " & vbCrLf & _
-                    "VALUES(" & x & ", " & codigoFormaCobro & ", " & _
+                    "VALUES(" & linea & ", " & codigoFormaCobro & ", " & _
                     "@pCodBanco, @pNumCheque, " & vbCrLf & _
                     "@pCodMoneda, " & codSucursal & ", " & _
                     "@pCodEstado, " & _
@@ -447,8 +447,8 @@ Partial Public Class Ventas
                 sql = ""
                 For i = 0 To dtTarjeta.Rows.Count - 1
 
-                    x = dtTarjeta.Rows(i).Item("Linea")
-                    filaCobro = dtFormaCobro.Rows.Find(x)
+                    linea = dtTarjeta.Rows(i).Item("Linea")
+                    filaCobro = dtFormaCobro.Rows.Find(linea)
                     cot1 = filaCobro.Item("Cotizacion1")
                     cot2 = filaCobro.Item("Cotizacion2")
                     importe = filaCobro.Item("ImporteFormaCobro")
@@ -465,7 +465,7 @@ Partial Public Class Ventas
                     sql = ""
                     sql = "INSERT CAJATARJETAS(CODFORMACOBRO, CODINGRESO, CODTARJETA, NUMTARJETA, " & vbCrLf & _
                     "IMPORTE, ESTADO, CODMONEDA, COTIZACION1, COTIZACION2) " & vbCrLf & _
-                    "VALUES(" & x & ", " & codigoFormaCobro & ", " & _
+                    "VALUES(" & linea & ", " & codigoFormaCobro & ", " & _
                     "@pCodTarjeta, " & vbCrLf & _
                     "@pNumTarjeta, " & _
                     "@pImporte, " & _
@@ -491,8 +491,8 @@ Partial Public Class Ventas
 
                 For i = 0 To dtNotaCredito.Rows.Count - 1
 
-                    x = dtNotaCredito.Rows(i).Item("Linea")
-                    filaCobro = dtFormaCobro.Rows.Find(x)
+                    linea = dtNotaCredito.Rows(i).Item("Linea")
+                    filaCobro = dtFormaCobro.Rows.Find(linea)
                     cot1 = filaCobro.Item("Cotizacion1")
                     cot2 = filaCobro.Item("Cotizacion2")
                     importe = filaCobro.Item("ImporteFormaCobro")
@@ -509,7 +509,7 @@ Partial Public Class Ventas
                     sql = ""
                     sql = "INSERT CAJANOTACREDITO(CODFORMACOBRO, CODINGRESO, CODFORCOBRO, NUMNOTACREDITO, " & vbCrLf & _
                     "IMPORTE, ESTADO, CODMONEDA, COTIZACION1, COTIZACION2) " & vbCrLf & _
-                    "VALUES(" & x & ", " & codigoFormaCobro & ", " & _
+                    "VALUES(" & linea & ", " & codigoFormaCobro & ", " & _
                    "@pCodForCobro, " & vbCrLf & _
                     "@pNumNotaCredito, " & _
                     "@pImporte, " & _
