@@ -219,7 +219,6 @@ Partial Public Class Ventas
 
             For i = 0 To detalles.Rows.Count - 1
                 Dim cantidad As String
-                Dim porcendescuentodeposito As String
                 'TRAE LA CANTIDAD DE PRODUCTOS EXISTENTE DE CADA DEPOSITO
                 sql = ""
                 sql = "SELECT ISNULL(CODPRODUCTO,0) AS EXISTE, CANTIDAD AS EXISTENCIA FROM PRODUCTOSUCURSAL WHERE " & vbCrLf & _
