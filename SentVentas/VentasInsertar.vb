@@ -156,10 +156,10 @@ Partial Public Class Ventas
             Dim tot_codproducto As String
             Dim tot_descripcion As String
             Dim tot_estadoProducto As String
-            Dim tot_marcaProducto As String
+            Dim detalle As String
             Dim tot_marca As String
 
-            tot_marcaProducto = ""
+            detalle = ""
 
             For i = 0 To detalles.Rows.Count - 1
                 Dim tot_ancho1 As String = detalles.Rows(i).Item("ancho")
@@ -172,11 +172,11 @@ Partial Public Class Ventas
                 Dim calctot_Descripcion As String = detalles.Rows(i).Item("Descripcion")
                 calctot_Descripcion = calctot_Descripcion.Replace("'", "")
 
-                tot_marcaProducto = tot_marcaProducto & "Codigo de Barra: " & detalles.Rows(i).Item("codigo") & " | "
-                tot_marcaProducto = tot_marcaProducto & "Descripcion del Producto: " & calctot_Descripcion & " | "
-                tot_marcaProducto = tot_marcaProducto & "Precio de Venta: " & detalles.Rows(i).Item("precioventabruto") & " | "
-                tot_marcaProducto = tot_marcaProducto & "Cantidad de Venta: " & detalles.Rows(i).Item("ancho") & " | "
-                tot_marcaProducto = tot_marcaProducto & "Precio Item: " & calctotPrecioVentaBrutoTotal * calctot_ancho
+                detalle = detalle & "Codigo de Barra: " & detalles.Rows(i).Item("codigo") & " | "
+                detalle = detalle & "Descripcion del Producto: " & calctot_Descripcion & " | "
+                detalle = detalle & "Precio de Venta: " & detalles.Rows(i).Item("precioventabruto") & " | "
+                detalle = detalle & "Cantidad de Venta: " & detalles.Rows(i).Item("ancho") & " | "
+                detalle = detalle & "Precio Item: " & calctotPrecioVentaBrutoTotal * calctot_ancho
 
                 tot_precioVentaBruto = detalles.Rows(i).Item("precioventabruto")
                 tot_precioVentaBruto = tot_precioVentaBruto.Replace(".", "")
@@ -525,10 +525,10 @@ Partial Public Class Ventas
 
             End If
 
-            Dim compromarcaproducto As String = "CLIENTE :  " & sentFuncion.Descripcion_Tabla("RTRIM(NOMBRE)", "CLIENTES", "CODCLIENTE", codCliente, codEmpresa) & " | Detalle de Venta: | " & tot_marcaProducto
+            Dim detalle_auditoria As String = "CLIENTE :  " & sentFuncion.Descripcion_Tabla("RTRIM(NOMBRE)", "CLIENTES", "CODCLIENTE", codCliente, codEmpresa) & " | Detalle de Venta: | " & detalle
 
 
-            auditoria.InsertarMovimiento("Ventas", sentFuncion.Descripcion_Tabla("DESSUCURSAL", "SUCURSAL", "CODSUCURSAL", codSucursal, codEmpresa), sentFuncion.Descripcion_Tabla("DESCOMPROBANTE", "TIPOCOMPROBANTE", "CODCOMPROBANTE", codComprobante, codEmpresa) & "  ", numVenta2, sentFuncion.Descripcion_Tabla("DESMONEDA", "MONEDA", "CODMONEDA", codMoneda, codEmpresa), cotizacion1, cotizacion2, fechaVenta, Date.Now.ToShortDateString, compromarcaproducto, tot_importe, detalles.Rows.Count, 1, 0, 0, codUsuario, codEmpresa, cmd)
+            auditoria.InsertarMovimiento("Ventas", sentFuncion.Descripcion_Tabla("DESSUCURSAL", "SUCURSAL", "CODSUCURSAL", codSucursal, codEmpresa), sentFuncion.Descripcion_Tabla("DESCOMPROBANTE", "TIPOCOMPROBANTE", "CODCOMPROBANTE", codComprobante, codEmpresa) & "  ", numVenta2, sentFuncion.Descripcion_Tabla("DESMONEDA", "MONEDA", "CODMONEDA", codMoneda, codEmpresa), cotizacion1, cotizacion2, fechaVenta, Date.Now.ToShortDateString, detalle_auditoria, tot_importe, detalles.Rows.Count, 1, 0, 0, codUsuario, codEmpresa, cmd)
 
             transaction.Commit()
             retorno = codfc
