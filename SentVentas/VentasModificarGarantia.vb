@@ -28,7 +28,7 @@ Partial Public Class Ventas
         cmd.Connection = cnn
         cmd.Transaction = tr
         ' Takes the current time as a Date through the culture in formato. fechaGrabacion is the
-        ' time written to FECGRA on every row this call inserts or updates; strFecha keeps it as
+        ' time this call writes to FECGRA (the sale and new stock rows); strFecha keeps it as
         ' text.
         fechaGrabacion = Date.Parse(CStr(Now), formato)
         strFecha = fechaGrabacion
