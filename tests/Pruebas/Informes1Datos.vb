@@ -1,4 +1,5 @@
-' Sample data of Informes1Pruebas (TalnoTec.Informes, Informes.cs to Informes.9.cs): company 1 with two branches,
+' Sample data of Informes1Pruebas (TalnoTec.Informes: Informes.cs, InformesControlCarga*.cs, InformesEstadisticoVentas*.cs,
+' InformesFacturasEmitidas*.cs, InformesMovimientoOrdenTransferenciaVenta.cs, InformesStockValorizado.cs): company 1 with two branches,
 ' guaraníes (rate 1) and dólares (rate 7000), and in January-February 2024 one transfer, one purchase order,
 ' two purchases, two sales (a third one voided), two returns and an adjustment.
 Public Module Informes1Datos

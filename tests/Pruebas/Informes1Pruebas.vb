@@ -1,4 +1,5 @@
-' Tests of TalnoTec.Informes, Informes.cs to Informes.9.cs (issue 12): each report called as the front end does,
+' Tests of TalnoTec.Informes, Informes.cs, InformesControlCarga*.cs, InformesEstadisticoVentas*.cs, InformesFacturasEmitidas*.cs,
+' InformesMovimientoOrdenTransferenciaVenta.cs and InformesStockValorizado.cs (issue 12): each report called as the front end does,
 ' with the filters in condiciones, on the data of Informes1Datos; Cabecera and Detalle as computed from that data.
 Public Class Informes1Pruebas
     Implements IClassFixture(Of Servidor)

@@ -1,5 +1,8 @@
 ''' <summary>
-''' Sample data of the Informes2 tests (TalnoTec.Informes, Informes.10..18 and InformesCompras): company 1 with
+''' Sample data of the Informes2 tests (TalnoTec.Informes: InformesCompras.cs, InformesRankingVentas.cs,
+''' InformesResumenComprasIVAYEnvases.cs, InformesDevolucionEnvaseClientesYOrdenProduccion.cs, InformesOrdenEIngresoProduccion.cs,
+''' InformesProduccionPolloYVentasIVADiario.cs, InformesVentasIVAMensualYGastosImportacion.cs, InformesIngresoProduccionMensual.cs,
+''' InformesComisionPorProducto.cs, InformesDevolucionCompras.cs): company 1 with
 ''' its reference rows, sales in March and April 2024 (one in dollars), purchases, purchase returns, production
 ''' orders and entries, a chicken batch, container returns and payments; company 2 and an annulled sale must
 ''' never show. Guaraníes (1, GS) is the base currency; dollars (2, USD) at 5000.

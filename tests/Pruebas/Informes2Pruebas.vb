@@ -1,4 +1,7 @@
-' Tests of TalnoTec.Informes, Informes.10..18 and InformesCompras (issue 13): each report run as the front end
+' Tests of TalnoTec.Informes, InformesCompras.cs, InformesRankingVentas.cs, InformesResumenComprasIVAYEnvases.cs,
+' InformesDevolucionEnvaseClientesYOrdenProduccion.cs, InformesOrdenEIngresoProduccion.cs, InformesProduccionPolloYVentasIVADiario.cs,
+' InformesVentasIVAMensualYGastosImportacion.cs, InformesIngresoProduccionMensual.cs, InformesComisionPorProducto.cs and
+' InformesDevolucionCompras.cs (issue 13): each report run as the front end
 ' would, with condiciones built as it builds them (" AND alias.COLUMNA ... 'dd/mm/yyyy'"), on Informes2Datos.
 Public Class Informes2Pruebas
     Implements IClassFixture(Of Servidor)
