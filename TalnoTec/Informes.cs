@@ -44,7 +44,7 @@ namespace TalnoTec
             // Header values are taken from each detail row in turn, so after the loop they hold
             // the last row's values. They are the same for every row of one transfer. If no lines
             // are found they stay null.
-            string fe = null, nu = null, tc = null, so = null, sd = null;
+            string fecha = null, numero = null, comprobante = null, sucursalOrigen = null, sucursalDestino = null;
             try
             {
                 // ReadXml loads the report layout after Clear, so the "Detalle" and "Cabecera"
@@ -59,11 +59,11 @@ namespace TalnoTec
                     while (dr.Read())
                     {
                         row = ds.Tables["Detalle"].NewRow();
-                        fe = Conversions.ToString(dr["FECHATRANSFERENCIA"]);
-                        nu = Conversions.ToString(dr["NUMTRANSFERENCIA"]);
-                        tc = Conversions.ToString(dr["DESCOMPROBANTE"]);
-                        so = Conversions.ToString(dr["DESSUCURSALORIGEN"]);
-                        sd = Conversions.ToString(dr["DESSUCURSALDESTINO"]);
+                        fecha = Conversions.ToString(dr["FECHATRANSFERENCIA"]);
+                        numero = Conversions.ToString(dr["NUMTRANSFERENCIA"]);
+                        comprobante = Conversions.ToString(dr["DESCOMPROBANTE"]);
+                        sucursalOrigen = Conversions.ToString(dr["DESSUCURSALORIGEN"]);
+                        sucursalDestino = Conversions.ToString(dr["DESSUCURSALDESTINO"]);
                         row["Campo8"] = dr["CODIGOBARRA"];
                         row["Campo9"] = dr["DESPRODUCTO"];
                         row["Numero2"] = dr["CANTIDADTRANFERENCIA"];
@@ -79,11 +79,11 @@ namespace TalnoTec
                     // case its fields from the query are null.
                     row = ds.Tables["Cabecera"].NewRow();
                     row["Campo1"] = empDescripcion;
-                    row["Campo4"] = so;
-                    row["Campo5"] = sd;
-                    row["Numero7"] = nu;
-                    row["Campo3"] = fe;
-                    row["Campo6"] = tc;
+                    row["Campo4"] = sucursalOrigen;
+                    row["Campo5"] = sucursalDestino;
+                    row["Numero7"] = numero;
+                    row["Campo3"] = fecha;
+                    row["Campo6"] = comprobante;
                     ds.Tables["Cabecera"].Rows.Add(row);
                 }
                 catch (Exception ex)

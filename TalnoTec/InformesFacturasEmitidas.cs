@@ -14,7 +14,7 @@ namespace TalnoTec
             ds.Clear();
             sql = "";
             sql = " Select MAX(V.NUMVENTA) AS NUMFACTURA, MAX(RTRIM(TC.NUMTIPOCOMPRO))AS NUMCOMPROBANTE,  MAX(RTRIM(TC.DESCOMPROBANTE))AS TIPOCOMPROBANTE,MAX(V.PORCENTAJEDESCUENTO) AS PORCENTAJEDESCUENTO,  replicate('0',10-len(MAX(V.NUMVENTA)))+ltrim(rtrim(MAX(V.NUMVENTA))) as NUMFACTURAORDEN,   MAX(RTRIM(S.NUMSUCURSAL))AS NUMSUCURSAL, MAX(RTRIM(S.DESSUCURSAL)) AS SUCURSAL,  MAX(CONVERT(VARCHAR(10),V.FECHAVENTA,103)) AS FECHAVENTA,  MAX(CAST(V.FECHAVENTA AS DATETIME)) AS FECHAVENTAORDEN, MAX(RTRIM(CL.NUMCLIENTE)) AS CODIGO,  MAX((RTRIM(CL.APELLIDO)+', '+RTRIM(CL.NOMBRE)))AS CLIENTE,MAX(V.COTIZACION1) AS COTIZACION1,  MAX(V.COTIZACION2) AS COTIZACION2, MAX(V.TOTALEXENTA)AS TOTALEXENTA,  MAX(V.TOTALGRAVADA) AS TOTALGRAVADAS, MAX(V.TOTALIVA) AS TOTALIVA,   MAX(V.TOTALDESCUENTO) AS IMPORTEDESCUENTO, MAX(V.TOTALEXENTA  + V.TOTALGRAVADA) AS TOTALBRUTO,   MAX(V.TOTALEXENTA  + (V.TOTALGRAVADA) - (V.TOTALDESCUENTO)) AS TOTALNETO,  MAX((V.TOTALEXENTA + V.TOTALGRAVADA + V.TOTALIVA)- (V.TOTALDESCUENTO)) AS IMPORTETOTALFACTURA,   MAX(V.CODMONEDA) AS CODMONEDA, ISNULL(MAX(P.COSTOPP), 0) AS COSTOPP, MAX(P.CODMONEDA) AS CODMONEDAPRO,   ISNULL((SELECT CT.FACTORVENTA FROM COTIZACION CT, MONEDA M WHERE CT.FECHAMOVIMIENTO = (SELECT  MAX(CT.FECHAMOVIMIENTO) AS MAXIMO FROM COTIZACION CT, MONEDA M WHERE CT.CODEMPRESA = " + Conversions.ToString(empCodigo) + "  AND M.CODMONEDA = MAX(P.CODMONEDA) AND CT.CODMONEDA=M.CODMONEDA AND CT.FECHAMOVIMIENTO <= @HastaFecha)  AND CT.CODEMPRESA =" + Conversions.ToString(empCodigo) + " AND M.CODMONEDA=CT.CODMONEDA AND M.CODMONEDA = MAX(P.CODMONEDA)), 0) AS ULTIMACOTIZACION,   MAX(P.CODPRODUCTO) AS CODPRODUCTO,  SUM(VD.CANTIDADVENTA) AS CANTIDAD,   SUM((ISNULL(VD.COSTOPROMEDIO, 0) * VD.CANTIDADVENTA)) AS COSTOPPPORCANTIDAD   FROM VENTAS V, SUCURSAL S, TIPOCOMPROBANTE TC, CLIENTES CL, VENTASDETALLE VD, PRODUCTOS P   WHERE V.CODSUCURSAL = S.CODSUCURSAL And V.CODCOMPROBANTE = TC.CODCOMPROBANTE  AND V.CODCLIENTE = CL.CODCLIENTE AND V.CODVENTA = VD.CODVENTA   AND VD.CODPRODUCTO = P.CODPRODUCTO  AND V.CODEMPRESA = " + Conversions.ToString(empCodigo) + "  AND V.ESTADO = 0 " + condiciones + "  GROUP BY V.CODVENTA,P.CODPRODUCTO  ORDER BY NUMSUCURSAL,FECHAVENTAORDEN,NUMCOMPROBANTE,NUMFACTURA";
-            decimal num;
+            decimal costoPorCantidad;
 
             try
             {
@@ -48,7 +48,7 @@ namespace TalnoTec
                             row["Numero9"] = RuntimeHelpers.GetObjectValue(dr["IMPORTEDESCUENTO"]);
                             row["Numero13"] = RuntimeHelpers.GetObjectValue(dr["TOTALBRUTO"]);
                             row["Numero14"] = RuntimeHelpers.GetObjectValue(dr["TOTALNETO"]);
-                            num = Conversions.ToDecimal(dr["COSTOPPPORCANTIDAD"]);
+                            costoPorCantidad = Conversions.ToDecimal(dr["COSTOPPPORCANTIDAD"]);
                         }
                         else
                         {
@@ -66,9 +66,9 @@ namespace TalnoTec
                                 Math.Round(Conversions.ToDecimal(Operators.DivideObject(Operators.MultiplyObject(dr["TOTALBRUTO"], dr["COTIZACION1"]), CotizacionMonedaInf)), candecimales));
                             row["Numero14"] = RuntimeHelpers.GetObjectValue(
                                 Math.Round(Conversions.ToDecimal(Operators.DivideObject(Operators.MultiplyObject(dr["TOTALNETO"], dr["COTIZACION1"]), CotizacionMonedaInf)), candecimales));
-                            num = Math.Round(Conversions.ToDecimal(Operators.DivideObject(Operators.MultiplyObject(dr["COSTOPPPORCANTIDAD"], dr["COTIZACION1"]), CotizacionMonedaInf)), candecimales);
+                            costoPorCantidad = Math.Round(Conversions.ToDecimal(Operators.DivideObject(Operators.MultiplyObject(dr["COSTOPPPORCANTIDAD"], dr["COTIZACION1"]), CotizacionMonedaInf)), candecimales);
                         }
-                        row["Numero16"] = num;
+                        row["Numero16"] = costoPorCantidad;
                         ds.Tables["Detalle"].Rows.Add(row);
                     }
                     row = ds.Tables["Cabecera"].NewRow();

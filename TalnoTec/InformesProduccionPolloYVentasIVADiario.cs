@@ -176,29 +176,29 @@ namespace TalnoTec{
                     row["Campo5"] = dr["CODIGOBARRA"];
                     row["Campo6"] = dr["PRODUCTO"];
 
-                    decimal exenta = Convert.ToDecimal(dr["GRAVADA5"]);
-                    decimal neto5 = Convert.ToDecimal(dr["GRAVADA5"]) - Convert.ToDecimal(dr["IVA5"]);
-                    decimal gravada = Convert.ToDecimal(dr["GRAVADA10"]);
-                    decimal neto = Convert.ToDecimal(dr["GRAVADA10"]) - Convert.ToDecimal(dr["IVA10"]);
+                    decimal gravada5 = Convert.ToDecimal(dr["GRAVADA5"]);
+                    decimal gravada5sinIVA = Convert.ToDecimal(dr["GRAVADA5"]) - Convert.ToDecimal(dr["IVA5"]);
+                    decimal gravada10 = Convert.ToDecimal(dr["GRAVADA10"]);
+                    decimal gravada10sinIVA = Convert.ToDecimal(dr["GRAVADA10"]) - Convert.ToDecimal(dr["IVA10"]);
 
                     if (codMoneda == Convert.ToInt64(dr["CODMONEDA"]))
                     {
                         row["Numero1"] = dr["EXENTA"];
-                        row["Numero2"] = exenta;
-                        row["Numero3"] = neto5;
+                        row["Numero2"] = gravada5;
+                        row["Numero3"] = gravada5sinIVA;
                         row["Numero4"] = dr["IVA5"];
-                        row["Numero5"] = gravada;
-                        row["Numero6"] = neto;
+                        row["Numero5"] = gravada10;
+                        row["Numero6"] = gravada10sinIVA;
                         row["Numero7"] = dr["IVA10"];
                     }
                     else
                     {
                         row["Numero1"] = Math.Round((Convert.ToDecimal(dr["EXENTA"]) * Convert.ToDecimal(dr["COTIZACION"])) / CotizacionMonedaInf, decimalMonedaInf);
-                        row["Numero2"] = Math.Round((exenta * Convert.ToDecimal(dr["COTIZACION"])) / CotizacionMonedaInf, decimalMonedaInf);
-                        row["Numero3"] = Math.Round((neto5 * Convert.ToDecimal(dr["COTIZACION"])) / CotizacionMonedaInf, decimalMonedaInf);
+                        row["Numero2"] = Math.Round((gravada5 * Convert.ToDecimal(dr["COTIZACION"])) / CotizacionMonedaInf, decimalMonedaInf);
+                        row["Numero3"] = Math.Round((gravada5sinIVA * Convert.ToDecimal(dr["COTIZACION"])) / CotizacionMonedaInf, decimalMonedaInf);
                         row["Numero4"] = Math.Round((Convert.ToDecimal(dr["IVA5"]) * Convert.ToDecimal(dr["COTIZACION"])) / CotizacionMonedaInf, decimalMonedaInf);
-                        row["Numero5"] = Math.Round((gravada * Convert.ToDecimal(dr["COTIZACION"])) / CotizacionMonedaInf, decimalMonedaInf);
-                        row["Numero6"] = Math.Round((neto * Convert.ToDecimal(dr["COTIZACION"])) / CotizacionMonedaInf, decimalMonedaInf);
+                        row["Numero5"] = Math.Round((gravada10 * Convert.ToDecimal(dr["COTIZACION"])) / CotizacionMonedaInf, decimalMonedaInf);
+                        row["Numero6"] = Math.Round((gravada10sinIVA * Convert.ToDecimal(dr["COTIZACION"])) / CotizacionMonedaInf, decimalMonedaInf);
                         row["Numero7"] = Math.Round((Convert.ToDecimal(dr["IVA10"]) * Convert.ToDecimal(dr["COTIZACION"])) / CotizacionMonedaInf, decimalMonedaInf);
                     }
 
