@@ -75,13 +75,13 @@ namespace TalnoTec
                         row["Numero6"] = dr["COSTOBRUTO"];
                         if (Convert.ToInt64(dr["CODMONEDA"]) == moneda_informe)
                         {
-                            row["Numero7"] = Convert.ToDecimal(Math.Round((Convert.ToDecimal(dr["COSTOBRUTO"]) * Convert.ToDecimal(dr["CANTIDAD"])), candecimales));
+                            row["Numero7"] = Math.Round((Convert.ToDecimal(dr["COSTOBRUTO"]) * Convert.ToDecimal(dr["CANTIDAD"])), candecimales);
                             row["Numero10"] = dr["TOTALCOMPRA"];
                         }
                         else
                         {
                             row["Numero7"] = Convert.ToDecimal(dr["COSTOBRUTO"]) * Convert.ToDecimal(dr["CANTIDAD"]);
-                            row["Numero10"] = Convert.ToDecimal(Math.Round(((Convert.ToDecimal(dr["TOTALCOMPRA"]) * Convert.ToDecimal(dr["COTIZACION"])) / Convert.ToDecimal(cotizacion)), candecimales));
+                            row["Numero10"] = Math.Round(((Convert.ToDecimal(dr["TOTALCOMPRA"]) * Convert.ToDecimal(dr["COTIZACION"])) / cotizacion), candecimales);
                         }
                         row["Numero12"] = dr["COSTOFINAL"];
                         row["Campo20"] = dr["CODCOMPRA"];
@@ -181,7 +181,7 @@ namespace TalnoTec
                         row["Numero2"] = (dr["CANTIDAD"]);
                         row["Numero3"] = (dr["PRECIOBRUTO"]);
                         row["Numero4"] = (dr["PRECIONETO"]);
-                        row["Numero13"] = Convert.ToDecimal(Math.Round(Convert.ToDecimal(dr["TOTALBRUTO"]), candecimales));
+                        row["Numero13"] = Math.Round(Convert.ToDecimal(dr["TOTALBRUTO"]), candecimales);
                         row["Numero6"] = (dr["TOTALEXENTA"]);
                         row["Numero7"] = (dr["TOTALGRAVADA"]);
                         row["Numero8"] = (dr["TOTALIVA"]);

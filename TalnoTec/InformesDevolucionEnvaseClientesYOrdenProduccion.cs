@@ -269,7 +269,7 @@ namespace TalnoTec
 					row["Numero7"] = dr["COSTOMATERIAPRIMA"];
 					row["Numero8"] = Math.Round( ( Convert.ToDouble(dr["CANTIDADMATERIAPRIMA"]) * Convert.ToDouble(dr["COSTOMATERIAPRIMA"])), canDecimales);
 					
-					if(Convert.ToInt64(codMoneda) == Convert.ToInt64(dr["CODMONEDA"]))
+					if(codMoneda == Convert.ToInt64(dr["CODMONEDA"]))
 						row["Numero9"] = Math.Round((Convert.ToDouble(dr["CANTIDAD"]) * Convert.ToDouble(dr["COSTO"])), canDecimales);
 					else
 						row["Numero9"] = Math.Round( ((Convert.ToDouble(dr["CANTIDAD"]) * Convert.ToDouble(dr["COSTO"])) * Convert.ToDouble(dr["COTIZACION1"])) / Convert.ToDouble(cotizacion), canDecimales);

@@ -124,7 +124,7 @@ namespace TalnoTec
                         else
                             row["Campo4"] = "CRÉDITO";
 
-                        if (Convert.ToInt64(codMoneda) == Convert.ToInt64(dr["CODMONEDA"]))
+                        if (codMoneda == Convert.ToInt64(dr["CODMONEDA"]))
                         {
                             row["Numero2"] = dr["TOTALGRAVADA"];
                             row["Numero3"] = dr["TOTALEXENTA"];

@@ -174,7 +174,7 @@ namespace TalnoTec
                 cmd.Connection = sqlc;
                 cmd.CommandText = sql;
                 cmd.Parameters.Clear();
-                cmd.Parameters.AddWithValue("@HASTAFECHA", (object)HastaFecha ?? "");
+                cmd.Parameters.AddWithValue("@HASTAFECHA", HastaFecha ?? "");
 
                 cmd.CommandTimeout = 5000;
                 dr = cmd.ExecuteReader();
