@@ -1,7 +1,6 @@
 using System;
 using System.Data;
 using System.Data.SqlClient;
-using System.Runtime.CompilerServices;
 using Microsoft.VisualBasic;
 using Microsoft.VisualBasic.CompilerServices;
 
@@ -30,42 +29,35 @@ namespace TalnoTec
                     while (dr.Read())
                     {
                         row = ds.Tables["Detalle"].NewRow();
-                        row["Campo6"] = RuntimeHelpers.GetObjectValue(dr["NUMFACTURA"]);
-                        row["Campo1"] = RuntimeHelpers.GetObjectValue(dr["NUMSUCURSAL"]);
-                        row["Campo5"] = RuntimeHelpers.GetObjectValue(dr["CLIENTE"]);
-                        row["Campo3"] = RuntimeHelpers.GetObjectValue(dr["NUMCOMPROBANTE"]);
-                        row["Campo4"] = RuntimeHelpers.GetObjectValue(dr["TIPOCOMPROBANTE"]);
-                        row["Campo7"] = RuntimeHelpers.GetObjectValue(dr["SUCURSAL"]);
-                        row["Campo8"] = RuntimeHelpers.GetObjectValue(dr["CODIGO"]);
-                        row["Campo2"] = RuntimeHelpers.GetObjectValue(dr["FECHAVENTA"]);
-                        row["Numero7"] = RuntimeHelpers.GetObjectValue(dr["PORCENTAJEDESCUENTO"]);
+                        row["Campo6"] = dr["NUMFACTURA"];
+                        row["Campo1"] = dr["NUMSUCURSAL"];
+                        row["Campo5"] = dr["CLIENTE"];
+                        row["Campo3"] = dr["NUMCOMPROBANTE"];
+                        row["Campo4"] = dr["TIPOCOMPROBANTE"];
+                        row["Campo7"] = dr["SUCURSAL"];
+                        row["Campo8"] = dr["CODIGO"];
+                        row["Campo2"] = dr["FECHAVENTA"];
+                        row["Numero7"] = dr["PORCENTAJEDESCUENTO"];
                         if (Operators.ConditionalCompareObjectEqual(MonedaInforme, dr["CODMONEDA"], false))
                         {
-                            row["Numero1"] = RuntimeHelpers.GetObjectValue(dr["TOTALEXENTA"]);
-                            row["Numero2"] = RuntimeHelpers.GetObjectValue(dr["TOTALGRAVADAS"]);
-                            row["Numero3"] = RuntimeHelpers.GetObjectValue(dr["TOTALIVA"]);
-                            row["Numero4"] = RuntimeHelpers.GetObjectValue(dr["IMPORTETOTALFACTURA"]);
-                            row["Numero9"] = RuntimeHelpers.GetObjectValue(dr["IMPORTEDESCUENTO"]);
-                            row["Numero13"] = RuntimeHelpers.GetObjectValue(dr["TOTALBRUTO"]);
-                            row["Numero14"] = RuntimeHelpers.GetObjectValue(dr["TOTALNETO"]);
+                            row["Numero1"] = dr["TOTALEXENTA"];
+                            row["Numero2"] = dr["TOTALGRAVADAS"];
+                            row["Numero3"] = dr["TOTALIVA"];
+                            row["Numero4"] = dr["IMPORTETOTALFACTURA"];
+                            row["Numero9"] = dr["IMPORTEDESCUENTO"];
+                            row["Numero13"] = dr["TOTALBRUTO"];
+                            row["Numero14"] = dr["TOTALNETO"];
                             costoPorCantidad = Conversions.ToDecimal(dr["COSTOPPPORCANTIDAD"]);
                         }
                         else
                         {
-                            row["Numero1"] = RuntimeHelpers.GetObjectValue(
-                                Math.Round(Conversions.ToDecimal(Operators.DivideObject(Operators.MultiplyObject(dr["TOTALEXENTA"], dr["COTIZACION1"]), CotizacionMonedaInf)), candecimales));
-                            row["Numero2"] = RuntimeHelpers.GetObjectValue(
-                                Math.Round(Conversions.ToDecimal(Operators.DivideObject(Operators.MultiplyObject(dr["TOTALGRAVADAS"], dr["COTIZACION1"]), CotizacionMonedaInf)), candecimales));
-                            row["Numero3"] = RuntimeHelpers.GetObjectValue(
-                                Math.Round(Conversions.ToDecimal(Operators.DivideObject(Operators.MultiplyObject(dr["TOTALIVA"], dr["COTIZACION1"]), CotizacionMonedaInf)), candecimales));
-                            row["Numero4"] = RuntimeHelpers.GetObjectValue(
-                                Math.Round(Conversions.ToDecimal(Operators.DivideObject(Operators.MultiplyObject(dr["IMPORTETOTALFACTURA"], dr["COTIZACION1"]), CotizacionMonedaInf)), candecimales));
-                            row["Numero9"] = RuntimeHelpers.GetObjectValue(
-                                Math.Round(Conversions.ToDecimal(Operators.DivideObject(Operators.MultiplyObject(dr["IMPORTEDESCUENTO"], dr["COTIZACION1"]), CotizacionMonedaInf)), candecimales));
-                            row["Numero13"] = RuntimeHelpers.GetObjectValue(
-                                Math.Round(Conversions.ToDecimal(Operators.DivideObject(Operators.MultiplyObject(dr["TOTALBRUTO"], dr["COTIZACION1"]), CotizacionMonedaInf)), candecimales));
-                            row["Numero14"] = RuntimeHelpers.GetObjectValue(
-                                Math.Round(Conversions.ToDecimal(Operators.DivideObject(Operators.MultiplyObject(dr["TOTALNETO"], dr["COTIZACION1"]), CotizacionMonedaInf)), candecimales));
+                            row["Numero1"] = Math.Round(Conversions.ToDecimal(Operators.DivideObject(Operators.MultiplyObject(dr["TOTALEXENTA"], dr["COTIZACION1"]), CotizacionMonedaInf)), candecimales);
+                            row["Numero2"] = Math.Round(Conversions.ToDecimal(Operators.DivideObject(Operators.MultiplyObject(dr["TOTALGRAVADAS"], dr["COTIZACION1"]), CotizacionMonedaInf)), candecimales);
+                            row["Numero3"] = Math.Round(Conversions.ToDecimal(Operators.DivideObject(Operators.MultiplyObject(dr["TOTALIVA"], dr["COTIZACION1"]), CotizacionMonedaInf)), candecimales);
+                            row["Numero4"] = Math.Round(Conversions.ToDecimal(Operators.DivideObject(Operators.MultiplyObject(dr["IMPORTETOTALFACTURA"], dr["COTIZACION1"]), CotizacionMonedaInf)), candecimales);
+                            row["Numero9"] = Math.Round(Conversions.ToDecimal(Operators.DivideObject(Operators.MultiplyObject(dr["IMPORTEDESCUENTO"], dr["COTIZACION1"]), CotizacionMonedaInf)), candecimales);
+                            row["Numero13"] = Math.Round(Conversions.ToDecimal(Operators.DivideObject(Operators.MultiplyObject(dr["TOTALBRUTO"], dr["COTIZACION1"]), CotizacionMonedaInf)), candecimales);
+                            row["Numero14"] = Math.Round(Conversions.ToDecimal(Operators.DivideObject(Operators.MultiplyObject(dr["TOTALNETO"], dr["COTIZACION1"]), CotizacionMonedaInf)), candecimales);
                             costoPorCantidad = Math.Round(Conversions.ToDecimal(Operators.DivideObject(Operators.MultiplyObject(dr["COSTOPPPORCANTIDAD"], dr["COTIZACION1"]), CotizacionMonedaInf)), candecimales);
                         }
                         row["Numero16"] = costoPorCantidad;
@@ -155,22 +147,21 @@ namespace TalnoTec
                     while (dr.Read())
                     {
                         row = ds.Tables["Detalle"].NewRow();
-                        row["Campo6"] = RuntimeHelpers.GetObjectValue(dr["NUMFACTURA"]);
-                        row["Campo1"] = RuntimeHelpers.GetObjectValue(dr["NUMSUCURSAL"]);
-                        row["Campo5"] = RuntimeHelpers.GetObjectValue(dr["CLIENTE"]);
-                        row["Campo3"] = RuntimeHelpers.GetObjectValue(dr["NUMCOMPROBANTE"]);
-                        row["Campo4"] = RuntimeHelpers.GetObjectValue(dr["TIPOCOMPROBANTE"]);
-                        row["Campo7"] = RuntimeHelpers.GetObjectValue(dr["SUCURSAL"]);
-                        row["Campo8"] = RuntimeHelpers.GetObjectValue(dr["CODIGO"]);
-                        row["Campo2"] = RuntimeHelpers.GetObjectValue(dr["FECHAVENTA"]);
-                        row["Campo9"] = RuntimeHelpers.GetObjectValue(dr["NUMVENDEDOR"]);
-                        row["Campo10"] = RuntimeHelpers.GetObjectValue(dr["DESVENDEDOR"]);
+                        row["Campo6"] = dr["NUMFACTURA"];
+                        row["Campo1"] = dr["NUMSUCURSAL"];
+                        row["Campo5"] = dr["CLIENTE"];
+                        row["Campo3"] = dr["NUMCOMPROBANTE"];
+                        row["Campo4"] = dr["TIPOCOMPROBANTE"];
+                        row["Campo7"] = dr["SUCURSAL"];
+                        row["Campo8"] = dr["CODIGO"];
+                        row["Campo2"] = dr["FECHAVENTA"];
+                        row["Campo9"] = dr["NUMVENDEDOR"];
+                        row["Campo10"] = dr["DESVENDEDOR"];
                         if (Operators.ConditionalCompareObjectEqual(MonedaInforme, dr["CODMONEDA"], false))
-                            row["Numero4"] = RuntimeHelpers.GetObjectValue(dr["IMPORTETOTALFACTURA"]);
+                            row["Numero4"] = dr["IMPORTETOTALFACTURA"];
                         else
-                            row["Numero4"] = RuntimeHelpers.GetObjectValue(
-                                Math.Round(Conversions.ToDecimal(Operators.DivideObject(
-                                Operators.MultiplyObject(dr["IMPORTETOTALFACTURA"], dr["COTIZACION1"]), CotizacionMonedaInf)), candecimales));
+                            row["Numero4"] = Math.Round(Conversions.ToDecimal(Operators.DivideObject(
+                                Operators.MultiplyObject(dr["IMPORTETOTALFACTURA"], dr["COTIZACION1"]), CotizacionMonedaInf)), candecimales);
                         ds.Tables["Detalle"].Rows.Add(row);
                     }
                     row = ds.Tables["Cabecera"].NewRow();

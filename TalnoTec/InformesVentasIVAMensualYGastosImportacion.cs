@@ -3,7 +3,6 @@ using System.Data;
 using System.Data.SqlClient;
 using System.Windows.Forms.VisualStyles;
 using System.Windows.Forms;
-using System.Runtime.CompilerServices;
 using BD;
 using Microsoft.VisualBasic;
 using Microsoft.VisualBasic.CompilerServices;
@@ -111,13 +110,13 @@ namespace TalnoTec
                     }
                     else
                     {
-                        row["Numero1"] = RuntimeHelpers.GetObjectValue(NewLateBinding.LateGet(null, typeof(Math), "Round", new object[] { Operators.DivideObject(Operators.MultiplyObject(dr["EXENTA"], dr["COTIZACION"]), CotizacionMonedaInf), decimalMonedaInf }, null, null, null));
-                        row["Numero2"] = RuntimeHelpers.GetObjectValue(NewLateBinding.LateGet(null, typeof(Math), "Round", new object[] { Operators.DivideObject(Operators.MultiplyObject(gravada5, dr["COTIZACION"]), CotizacionMonedaInf), decimalMonedaInf }, null, null, null));
-                        row["Numero3"] = RuntimeHelpers.GetObjectValue(NewLateBinding.LateGet(null, typeof(Math), "Round", new object[] { Operators.DivideObject(Operators.MultiplyObject(gravada5sinIVA, dr["COTIZACION"]), CotizacionMonedaInf), decimalMonedaInf }, null, null, null));
-                        row["Numero4"] = RuntimeHelpers.GetObjectValue(NewLateBinding.LateGet(null, typeof(Math), "Round", new object[] { Operators.DivideObject(Operators.MultiplyObject(dr["IVA5"], dr["COTIZACION"]), CotizacionMonedaInf), decimalMonedaInf }, null, null, null));
-                        row["Numero5"] = RuntimeHelpers.GetObjectValue(NewLateBinding.LateGet(null, typeof(Math), "Round", new object[] { Operators.DivideObject(Operators.MultiplyObject(gravada10, dr["COTIZACION"]), CotizacionMonedaInf), decimalMonedaInf }, null, null, null));
-                        row["Numero6"] = RuntimeHelpers.GetObjectValue(NewLateBinding.LateGet(null, typeof(Math), "Round", new object[] { Operators.DivideObject(Operators.MultiplyObject(gravada10sinIVA, dr["COTIZACION"]), CotizacionMonedaInf), decimalMonedaInf }, null, null, null));
-                        row["Numero7"] = RuntimeHelpers.GetObjectValue(NewLateBinding.LateGet(null, typeof(Math), "Round", new object[] { Operators.DivideObject(Operators.MultiplyObject(dr["IVA10"], dr["COTIZACION"]), CotizacionMonedaInf), decimalMonedaInf }, null, null, null));
+                        row["Numero1"] = NewLateBinding.LateGet(null, typeof(Math), "Round", new object[] { Operators.DivideObject(Operators.MultiplyObject(dr["EXENTA"], dr["COTIZACION"]), CotizacionMonedaInf), decimalMonedaInf }, null, null, null);
+                        row["Numero2"] = NewLateBinding.LateGet(null, typeof(Math), "Round", new object[] { Operators.DivideObject(Operators.MultiplyObject(gravada5, dr["COTIZACION"]), CotizacionMonedaInf), decimalMonedaInf }, null, null, null);
+                        row["Numero3"] = NewLateBinding.LateGet(null, typeof(Math), "Round", new object[] { Operators.DivideObject(Operators.MultiplyObject(gravada5sinIVA, dr["COTIZACION"]), CotizacionMonedaInf), decimalMonedaInf }, null, null, null);
+                        row["Numero4"] = NewLateBinding.LateGet(null, typeof(Math), "Round", new object[] { Operators.DivideObject(Operators.MultiplyObject(dr["IVA5"], dr["COTIZACION"]), CotizacionMonedaInf), decimalMonedaInf }, null, null, null);
+                        row["Numero5"] = NewLateBinding.LateGet(null, typeof(Math), "Round", new object[] { Operators.DivideObject(Operators.MultiplyObject(gravada10, dr["COTIZACION"]), CotizacionMonedaInf), decimalMonedaInf }, null, null, null);
+                        row["Numero6"] = NewLateBinding.LateGet(null, typeof(Math), "Round", new object[] { Operators.DivideObject(Operators.MultiplyObject(gravada10sinIVA, dr["COTIZACION"]), CotizacionMonedaInf), decimalMonedaInf }, null, null, null);
+                        row["Numero7"] = NewLateBinding.LateGet(null, typeof(Math), "Round", new object[] { Operators.DivideObject(Operators.MultiplyObject(dr["IVA10"], dr["COTIZACION"]), CotizacionMonedaInf), decimalMonedaInf }, null, null, null);
                     }
                     ds.Tables["Detalle"].Rows.Add(row);
                 }
@@ -254,9 +253,9 @@ namespace TalnoTec
                         row["Numero12"] = dr["IMPORTECOMPROBANTE"];
                         if (Operators.ConditionalCompareObjectEqual(dr["MODALIDADPAGO"], "0", false)) row["Campo12"] = "Contado"; else row["Campo12"] = "Crédito";
                         // Total compra en moneda informe
-                        if (Operators.ConditionalCompareObjectEqual(dr["CODMONEDA"], moneda_informe, false)) row["Numero10"] = dr["TOTALCOMPRA"]; else row["Numero10"] = RuntimeHelpers.GetObjectValue(NewLateBinding.LateGet(null, typeof(Math), "Round", new object[] { Operators.DivideObject(dr["TOTALCOMPRAINFORME"], cotizacion), candecimales }, null, null, null));
+                        if (Operators.ConditionalCompareObjectEqual(dr["CODMONEDA"], moneda_informe, false)) row["Numero10"] = dr["TOTALCOMPRA"]; else row["Numero10"] = NewLateBinding.LateGet(null, typeof(Math), "Round", new object[] { Operators.DivideObject(dr["TOTALCOMPRAINFORME"], cotizacion), candecimales }, null, null, null);
                         // Importe de gasto en moneda informe
-                        if (Operators.ConditionalCompareObjectEqual(dr["CODMONEDAGASTO"], moneda_informe, false)) row["Numero13"] = dr["IMPORTE"]; else row["Numero13"] = RuntimeHelpers.GetObjectValue(NewLateBinding.LateGet(null, typeof(Math), "Round", new object[] { Operators.DivideObject(dr["IMPORTEGASTO"], cotizacion), candecimales }, null, null, null));
+                        if (Operators.ConditionalCompareObjectEqual(dr["CODMONEDAGASTO"], moneda_informe, false)) row["Numero13"] = dr["IMPORTE"]; else row["Numero13"] = NewLateBinding.LateGet(null, typeof(Math), "Round", new object[] { Operators.DivideObject(dr["IMPORTEGASTO"], cotizacion), candecimales }, null, null, null);
                         ds.Tables["Detalle"].Rows.Add(row);
                     }
                     // Cabecera del informe
