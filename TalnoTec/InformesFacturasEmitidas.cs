@@ -77,11 +77,10 @@ namespace TalnoTec
                     row["Campo11"] = HastaFecha;
                     ds.Tables["Cabecera"].Rows.Add(row);
                 }
-                catch (Exception ex4)
+                catch (Exception ex)
                 {
-                    ProjectData.SetProjectError(ex4);
-                    Exception ex3 = ex4;
-                    Interaction.MsgBox("Error\r\n" + ex3.Message);
+                    ProjectData.SetProjectError(ex);
+                    Interaction.MsgBox("Error\r\n" + ex.Message);
                     ProjectData.ClearProjectError();
                 }
                 finally
@@ -91,10 +90,9 @@ namespace TalnoTec
                     ser.Cerrar(ref sqlc);
                 }
             }
-            catch (Exception ex2)
+            catch (Exception ex)
             {
-                ProjectData.SetProjectError(ex2);
-                Exception ex = ex2;
+                ProjectData.SetProjectError(ex);
                 Interaction.MsgBox("Error\r\n" + ex.Message);
                 ProjectData.ClearProjectError();
                 ser.Cerrar(ref sqlc);
@@ -182,11 +180,10 @@ namespace TalnoTec
                     row["Campo16"] = hastaTipoCliente;
                     ds.Tables["Cabecera"].Rows.Add(row);
                 }
-                catch (Exception ex4)
+                catch (Exception ex)
                 {
-                    ProjectData.SetProjectError(ex4);
-                    Exception ex3 = ex4;
-                    Interaction.MsgBox("Error\r\n" + ex3.Message);
+                    ProjectData.SetProjectError(ex);
+                    Interaction.MsgBox("Error\r\n" + ex.Message);
                     ProjectData.ClearProjectError();
                 }
                 finally
@@ -196,10 +193,9 @@ namespace TalnoTec
                     ser.Cerrar(ref sqlc);
                 }
             }
-            catch (Exception ex2)
+            catch (Exception ex)
             {
-                ProjectData.SetProjectError(ex2);
-                Exception ex = ex2;
+                ProjectData.SetProjectError(ex);
                 Interaction.MsgBox("Error\r\n" + ex.Message);
                 ProjectData.ClearProjectError();
                 ser.Cerrar(ref sqlc);

@@ -160,8 +160,7 @@ namespace TalnoTec
 
             } catch (Exception excep) {
                 ProjectData.SetProjectError(excep);
-                Exception exception1 = excep;
-                Interaction.MsgBox(exception1.ToString(), MsgBoxStyle.OkOnly, null);
+                Interaction.MsgBox(excep.ToString(), MsgBoxStyle.OkOnly, null);
                 ProjectData.ClearProjectError();
             }
             finally
@@ -279,8 +278,7 @@ namespace TalnoTec
                 } catch (SqlException sqlexcep)
                 {
                     ProjectData.SetProjectError(sqlexcep);
-                    SqlException excepcion1 = sqlexcep;
-                    Interaction.MsgBox( excepcion1.ToString(), MsgBoxStyle.OkOnly, null);
+                    Interaction.MsgBox( sqlexcep.ToString(), MsgBoxStyle.OkOnly, null);
                     ProjectData.ClearProjectError();
                 } finally
                 {
@@ -289,8 +287,7 @@ namespace TalnoTec
             } catch (Exception excep)
             {
                 ProjectData.SetProjectError(excep);
-                Exception excepcion = excep;
-                Interaction.MsgBox(excepcion.ToString(), MsgBoxStyle.OkOnly, null);
+                Interaction.MsgBox(excep.ToString(), MsgBoxStyle.OkOnly, null);
                 ProjectData.ClearProjectError();
                 ser.Cerrar(ref sqlc);
             }
