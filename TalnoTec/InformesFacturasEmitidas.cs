@@ -1,7 +1,6 @@
 using System;
 using System.Data;
 using System.Data.SqlClient;
-using System.Runtime.CompilerServices;
 using Microsoft.VisualBasic;
 using Microsoft.VisualBasic.CompilerServices;
 
@@ -14,7 +13,7 @@ namespace TalnoTec
             ds.Clear();
             sql = "";
             sql = " Select MAX(V.NUMVENTA) AS NUMFACTURA, MAX(RTRIM(TC.NUMTIPOCOMPRO))AS NUMCOMPROBANTE,  MAX(RTRIM(TC.DESCOMPROBANTE))AS TIPOCOMPROBANTE,MAX(V.PORCENTAJEDESCUENTO) AS PORCENTAJEDESCUENTO,  replicate('0',10-len(MAX(V.NUMVENTA)))+ltrim(rtrim(MAX(V.NUMVENTA))) as NUMFACTURAORDEN,   MAX(RTRIM(S.NUMSUCURSAL))AS NUMSUCURSAL, MAX(RTRIM(S.DESSUCURSAL)) AS SUCURSAL,  MAX(CONVERT(VARCHAR(10),V.FECHAVENTA,103)) AS FECHAVENTA,  MAX(CAST(V.FECHAVENTA AS DATETIME)) AS FECHAVENTAORDEN, MAX(RTRIM(CL.NUMCLIENTE)) AS CODIGO,  MAX((RTRIM(CL.APELLIDO)+', '+RTRIM(CL.NOMBRE)))AS CLIENTE,MAX(V.COTIZACION1) AS COTIZACION1,  MAX(V.COTIZACION2) AS COTIZACION2, MAX(V.TOTALEXENTA)AS TOTALEXENTA,  MAX(V.TOTALGRAVADA) AS TOTALGRAVADAS, MAX(V.TOTALIVA) AS TOTALIVA,   MAX(V.TOTALDESCUENTO) AS IMPORTEDESCUENTO, MAX(V.TOTALEXENTA  + V.TOTALGRAVADA) AS TOTALBRUTO,   MAX(V.TOTALEXENTA  + (V.TOTALGRAVADA) - (V.TOTALDESCUENTO)) AS TOTALNETO,  MAX((V.TOTALEXENTA + V.TOTALGRAVADA + V.TOTALIVA)- (V.TOTALDESCUENTO)) AS IMPORTETOTALFACTURA,   MAX(V.CODMONEDA) AS CODMONEDA, ISNULL(MAX(P.COSTOPP), 0) AS COSTOPP, MAX(P.CODMONEDA) AS CODMONEDAPRO,   ISNULL((SELECT CT.FACTORVENTA FROM COTIZACION CT, MONEDA M WHERE CT.FECHAMOVIMIENTO = (SELECT  MAX(CT.FECHAMOVIMIENTO) AS MAXIMO FROM COTIZACION CT, MONEDA M WHERE CT.CODEMPRESA = " + Conversions.ToString(empCodigo) + "  AND M.CODMONEDA = MAX(P.CODMONEDA) AND CT.CODMONEDA=M.CODMONEDA AND CT.FECHAMOVIMIENTO <= @HastaFecha)  AND CT.CODEMPRESA =" + Conversions.ToString(empCodigo) + " AND M.CODMONEDA=CT.CODMONEDA AND M.CODMONEDA = MAX(P.CODMONEDA)), 0) AS ULTIMACOTIZACION,   MAX(P.CODPRODUCTO) AS CODPRODUCTO,  SUM(VD.CANTIDADVENTA) AS CANTIDAD,   SUM((ISNULL(VD.COSTOPROMEDIO, 0) * VD.CANTIDADVENTA)) AS COSTOPPPORCANTIDAD   FROM VENTAS V, SUCURSAL S, TIPOCOMPROBANTE TC, CLIENTES CL, VENTASDETALLE VD, PRODUCTOS P   WHERE V.CODSUCURSAL = S.CODSUCURSAL And V.CODCOMPROBANTE = TC.CODCOMPROBANTE  AND V.CODCLIENTE = CL.CODCLIENTE AND V.CODVENTA = VD.CODVENTA   AND VD.CODPRODUCTO = P.CODPRODUCTO  AND V.CODEMPRESA = " + Conversions.ToString(empCodigo) + "  AND V.ESTADO = 0 " + condiciones + "  GROUP BY V.CODVENTA,P.CODPRODUCTO  ORDER BY NUMSUCURSAL,FECHAVENTAORDEN,NUMCOMPROBANTE,NUMFACTURA";
-            decimal num;
+            decimal costoPorCantidad;
 
             try
             {
@@ -30,45 +29,38 @@ namespace TalnoTec
                     while (dr.Read())
                     {
                         row = ds.Tables["Detalle"].NewRow();
-                        row["Campo6"] = RuntimeHelpers.GetObjectValue(dr["NUMFACTURA"]);
-                        row["Campo1"] = RuntimeHelpers.GetObjectValue(dr["NUMSUCURSAL"]);
-                        row["Campo5"] = RuntimeHelpers.GetObjectValue(dr["CLIENTE"]);
-                        row["Campo3"] = RuntimeHelpers.GetObjectValue(dr["NUMCOMPROBANTE"]);
-                        row["Campo4"] = RuntimeHelpers.GetObjectValue(dr["TIPOCOMPROBANTE"]);
-                        row["Campo7"] = RuntimeHelpers.GetObjectValue(dr["SUCURSAL"]);
-                        row["Campo8"] = RuntimeHelpers.GetObjectValue(dr["CODIGO"]);
-                        row["Campo2"] = RuntimeHelpers.GetObjectValue(dr["FECHAVENTA"]);
-                        row["Numero7"] = RuntimeHelpers.GetObjectValue(dr["PORCENTAJEDESCUENTO"]);
+                        row["Campo6"] = dr["NUMFACTURA"];
+                        row["Campo1"] = dr["NUMSUCURSAL"];
+                        row["Campo5"] = dr["CLIENTE"];
+                        row["Campo3"] = dr["NUMCOMPROBANTE"];
+                        row["Campo4"] = dr["TIPOCOMPROBANTE"];
+                        row["Campo7"] = dr["SUCURSAL"];
+                        row["Campo8"] = dr["CODIGO"];
+                        row["Campo2"] = dr["FECHAVENTA"];
+                        row["Numero7"] = dr["PORCENTAJEDESCUENTO"];
                         if (Operators.ConditionalCompareObjectEqual(MonedaInforme, dr["CODMONEDA"], false))
                         {
-                            row["Numero1"] = RuntimeHelpers.GetObjectValue(dr["TOTALEXENTA"]);
-                            row["Numero2"] = RuntimeHelpers.GetObjectValue(dr["TOTALGRAVADAS"]);
-                            row["Numero3"] = RuntimeHelpers.GetObjectValue(dr["TOTALIVA"]);
-                            row["Numero4"] = RuntimeHelpers.GetObjectValue(dr["IMPORTETOTALFACTURA"]);
-                            row["Numero9"] = RuntimeHelpers.GetObjectValue(dr["IMPORTEDESCUENTO"]);
-                            row["Numero13"] = RuntimeHelpers.GetObjectValue(dr["TOTALBRUTO"]);
-                            row["Numero14"] = RuntimeHelpers.GetObjectValue(dr["TOTALNETO"]);
-                            num = Conversions.ToDecimal(dr["COSTOPPPORCANTIDAD"]);
+                            row["Numero1"] = dr["TOTALEXENTA"];
+                            row["Numero2"] = dr["TOTALGRAVADAS"];
+                            row["Numero3"] = dr["TOTALIVA"];
+                            row["Numero4"] = dr["IMPORTETOTALFACTURA"];
+                            row["Numero9"] = dr["IMPORTEDESCUENTO"];
+                            row["Numero13"] = dr["TOTALBRUTO"];
+                            row["Numero14"] = dr["TOTALNETO"];
+                            costoPorCantidad = Conversions.ToDecimal(dr["COSTOPPPORCANTIDAD"]);
                         }
                         else
                         {
-                            row["Numero1"] = RuntimeHelpers.GetObjectValue(
-                                Math.Round(Conversions.ToDecimal(Operators.DivideObject(Operators.MultiplyObject(dr["TOTALEXENTA"], dr["COTIZACION1"]), CotizacionMonedaInf)), candecimales));
-                            row["Numero2"] = RuntimeHelpers.GetObjectValue(
-                                Math.Round(Conversions.ToDecimal(Operators.DivideObject(Operators.MultiplyObject(dr["TOTALGRAVADAS"], dr["COTIZACION1"]), CotizacionMonedaInf)), candecimales));
-                            row["Numero3"] = RuntimeHelpers.GetObjectValue(
-                                Math.Round(Conversions.ToDecimal(Operators.DivideObject(Operators.MultiplyObject(dr["TOTALIVA"], dr["COTIZACION1"]), CotizacionMonedaInf)), candecimales));
-                            row["Numero4"] = RuntimeHelpers.GetObjectValue(
-                                Math.Round(Conversions.ToDecimal(Operators.DivideObject(Operators.MultiplyObject(dr["IMPORTETOTALFACTURA"], dr["COTIZACION1"]), CotizacionMonedaInf)), candecimales));
-                            row["Numero9"] = RuntimeHelpers.GetObjectValue(
-                                Math.Round(Conversions.ToDecimal(Operators.DivideObject(Operators.MultiplyObject(dr["IMPORTEDESCUENTO"], dr["COTIZACION1"]), CotizacionMonedaInf)), candecimales));
-                            row["Numero13"] = RuntimeHelpers.GetObjectValue(
-                                Math.Round(Conversions.ToDecimal(Operators.DivideObject(Operators.MultiplyObject(dr["TOTALBRUTO"], dr["COTIZACION1"]), CotizacionMonedaInf)), candecimales));
-                            row["Numero14"] = RuntimeHelpers.GetObjectValue(
-                                Math.Round(Conversions.ToDecimal(Operators.DivideObject(Operators.MultiplyObject(dr["TOTALNETO"], dr["COTIZACION1"]), CotizacionMonedaInf)), candecimales));
-                            num = Math.Round(Conversions.ToDecimal(Operators.DivideObject(Operators.MultiplyObject(dr["COSTOPPPORCANTIDAD"], dr["COTIZACION1"]), CotizacionMonedaInf)), candecimales);
+                            row["Numero1"] = Math.Round(Conversions.ToDecimal(Operators.DivideObject(Operators.MultiplyObject(dr["TOTALEXENTA"], dr["COTIZACION1"]), CotizacionMonedaInf)), candecimales);
+                            row["Numero2"] = Math.Round(Conversions.ToDecimal(Operators.DivideObject(Operators.MultiplyObject(dr["TOTALGRAVADAS"], dr["COTIZACION1"]), CotizacionMonedaInf)), candecimales);
+                            row["Numero3"] = Math.Round(Conversions.ToDecimal(Operators.DivideObject(Operators.MultiplyObject(dr["TOTALIVA"], dr["COTIZACION1"]), CotizacionMonedaInf)), candecimales);
+                            row["Numero4"] = Math.Round(Conversions.ToDecimal(Operators.DivideObject(Operators.MultiplyObject(dr["IMPORTETOTALFACTURA"], dr["COTIZACION1"]), CotizacionMonedaInf)), candecimales);
+                            row["Numero9"] = Math.Round(Conversions.ToDecimal(Operators.DivideObject(Operators.MultiplyObject(dr["IMPORTEDESCUENTO"], dr["COTIZACION1"]), CotizacionMonedaInf)), candecimales);
+                            row["Numero13"] = Math.Round(Conversions.ToDecimal(Operators.DivideObject(Operators.MultiplyObject(dr["TOTALBRUTO"], dr["COTIZACION1"]), CotizacionMonedaInf)), candecimales);
+                            row["Numero14"] = Math.Round(Conversions.ToDecimal(Operators.DivideObject(Operators.MultiplyObject(dr["TOTALNETO"], dr["COTIZACION1"]), CotizacionMonedaInf)), candecimales);
+                            costoPorCantidad = Math.Round(Conversions.ToDecimal(Operators.DivideObject(Operators.MultiplyObject(dr["COSTOPPPORCANTIDAD"], dr["COTIZACION1"]), CotizacionMonedaInf)), candecimales);
                         }
-                        row["Numero16"] = num;
+                        row["Numero16"] = costoPorCantidad;
                         ds.Tables["Detalle"].Rows.Add(row);
                     }
                     row = ds.Tables["Cabecera"].NewRow();
@@ -85,11 +77,10 @@ namespace TalnoTec
                     row["Campo11"] = HastaFecha;
                     ds.Tables["Cabecera"].Rows.Add(row);
                 }
-                catch (Exception ex4)
+                catch (Exception ex)
                 {
-                    ProjectData.SetProjectError(ex4);
-                    Exception ex3 = ex4;
-                    Interaction.MsgBox("Error\r\n" + ex3.Message);
+                    ProjectData.SetProjectError(ex);
+                    Interaction.MsgBox("Error\r\n" + ex.Message);
                     ProjectData.ClearProjectError();
                 }
                 finally
@@ -99,10 +90,9 @@ namespace TalnoTec
                     ser.Cerrar(ref sqlc);
                 }
             }
-            catch (Exception ex2)
+            catch (Exception ex)
             {
-                ProjectData.SetProjectError(ex2);
-                Exception ex = ex2;
+                ProjectData.SetProjectError(ex);
                 Interaction.MsgBox("Error\r\n" + ex.Message);
                 ProjectData.ClearProjectError();
                 ser.Cerrar(ref sqlc);
@@ -155,22 +145,21 @@ namespace TalnoTec
                     while (dr.Read())
                     {
                         row = ds.Tables["Detalle"].NewRow();
-                        row["Campo6"] = RuntimeHelpers.GetObjectValue(dr["NUMFACTURA"]);
-                        row["Campo1"] = RuntimeHelpers.GetObjectValue(dr["NUMSUCURSAL"]);
-                        row["Campo5"] = RuntimeHelpers.GetObjectValue(dr["CLIENTE"]);
-                        row["Campo3"] = RuntimeHelpers.GetObjectValue(dr["NUMCOMPROBANTE"]);
-                        row["Campo4"] = RuntimeHelpers.GetObjectValue(dr["TIPOCOMPROBANTE"]);
-                        row["Campo7"] = RuntimeHelpers.GetObjectValue(dr["SUCURSAL"]);
-                        row["Campo8"] = RuntimeHelpers.GetObjectValue(dr["CODIGO"]);
-                        row["Campo2"] = RuntimeHelpers.GetObjectValue(dr["FECHAVENTA"]);
-                        row["Campo9"] = RuntimeHelpers.GetObjectValue(dr["NUMVENDEDOR"]);
-                        row["Campo10"] = RuntimeHelpers.GetObjectValue(dr["DESVENDEDOR"]);
+                        row["Campo6"] = dr["NUMFACTURA"];
+                        row["Campo1"] = dr["NUMSUCURSAL"];
+                        row["Campo5"] = dr["CLIENTE"];
+                        row["Campo3"] = dr["NUMCOMPROBANTE"];
+                        row["Campo4"] = dr["TIPOCOMPROBANTE"];
+                        row["Campo7"] = dr["SUCURSAL"];
+                        row["Campo8"] = dr["CODIGO"];
+                        row["Campo2"] = dr["FECHAVENTA"];
+                        row["Campo9"] = dr["NUMVENDEDOR"];
+                        row["Campo10"] = dr["DESVENDEDOR"];
                         if (Operators.ConditionalCompareObjectEqual(MonedaInforme, dr["CODMONEDA"], false))
-                            row["Numero4"] = RuntimeHelpers.GetObjectValue(dr["IMPORTETOTALFACTURA"]);
+                            row["Numero4"] = dr["IMPORTETOTALFACTURA"];
                         else
-                            row["Numero4"] = RuntimeHelpers.GetObjectValue(
-                                Math.Round(Conversions.ToDecimal(Operators.DivideObject(
-                                Operators.MultiplyObject(dr["IMPORTETOTALFACTURA"], dr["COTIZACION1"]), CotizacionMonedaInf)), candecimales));
+                            row["Numero4"] = Math.Round(Conversions.ToDecimal(Operators.DivideObject(
+                                Operators.MultiplyObject(dr["IMPORTETOTALFACTURA"], dr["COTIZACION1"]), CotizacionMonedaInf)), candecimales);
                         ds.Tables["Detalle"].Rows.Add(row);
                     }
                     row = ds.Tables["Cabecera"].NewRow();
@@ -191,11 +180,10 @@ namespace TalnoTec
                     row["Campo16"] = hastaTipoCliente;
                     ds.Tables["Cabecera"].Rows.Add(row);
                 }
-                catch (Exception ex4)
+                catch (Exception ex)
                 {
-                    ProjectData.SetProjectError(ex4);
-                    Exception ex3 = ex4;
-                    Interaction.MsgBox("Error\r\n" + ex3.Message);
+                    ProjectData.SetProjectError(ex);
+                    Interaction.MsgBox("Error\r\n" + ex.Message);
                     ProjectData.ClearProjectError();
                 }
                 finally
@@ -205,10 +193,9 @@ namespace TalnoTec
                     ser.Cerrar(ref sqlc);
                 }
             }
-            catch (Exception ex2)
+            catch (Exception ex)
             {
-                ProjectData.SetProjectError(ex2);
-                Exception ex = ex2;
+                ProjectData.SetProjectError(ex);
                 Interaction.MsgBox("Error\r\n" + ex.Message);
                 ProjectData.ClearProjectError();
                 ser.Cerrar(ref sqlc);
